@@ -1,0 +1,21 @@
+Imports System.Globalization
+Imports System.Windows.Data
+
+<ValueConversion(GetType(Boolean), GetType(String))>
+Friend NotInheritable Class NokConverter
+    Implements IValueConverter
+
+    ' Methods
+    Public Function Convert(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IValueConverter.Convert
+        ' CBool turns Nothing into False, so null shows "NOK"; a value CBool cannot convert
+        ' throws.
+        Return If(CBool(value), "OK", "NOK")
+    End Function
+
+    Public Function ConvertBack(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IValueConverter.ConvertBack
+        ' The comparison is ordinal and case-sensitive: only an exact "OK" gives True, while "ok"
+        ' or null give False.
+        Return String.Equals(CStr(value), "OK", StringComparison.Ordinal)
+    End Function
+
+End Class
