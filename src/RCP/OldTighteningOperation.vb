@@ -1,9 +1,9 @@
 Imports System.Threading
 Imports System.Threading.Tasks
-Imports CeElectronics
-Imports CeElectronics.Reactive.Communication
+Imports ZenroRo
+Imports ZenroRo.Reactive.Communication
 Imports WELVANEX.Configurator.Model
-Imports CeElectronics.Extensions
+Imports ZenroRo.Extensions
 
 Namespace RCP
     ''' <summary>
@@ -44,7 +44,7 @@ Namespace RCP
                                   ' completing.
                                   If max < min Then
                                       progress(Either(Of Long, Tightening).Left(0L))
-                                      Return CeElectronics.Extensions.TaskExtensions.Canceled(Of Either(Of Long, Tightening))()
+                                      Return ZenroRo.Extensions.TaskExtensions.Canceled(Of Either(Of Long, Tightening))()
                                   Else
                                       progress(Either(Of Long, Tightening).Left(CLng(max - min)))
                                       Dim onTightening = Sub(index As UInt32, t As Tightening)

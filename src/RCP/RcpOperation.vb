@@ -1,4 +1,4 @@
-Imports CeElectronics.Reactive.Communication
+Imports ZenroRo.Reactive.Communication
 
 Namespace RCP
     ''' <summary>

@@ -1,5 +1,5 @@
-Imports CeElectronics.Reactive
-Imports CeElectronics.Reactive.Communication
+Imports ZenroRo.Reactive
+Imports ZenroRo.Reactive.Communication
 
 Namespace RCP
     ''' <summary>
@@ -34,7 +34,7 @@ Namespace RCP
                     Return WindowState.Pending
                 End If
             ElseIf buffer.Count = buffer(1) Then
-                If CeElectronics.ChecksumHelper.ValidateChecksum(buffer) Then
+                If ZenroRo.ChecksumHelper.ValidateChecksum(buffer) Then
                     Return WindowState.Complete
                 Else
                     Return WindowState.Erratic

@@ -1,11 +1,11 @@
 Imports System.Threading
-Imports CeElectronics.Common.Interfaces.Communication
-Imports CeElectronics.Reactive.Communication
-Imports CeElectronics.Common.Extensions
-Imports CeElectronics.Reactive.Extensions
+Imports ZenroRo.Common.Interfaces.Communication
+Imports ZenroRo.Reactive.Communication
+Imports ZenroRo.Common.Extensions
+Imports ZenroRo.Reactive.Extensions
 Imports WELVANEX.Configurator.Model
 Imports System.Threading.Tasks
-Imports CeElectronics.Extensions
+Imports ZenroRo.Extensions
 Imports WELVANEX.Configurator.Model.Flash
 
 Namespace RCP

@@ -1,13 +1,13 @@
 Imports System.Collections.Generic
 Imports System.Threading
 Imports WELVANEX.Configurator.Model
-Imports CeElectronics.Common.Interfaces.Communication
-Imports CeElectronics.Reactive.Communication
-Imports CeElectronics.Common.Extensions
-Imports CeElectronics.Reactive.Extensions
+Imports ZenroRo.Common.Interfaces.Communication
+Imports ZenroRo.Reactive.Communication
+Imports ZenroRo.Common.Extensions
+Imports ZenroRo.Reactive.Extensions
 Imports System.Threading.Tasks
 Imports System.IO
-Imports CeElectronics.Extensions
+Imports ZenroRo.Extensions
 Imports WELVANEX.Configurator.Model.Flash
 
 Namespace RCP

@@ -1,5 +1,5 @@
 Imports System.Reactive
-Imports CeElectronics.Reactive.Communication
+Imports ZenroRo.Reactive.Communication
 Imports WELVANEX.Configurator.Model
 
 Namespace RCP

@@ -1,7 +1,7 @@
 Imports System.Reactive
 Imports System.Threading
 Imports System.Threading.Tasks
-Imports CeElectronics.Reactive.Communication
+Imports ZenroRo.Reactive.Communication
 
 Namespace RCP
     ''' <summary>

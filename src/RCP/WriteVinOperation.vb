@@ -1,8 +1,8 @@
 Imports System.Reactive
 Imports System.Threading
 Imports System.Threading.Tasks
-Imports CeElectronics.Extensions
-Imports CeElectronics.Reactive.Communication
+Imports ZenroRo.Extensions
+Imports ZenroRo.Reactive.Communication
 Imports WELVANEX.Configurator.Model
 
 Namespace RCP

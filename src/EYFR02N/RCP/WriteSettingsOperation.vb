@@ -1,7 +1,7 @@
 Imports System.Threading
 Imports System.Reactive
-Imports CeElectronics.Extensions
-Imports CeElectronics.Reactive.Communication
+Imports ZenroRo.Extensions
+Imports ZenroRo.Reactive.Communication
 Imports WELVANEX.Configurator.EYFR02N.Model
 Imports WELVANEX.Configurator.Model
 Imports WELVANEX.Configurator.RCP

@@ -1,4 +1,4 @@
-Imports CeElectronics
+Imports ZenroRo
 Imports WELVANEX.Configurator.EYFR02N.Model
 Imports WELVANEX.Configurator.EYFR02N.RCP
 Imports System.Reactive

@@ -2,7 +2,7 @@ Imports System.Collections.ObjectModel
 Imports System.Collections.Specialized
 Imports System.Linq
 Imports System.Windows.Data
-Imports CeElectronics.Collections
+Imports ZenroRo.Collections
 Imports WELVANEX.Configurator.EYFR02N.Model
 Imports WELVANEX.Configurator.Model
 Imports WELVANEX.Configurator.Model.IO

@@ -1,10 +1,10 @@
 Imports System.ComponentModel
 Imports System.IO
 Imports System.Windows
-Imports CeElectronics.Extensions
-Imports CeElectronics.Reactive
-Imports CeElectronics.Reactive.Communication
-Imports CeElectronics.Reactive.Data
+Imports ZenroRo.Extensions
+Imports ZenroRo.Reactive
+Imports ZenroRo.Reactive.Communication
+Imports ZenroRo.Reactive.Data
 Imports WELVANEX.Configurator.EYFR02N.Model
 Imports WELVANEX.Configurator.EYFR02N.RCP
 Imports WELVANEX.Configurator.Model
@@ -13,14 +13,14 @@ Imports WELVANEX.Configurator.Model.IO
 Imports WELVANEX.Configurator.RCP
 Imports WELVANEX.Configurator.View
 Imports WELVANEX.Configurator.ViewModel
-Imports CeElectronics.Extensions.ObservableExtensions
+Imports ZenroRo.Extensions.ObservableExtensions
 Imports System.Reactive
 Imports System.Reactive.Disposables
 Imports System.Reactive.Linq
 Imports System.Reactive.Threading.Tasks
 Imports System.Threading
-Imports CeElectronics
-Imports CeElectronics.Data
+Imports ZenroRo
+Imports ZenroRo.Data
 
 Namespace EYFR02_1.View
     Partial Friend NotInheritable Class DeviceSyncWindow

@@ -1,4 +1,4 @@
-Imports CeElectronics.Extensions
+Imports ZenroRo.Extensions
 Imports WELVANEX.Configurator.RCP
 
 Namespace PELTALIN.RCP
@@ -9,7 +9,7 @@ Namespace PELTALIN.RCP
 			MyBase.New(context)
 		End Sub
 
-		Protected Overrides Function Execute(methods As CeElectronics.Reactive.Communication.IProtocolOperationMethods, cancellationToken As Threading.CancellationToken, progress As Action(Of WELVANEX.Configurator.PELTALIN.Model.ControllerSettings)) As Threading.Tasks.Task
+		Protected Overrides Function Execute(methods As ZenroRo.Reactive.Communication.IProtocolOperationMethods, cancellationToken As Threading.CancellationToken, progress As Action(Of WELVANEX.Configurator.PELTALIN.Model.ControllerSettings)) As Threading.Tasks.Task
 			' Built once, before the chain, so every step below fills the same instances that are
 			' reported at the end.
 			Dim qualifier = New WELVANEX.Configurator.Model.QualifierSettings

@@ -2,9 +2,9 @@ Imports System.Reactive
 Imports System.Reactive.Linq
 Imports System.Threading
 Imports System.Windows
-Imports CeElectronics
-Imports CeElectronics.Extensions
-Imports CeElectronics.Reactive.Communication
+Imports ZenroRo
+Imports ZenroRo.Extensions
+Imports ZenroRo.Reactive.Communication
 Imports WELVANEX.Configurator.PELTALIN.Model
 Imports WELVANEX.Configurator.PELTALIN.RCP
 Imports WELVANEX.Configurator.Model
@@ -229,14 +229,14 @@ Partial Friend NotInheritable Class DeviceSyncWindow
             ' CopyToCurrent runs on completion. A read that ends in error leaves it as it was.
             Dim readDevice = CloneCurrentDevice()
             Dim data As New List(Of Tuple(Of Integer, SyncItemData))
-            Dim op2 = New Func(Of IList(Of SyncItem), Integer, Integer, IObservable(Of CeElectronics.Either(Of Tuple(Of Integer, String), Tuple(Of Integer, SyncItemData))))(
+            Dim op2 = New Func(Of IList(Of SyncItem), Integer, Integer, IObservable(Of ZenroRo.Either(Of Tuple(Of Integer, String), Tuple(Of Integer, SyncItemData))))(
                 Function(items5, opNum, offset)
                     Return Observable.Defer(Function()
                                                 ' Progress gets the operator offset. Each data value
                                                 ' is tagged with its operator number so
                                                 ' CopyToCurrent knows which operator's parameters
                                                 ' and jobs it belongs to.
-                                                Return SelectEither(_app.PerformOperation(Of CeElectronics.Either(Of Tuple(Of Integer, String), SyncItemData))(opNum, New SyncReadOperation(_app.CurrentDeviceContext, items5, readDevice, readDevice.Operators(opNum - 1))), Function(os As Tuple(Of Integer, String)) Tuple.Create(AdjustProgress(os.Item1, offset), os.Item2), Function(sid As SyncItemData) Tuple.Create(opNum, sid))
+                                                Return SelectEither(_app.PerformOperation(Of ZenroRo.Either(Of Tuple(Of Integer, String), SyncItemData))(opNum, New SyncReadOperation(_app.CurrentDeviceContext, items5, readDevice, readDevice.Operators(opNum - 1))), Function(os As Tuple(Of Integer, String)) Tuple.Create(AdjustProgress(os.Item1, offset), os.Item2), Function(sid As SyncItemData) Tuple.Create(opNum, sid))
                                             End Function)
                 End Function)
             ' Publish().RefCount() shares one run of the read between the Left() progress stream
@@ -289,9 +289,9 @@ Partial Friend NotInheritable Class DeviceSyncWindow
     ''' Maps each side of an Either with its own selector and keeps the side, so progress values
     ''' stay Left and data stays Right.
     ''' </summary>
-    Private Function SelectEither(Of TLeft, TRight, TLeftResult, TRightResult)(ByVal source As IObservable(Of CeElectronics.Either(Of TLeft, TRight)), ByVal leftSelector As Func(Of TLeft, TLeftResult), ByVal rightSelector As Func(Of TRight, TRightResult)) As IObservable(Of CeElectronics.Either(Of TLeftResult, TRightResult))
-        Return source.Select(Function(e As CeElectronics.Either(Of TLeft, TRight))
-                                 Return e.Switch(Function(l As TLeft) CeElectronics.Either(Of TLeftResult, TRightResult).Left(leftSelector(l)), Function(r As TRight) CeElectronics.Either(Of TLeftResult, TRightResult).Right(rightSelector(r)))
+    Private Function SelectEither(Of TLeft, TRight, TLeftResult, TRightResult)(ByVal source As IObservable(Of ZenroRo.Either(Of TLeft, TRight)), ByVal leftSelector As Func(Of TLeft, TLeftResult), ByVal rightSelector As Func(Of TRight, TRightResult)) As IObservable(Of ZenroRo.Either(Of TLeftResult, TRightResult))
+        Return source.Select(Function(e As ZenroRo.Either(Of TLeft, TRight))
+                                 Return e.Switch(Function(l As TLeft) ZenroRo.Either(Of TLeftResult, TRightResult).Left(leftSelector(l)), Function(r As TRight) ZenroRo.Either(Of TLeftResult, TRightResult).Right(rightSelector(r)))
                              End Function)
     End Function
 
@@ -694,7 +694,7 @@ Partial Friend NotInheritable Class DeviceSyncWindow
     ''' and after a successful read it reports Right(data).
     ''' </summary>
     Private NotInheritable Class SyncReadOperation
-        Inherits RcpOperation(Of CeElectronics.Either(Of Tuple(Of Integer, String), SyncItemData))
+        Inherits RcpOperation(Of ZenroRo.Either(Of Tuple(Of Integer, String), SyncItemData))
 
         Private ReadOnly _items As IList(Of SyncItem)
 
@@ -710,22 +710,22 @@ Partial Friend NotInheritable Class DeviceSyncWindow
             _operator = [operator]
         End Sub
 
-        Protected Overrides Function Execute(ByVal methods As IProtocolOperationMethods, ByVal cancellationToken As CancellationToken, ByVal progress As Action(Of CeElectronics.Either(Of Tuple(Of Integer, String), SyncItemData))) As Task
+        Protected Overrides Function Execute(ByVal methods As IProtocolOperationMethods, ByVal cancellationToken As CancellationToken, ByVal progress As Action(Of ZenroRo.Either(Of Tuple(Of Integer, String), SyncItemData))) As Task
             ' index counts within this operator's list only. The caller adds the offset for
             ' earlier operators.
-            Dim op = _items.Select(Function(si As SyncItem, index As Integer) As IObservable(Of CeElectronics.Either(Of Tuple(Of Integer, String), SyncItemData))
+            Dim op = _items.Select(Function(si As SyncItem, index As Integer) As IObservable(Of ZenroRo.Either(Of Tuple(Of Integer, String), SyncItemData))
                                        ' Show progress for current item.
-                                       Dim left = Observable.Return(CeElectronics.Either(Of Tuple(Of Integer, String), SyncItemData).Left(Tuple.Create(index, GetItemName(si))))
+                                       Dim left = Observable.Return(ZenroRo.Either(Of Tuple(Of Integer, String), SyncItemData).Left(Tuple.Create(index, GetItemName(si))))
                                        ' Execute the operation.
                                        Dim right = Observable.Defer(Function() ExecuteItemOperation(si, methods))
 
-                                       Return left.Concat(right.Select(Function(d As SyncItemData) CeElectronics.Either(Of Tuple(Of Integer, String), SyncItemData).Right(d)))
+                                       Return left.Concat(right.Select(Function(d As SyncItemData) ZenroRo.Either(Of Tuple(Of Integer, String), SyncItemData).Right(d)))
                                    End Function)
 
             ' The combined stream yields either a value or a caught RcpCommandFailedException. A
             ' failing item is therefore recorded and the next item still runs, instead of the
             ' whole read stopping.
-            Dim operation = Observable2.OnErrorResumeNext(Of CeElectronics.Either(Of Tuple(Of Integer, String), SyncItemData), RcpCommandFailedException)(op)
+            Dim operation = Observable2.OnErrorResumeNext(Of ZenroRo.Either(Of Tuple(Of Integer, String), SyncItemData), RcpCommandFailedException)(op)
             Dim tcs = New TaskCompletionSource(Of Object)()
             Dim errors = New List(Of RcpCommandFailedException)
             Dim subscription = operation.Subscribe(Sub(v)
