@@ -5,7 +5,6 @@ Imports System.Net.Sockets
 Imports System.Reactive
 Imports System.Reactive.Disposables
 Imports System.Reactive.Linq
-Imports System.Reactive.Windows.Threading
 Imports System.Threading
 Imports System.Windows
 Imports System.Windows.Threading
@@ -18,7 +17,6 @@ Imports ZenroRo.Reactive.Communication
 Imports WELVANEX.Configurator.EYFR02N.Model
 Imports WELVANEX.Configurator.EYFR02N.Serialization
 Imports WELVANEX.Configurator.EYFR02N.ViewModel
-Imports WELVANEX.Configurator.WELVANEX.UI
 Imports WELVANEX.Configurator.PELTALIN.Model
 Imports WELVANEX.Configurator.PELTALIN.Serialization
 Imports WELVANEX.Configurator.PELTALIN.ViewModel
@@ -262,7 +260,7 @@ Public Class Application
         ' IPv4 TCP only. IPEndPoint rejects ports above 65535, so the base port must be at most
         ' 65532 for all four offsets.
         Return New ProtocolTransceiver(New SocketIO( _
-                                       Function() New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp), _
+                                       Function() New Socket(AddressFamily.InterNetwork, SocketType.Stream, Sockets.ProtocolType.Tcp), _
                                        New IPEndPoint(
                                             address.Address.Address,
                                             address.Address.Port + offset)))
@@ -505,7 +503,7 @@ Public Class Application
         ' closes it.
         connectCompleteDisposable.Disposable = Observable.Using(
                 Function() New ProtocolTransceiver(New SocketIO(
-                                                       Function() New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp),
+                                                       Function() New Socket(AddressFamily.InterNetwork, SocketType.Stream, Sockets.ProtocolType.Tcp),
                                                        New IPEndPoint(address.Address, address.Port))),
                 Function(trans As ProtocolTransceiver) trans.PerformOperationAsync(New ConnectOperation(CurrentDeviceContext, address))) _
                 .ObserveOnDispatcher() _

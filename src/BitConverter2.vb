@@ -29,6 +29,14 @@ Friend Module BitConverter2
         Return New IPAddress(New Byte() {buffer(startIndex), buffer(startIndex + 1), buffer(startIndex + 2), buffer(startIndex + 3)})
     End Function
 
+    Public Function ReadUInt16(buffer() As Byte, index As Integer) As UInt16
+        Return BitConverter.ToUInt16(buffer, index)
+    End Function
+
+    Public Function ReadUInt32(buffer() As Byte, index As Integer) As UInt32
+        Return BitConverter.ToUInt32(buffer, index)
+    End Function
+
     Public Function ReadString(buffer() As Byte, index As Integer, count As Integer) As String
         If buffer Is Nothing Then Throw New ArgumentNullException(NameOf(buffer))
         If index < 0 Then Throw New ArgumentException("Index cannot be negative.", NameOf(index))

@@ -173,9 +173,8 @@ Friend Module FramSerializer
         'Discard 4096 bytes.  This could be the start timer and burst duration (now unused), plus the presets and spares (obsolete).
         stream.Seek(4096, System.IO.SeekOrigin.Current)
 
-        ' The eight input tool slots are always written empty.
-        For i = 1 To 8
-            framWriter.WriteTool(Nothing)
+        For Each currentTool In device.InputTools
+            framWriter.WriteTool(currentTool)
         Next
 
         For Each currentGroup In device.Groups

@@ -5,7 +5,7 @@ Imports System.Windows.Data
 ''' Maps a count to a flag that is true only at zero, and a flag back to a ButtonVisibility.
 ''' </summary>
 Public NotInheritable Class ResetBooleanConverter
-    Implements Windows.Data.IValueConverter
+    Implements System.Windows.Data.IValueConverter
 
     Function Convert(value As Object, targetType As Type,
                      parameter As Object,
@@ -20,7 +20,7 @@ Public NotInheritable Class ResetBooleanConverter
     Function ConvertBack(value As Object, targetType As Type,
                          parameter As Object,
                          culture As Globalization.CultureInfo
-                        ) As Object Implements Windows.Data.IValueConverter.ConvertBack
+                        ) As Object Implements System.Windows.Data.IValueConverter.ConvertBack
 
         ' Any value that cannot become a Boolean falls back to Hide instead of failing the
         ' binding.

@@ -18,7 +18,7 @@ Friend Module TorqueBatteryCsvLoader
         ' Must accept exactly what LoadInto accepts, or a caller enabled by this check hits
         ' its exceptions.
         Return parameter IsNot Nothing AndAlso
-               parameter.Type = Model.ToolType.TorqueBattery
+               parameter.Type = ToolType.TorqueBattery
 
     End Function
 
@@ -37,7 +37,7 @@ Friend Module TorqueBatteryCsvLoader
     Public Sub LoadInto(parameter As Model.Parameter)
 
         If parameter Is Nothing Then Throw New ArgumentNullException(NameOf(parameter))
-        If parameter.Type <> Model.ToolType.TorqueBattery Then Throw New ArgumentException("Parameter must be a torque battery parameter", NameOf(parameter))
+        If parameter.Type <> ToolType.TorqueBattery Then Throw New ArgumentException("Parameter must be a torque battery parameter", NameOf(parameter))
 
         Dim ofd As New OpenFileDialog With
         {

@@ -256,6 +256,12 @@ Namespace Model
             End Get
         End Property
 
+        Private ReadOnly Property IJobItemSource_Groups As IList(Of Group) Implements IJobItemSource.Groups
+            Get
+                Return _groups
+            End Get
+        End Property
+
         Private ReadOnly Property IJobItemSource_Jobs As IList(Of Job) Implements IJobItemSource.Jobs
             Get
                 Return _jobs

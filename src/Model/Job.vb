@@ -92,7 +92,7 @@ Public NotInheritable Class Job
 	Public ReadOnly Property NumberOfSteps As Integer
 		Get
 			' Counts only filled slots. For example, three steps with one cleared gives 2.
-			Return _steps.Count(Function(s) s.Item IsNot Nothing)
+			Return _steps.Where(Function(s) s.Item IsNot Nothing).Count()
 		End Get
 	End Property
 

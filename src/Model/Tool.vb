@@ -143,7 +143,7 @@ Namespace Model
 		''' </summary>
 		Private Shared Function GetInputs() As IList(Of InputField)
 			Dim dev As DeviceBase = DirectCast(System.Windows.Application.Current, Application).CurrentDevice
-			If dev.Kind = DeviceKind.Device1 Then
+			If dev.Kind = DeviceKind.WELVANEX Then
 
 				Return DirectCast(dev, Device).Inputs
 			Else

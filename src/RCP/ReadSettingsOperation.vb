@@ -54,7 +54,7 @@ Namespace RCP
 
                                       ' The revision byte sits at index 6 in short-protocol frames
                                       ' and at index 8 otherwise.
-                                      Dim rev = resp(If(Context.Protocol.IsShort, 6, 8))
+                                      Dim rev = resp(6)
                                       ' Every field past byte 12 only exists from a certain
                                       ' revision on. The "rev >" checks must keep to the layout
                                       ' order used by the name-offset table.
@@ -204,7 +204,7 @@ Namespace RCP
                                                                   Function() As Task(Of Byte())
                                                                       ' This reply fills ParameterNames(0..49) in the next
                                                                       ' step.
-                                                                      Return methods.SendCommand(Context.BuildCommand(RcpCommand.R_Profinet, 1, 1, 1, 50), cancellationToken)
+                                                                      Return methods.SendCommand(Context.BuildCommand(RcpCommand.R_Profinet, 1, {1, 1, 50}), cancellationToken)
                                                                   End Function) _
                             .ParseAndNextEvenIfUnsupported(
                                                                   Sub(resp As Byte())
@@ -217,7 +217,7 @@ Namespace RCP
                                                                   Function() As Task(Of Byte())
                                                                       ' This is the second block of 50, and it fills
                                                                       ' ParameterNames(50..99).
-                                                                      Return methods.SendCommand(Context.BuildCommand(RcpCommand.R_Profinet, 1, 1, 51, 50), cancellationToken)
+                                                                      Return methods.SendCommand(Context.BuildCommand(RcpCommand.R_Profinet, 1, {1, 51, 50}), cancellationToken)
                                                                   End Function) _
                             .ParseAndNextEvenIfUnsupported(
                                                                   Sub(resp As Byte())

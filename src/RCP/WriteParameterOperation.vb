@@ -1,6 +1,8 @@
 Imports System.Reactive
 Imports ZenroRo.Reactive.Communication
 Imports WELVANEX.Configurator.Model
+Imports IO = System.IO
+Imports Threading = System.Threading
 
 Namespace RCP
 

@@ -50,7 +50,7 @@ Namespace View
 		End Sub
 
 		Private Sub ReadSettings(sender As Object, e As RoutedEventArgs)
-			_app.PerformOperation(Of ControllerSettings)(ASyncOperation.Read, New ReadSettingsOperation(_app.CurrentDeviceContext)) _
+			_app.PerformOperation(Of ControllerSettings)(1, New ReadSettingsOperation(_app.CurrentDeviceContext)) _
 				.Subscribe(Sub(c)
 							   With CType(_app.CurrentDevice, Device)
 								   ' Values are copied into the device's existing settings objects
@@ -82,7 +82,7 @@ Namespace View
 												MessageBoxButton.OK, MessageBoxImage.Error)
 				Return
 			End If
-			_app.PerformOperation(Of System.Reactive.Unit)(ASyncOperation.Read, New WriteSettingsOperation(_app.CurrentDeviceContext, _
+			_app.PerformOperation(Of System.Reactive.Unit)(1, New WriteSettingsOperation(_app.CurrentDeviceContext, _
 																														  New ControllerSettings(_dev.Settings,
 																																																			_dev.AcopSettings,
 																																																			_dev.EipSettings,

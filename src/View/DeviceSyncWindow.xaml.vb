@@ -161,7 +161,7 @@ Namespace View
                 ' refreshed after a successful write. Defer makes the address be built from the
                 ' device state at that moment. Returning Empty adds no progress entries.
                 Dim pb = _app.PerformOperation(
-                    OperationType.User,
+                    1,
                     New SyncWriteOperation(_app.CurrentDeviceContext, items, currentDevice)
                 ).Do(Sub(x) Return, Sub(ex) Return, Sub() Return) _
                       .Concat(Observable.Defer(
@@ -189,7 +189,7 @@ Namespace View
                 Dim currentClone = CloneCurrentDevice()
                 '' Start with reading a fresh copy of all items into a clone of current device
                 Dim ob = _app.PerformOperation(
-                    OperationType.User,
+                    1,
                     New SyncReadOperation(_app.CurrentDeviceContext, items, currentClone)
                 ).Publish().RefCount()
                 ' Publish().RefCount() puts the progress stream (Left) and the data stream (Right)

@@ -8,7 +8,6 @@ Imports WELVANEX.Configurator.Model
 Namespace View
 Friend NotInheritable Class MainWindow
     Private ReadOnly _app As Application = Application.Current
-    Private WithEvents editHolder As Border
 
 
     Private Sub MainWindow_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
@@ -20,7 +19,7 @@ Friend NotInheritable Class MainWindow
         BindingOperations.GetBindingExpression(Me, TitleProperty).UpdateTarget()
         If _app.CurrentDevice.Kind = DeviceKind.WELVANEX Then
             DataContext = New ViewModel.DeviceViewModel(CType(_app.CurrentDevice, Model.Device))
-        Else
+        ElseIf _app.CurrentDevice.Kind = DeviceKind.PELTALIN Then
             DataContext = New PELTALIN.ViewModel.MPDeviceViewModel(CType(_app.CurrentDevice, PELTALIN.Model.MPDevice))
         End If
     End Sub

@@ -14,7 +14,7 @@ Namespace View
 
   Partial Friend NotInheritable Class OldTighteningWindow
 
-    Private ReadOnly _app As Application = DirectCast(Windows.Application.Current, Application)
+    Private ReadOnly _app As Application = DirectCast(System.Windows.Application.Current, Application)
 
     Private Shared ReadOnly _readGraphCommand As New RoutedUICommand("Read Graph", "ReadGraph", GetType(OldTighteningWindow))
     Private _tighteningOperation As IDisposable
@@ -253,7 +253,7 @@ Namespace View
     Private Function GetFileNamePrefix() As String
       ' Example: Kind Original with device name "Line1" gives "Original Line1 ". Other kinds add
       ' "I", the operator and a space after the kind.
-      Return String.Format("{0} {1}{2}", _app.CurrentDevice.Kind.ToString(), If(_app.CurrentDevice.Kind = KindDeviceContext.Original, String.Empty, "I" & _vm.Operator.ToString() & " "), If(Not String.IsNullOrWhiteSpace(_app.CurrentDevice.Name), _app.CurrentDevice.Name & " ", String.Empty))
+      Return String.Format("{0} {1}{2}", _app.CurrentDevice.Kind.ToString(), If(_app.CurrentDevice.Kind = DeviceKind.WELVANEX, String.Empty, "I" & _vm.Operator.ToString() & " "), If(Not String.IsNullOrWhiteSpace(_app.CurrentDevice.Name), _app.CurrentDevice.Name & " ", String.Empty))
     End Function
 
     ''' <summary>

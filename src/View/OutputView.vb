@@ -144,7 +144,7 @@ Friend NotInheritable Class OutputView
     Private Sub AddIo(items As IEnumerable(Of IoViewModel))
         ' Placement assumes Position is 1-based and Position + Size - 1 is at most 16. A value
         ' outside that range fails at the _noneOutputs lookup.
-        For Each io In items.Where(Function(vm) vm.Type = IoType.Output)
+        For Each io As IoViewModel In items.Where(Function(vm) vm.Type = IoType.Output)
             Dim btn = CreateIoSelectorButton(io)
             Grid.SetRow(btn, io.Position)
             If io.Type = IoType.Output Then
@@ -178,7 +178,7 @@ Friend NotInheritable Class OutputView
     End Function
 
     Private Sub RemoveIo(items As IEnumerable(Of IoViewModel))
-        For Each io In items.Where(Function(vm) vm.Type = IoType.Output)
+        For Each io As IoViewModel In items.Where(Function(vm) vm.Type = IoType.Output)
             For Each btn In _realButtons
                 If btn.DataContext Is io Then
                     grdIo.Children.Remove(btn)

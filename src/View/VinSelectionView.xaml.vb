@@ -23,7 +23,7 @@ Public NotInheritable Class VinSelectionView
     ' Methods
 
     Private Sub ReadVins(sender As Object, e As RoutedEventArgs)
-        Dim observable As IObservable(Of Tuple(Of VinSelectionSettings, ICollection(Of VinSelection))) = _app.PerformOperation(Of Tuple(Of VinSelectionSettings, ICollection(Of VinSelection)))(TabId.VinSelection, New ReadVinOperation(_app.CurrentDeviceContext))
+        Dim observable As IObservable(Of Tuple(Of VinSelectionSettings, ICollection(Of VinSelection))) = _app.PerformOperation(Of Tuple(Of VinSelectionSettings, ICollection(Of VinSelection)))(1, New ReadVinOperation(_app.CurrentDeviceContext))
         observable.Subscribe(Sub(vinData)
                                  ' Reading requires a concrete Device, which is narrower than the
                                  ' IVinSelectionSource that writing accepts.
@@ -52,7 +52,7 @@ Public NotInheritable Class VinSelectionView
 
             Dim op As WriteVinOperation = New WriteVinOperation(_app.CurrentDeviceContext, VinSelectionSettings.FromQualifierSettings(source.Settings), source.VinSelections)
 
-            Dim observable As IObservable(Of System.Reactive.Unit) = _app.PerformOperation(Of System.Reactive.Unit)(TabId.VinSelection, op)
+            Dim observable As IObservable(Of System.Reactive.Unit) = _app.PerformOperation(Of System.Reactive.Unit)(1, op)
             ' Values are ignored. The restart prompt appears only on completion, and an Rx
             ' sequence never completes after an error, so a failed write shows only the error.
             observable.Subscribe(Sub(u)

@@ -60,6 +60,9 @@ Namespace ViewModel
 			' Boards created by the initial sync above arrive before this handler is attached, so
 			' OnBoardAdded does not run for them.
 			AddHandler _boards.CollectionChanged, AddressOf BoardsChanged
+			For Each b In _boards
+				OnBoardAdded(b)
+			Next
 			' Nothing was selected while the initial boards were built, so the first one is
 			' selected here.
 			_boardsView.MoveCurrentToFirst()
@@ -205,7 +208,7 @@ Namespace ViewModel
 
 			' Remove all input and output fields
 			Dim inputs = _device.Inputs.Where(Function(i) i.Board = board.Number).ToList()
-			For Each input In inputs
+			For Each input As InputField In inputs
 				_device.Inputs.Remove(input)
 			Next
 
@@ -305,7 +308,7 @@ Namespace ViewModel
 				' Search for an io view model of that type and location on one of boards
 				' and remove it.
 				Dim views = board.Items.Where(Function(v) v.Type = type AndAlso predicate(v)).ToList()
-				For Each view In views
+				For Each view As IoViewModel In views
 					board.Items.Remove(view)
 				Next
 
@@ -401,7 +404,7 @@ Namespace ViewModel
 				' Every field of this type at the same board and position is removed, so
 				' duplicates are all removed together.
 				Dim inputs = _device.Inputs.Where(Function(i) i.Position = io.Position AndAlso i.Board = io.BoardNumber).ToList()
-				For Each input In inputs
+				For Each input As InputField In inputs
 					_device.Inputs.Remove(input)
 				Next
 			Else

@@ -12,6 +12,13 @@ Partial Friend NotInheritable Class VinSelectionViewModel
 
     Private ReadOnly _validators As Dictionary(Of String, Func(Of ViewModelBase, String))
 
+    Public Sub New(ByVal selection As VinSelection, ByVal settings As VinSelectionSettingsViewModel)
+        _selection = selection
+        _settings = settings
+        _validators = New Dictionary(Of String, Func(Of ViewModelBase, String)) From {{"MatchValue", AddressOf ValidateMatchValue}}
+        AddHandler _settings.PropertyChanged, AddressOf Settings_PropertyChanged
+    End Sub
+
     Public Property ItemType() As ItemType
         Get
             Return _selection.ItemType

@@ -185,7 +185,7 @@ Namespace EYFR02N.Model
         ''' </summary>
         Private Sub UpdateIoList(Of T As IoFieldBase)(toUpdate As IList(Of T),
                                                       justRead As IEnumerable(Of T))
-            For Each io In justRead
+            For Each io As T In justRead
                 io.Position += 1
                 toUpdate.Add(io)
             Next

@@ -14,14 +14,14 @@ Friend NotInheritable Class WriteSettingsOperation
     Inherits RcpWriteOperation
 
     ' Store the settings
-    Private ReadOnly _settings As ControllerSettings
+    Private ReadOnly _settings As EYFR02N.Model.ControllerSettings
 
     ''' <summary>
     ''' Create operation
     ''' </summary>
     ''' <param name="context">RCP context needed to send commands</param>
     ''' <param name="settings">settings to write</param>
-    Public Sub New(context As RcpDeviceContext, settings As ControllerSettings)
+    Public Sub New(context As RcpDeviceContext, settings As EYFR02N.Model.ControllerSettings)
         MyBase.New(context)
 
         ' VB requires the base constructor call to come first, so the null check can only run

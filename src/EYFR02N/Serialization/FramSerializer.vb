@@ -40,10 +40,11 @@ Namespace EYFR02N.Serialization
             reader.ReadParameter(0, version, tools)
             ReadItems(reader, device.Parameters, 219, Function(r, i) reader.ReadParameter(i, version, tools))
 
-            ' Jumps over the machine names, gap, spare tools, groups and jobs that Write puts
+            ' Jumps over the machine names, gap, spare tools and groups that Write puts
             ' here. The size Write produces for that block must equal this fixed skip, or the time
             ' offset, I/O and VIN data are read from the wrong place.
-            stream.Seek(47616, System.IO.SeekOrigin.Current)
+            stream.Seek(22016, System.IO.SeekOrigin.Current)
+            ReadItems(reader, device.Jobs, 100, Function(r, i) r.ReadJob(i, device.Parameters, New List(Of Group)()))
             Dim [date] = New Byte(8 - 1) {}
             stream.Read([date], 0, [date].Length)
             ' Eight bytes: byte 0 is the sign (non-zero means negative), bytes 1 to 4 the whole
@@ -162,7 +163,10 @@ Namespace EYFR02N.Serialization
                 writer.WriteGroup(Nothing)
             Next
 
-            For i = 0 To 100
+            For Each job In device.Jobs
+                writer.WriteJob(job)
+            Next
+            For i = device.Jobs.Count To 99
                 writer.WriteJob(Nothing)
             Next
 

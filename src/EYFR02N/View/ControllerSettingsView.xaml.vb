@@ -41,7 +41,7 @@ Friend NotInheritable Class ControllerSettingsView
     Private Sub ReadSettings(sender As Object, e As RoutedEventArgs)
         ' On success, each section of the read settings is copied into the current device's
         ' settings objects, which this view binds through the view model.
-        _app.PerformOperation(Of ControllerSettings)(1, New ReadSettingsOperation(_app.CurrentDeviceContext)) _
+        _app.PerformOperation(Of EYFR02N.Model.ControllerSettings)(1, New ReadSettingsOperation(_app.CurrentDeviceContext)) _
             .Subscribe(
             Sub(s)
 
@@ -78,7 +78,7 @@ Friend NotInheritable Class ControllerSettingsView
         ' address, so the comparison uses the address in use before the write. A changed IP
         ' address triggers the restart prompt.
         Dim restartRequired = Not d.Settings.IpAddress.Equals(_app.CurrentDeviceAddress.Address)
-        _app.PerformOperation(Of Unit)(1, New WriteSettingsOperation(_app.CurrentDeviceContext, New ControllerSettings(d.Settings, d.AcopSettings, d.EipSettings, d.ToolsNetSettings))) _
+        _app.PerformOperation(Of Unit)(1, New WriteSettingsOperation(_app.CurrentDeviceContext, New EYFR02N.Model.ControllerSettings(d.Settings, d.AcopSettings, d.EipSettings, d.ToolsNetSettings))) _
             .Subscribe(
             Sub(u)
                 ' nothing to do

@@ -60,6 +60,7 @@ Public Class EditContainer
             Dim dlg As New SaveFileDialog
             dlg.Title = "Save Configuration"
             dlg.Filter = My.Resources.Resources.EYFR02NFileFilter
+            If _app.CurrentDevice.Kind = DeviceKind.EYFR02_2 Then dlg.FilterIndex = 2
             ' ShowDialog returns a nullable Boolean, so a dialog closed without a choice (Nothing)
             ' counts as a cancel, just like False.
             If Not dlg.ShowDialog = True Then Exit Sub
@@ -69,8 +70,8 @@ Public Class EditContainer
             Try
                 ' FileMode.Create empties an existing file before writing. FileShare.None keeps
                 ' other processes out while it is written.
-                Using ouputStream As New IO.FileStream(filename, IO.FileMode.Create, IO.FileAccess.Write, IO.FileShare.None)
-                    FramSerializer.Write(_app.CurrentDevice, ouputStream)
+                Using ouputStream As New System.IO.FileStream(filename, System.IO.FileMode.Create, System.IO.FileAccess.Write, System.IO.FileShare.None)
+                    EYFR02N.Serialization.FramSerializer.Write(_app.CurrentDevice, ouputStream)
                 End Using
                 ' The file joins the recent list only after the write succeeds. A failure skips
                 ' this line and shows the error instead.
@@ -93,8 +94,8 @@ Public Class EditContainer
         syncWindow.ShowDialog()
     End Sub
 
-    Private Function CreateSyncWindow(ByVal direction As SyncDirection) As DeviceSyncWindow
-        Return New DeviceSyncWindow(New DeviceSyncViewModel(direction)) With {.Owner = Window.GetWindow(Me)}
+    Private Function CreateSyncWindow(ByVal direction As SyncDirection) As EYFR02_1.View.DeviceSyncWindow
+        Return New EYFR02_1.View.DeviceSyncWindow(New DeviceSyncViewModel(direction)) With {.Owner = Window.GetWindow(Me)}
     End Function
 
     Private Sub LoadTightenings(ByVal sender As Object, ByVal e As RoutedEventArgs)

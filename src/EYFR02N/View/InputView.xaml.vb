@@ -330,7 +330,7 @@ Friend NotInheritable Class InputView
     End Function
 
     Private Sub ReadIo(sender As Object, e As RoutedEventArgs)
-        Dim op = _app.PerformOperation(Of IoFile)(OperationPriority.FileOperation, New ReadIoOperation(_app.CurrentDeviceContext))
+        Dim op = _app.PerformOperation(Of IoFile)(1, New ReadIoOperation(_app.CurrentDeviceContext))
 
         op.Subscribe(
             Sub(io)
@@ -357,7 +357,7 @@ Friend NotInheritable Class InputView
             Exit Sub
         End If
 
-        Dim op = _app.PerformOperation(Of Unit)(OperationPriority.FileOperation,
+        Dim op = _app.PerformOperation(Of Unit)(1,
                                                 New WriteIoOperation(_app.CurrentDeviceContext, New IoFile(d.Inputs, d.Outputs)))
 
         ' Nothing is done per value; the restart prompt is shown only when the write completes.

@@ -367,7 +367,7 @@ Namespace EYFR02_1.View
                     Function(t) methods.ExecuteNestedOperation(New WriteToolOperation(Context, _device.Tools(t - 1))),
                     Function(p) methods.ExecuteNestedOperation(New WriteParameterOperation(Context, _device.Parameters(p - 1))),
                     Function(j) methods.ExecuteNestedOperation(New WriteJobOperation(Context, _device.Jobs(j - 1), False)),
-                    Function() methods.ExecuteNestedOperation(New WriteSettingsOperation(Context, New ControllerSettings(_device.Settings, _device.AcopSettings, _device.EipSettings, _device.ToolsNetSettings))),
+                    Function() methods.ExecuteNestedOperation(New EYFR02N.RCP.WriteSettingsOperation(Context, New EYFR02N.Model.ControllerSettings(_device.Settings, _device.AcopSettings, _device.EipSettings, _device.ToolsNetSettings))),
                     Function() methods.ExecuteNestedOperation(New WriteIoOperation(Context, New IoFile(_device.Inputs, _device.Outputs))),
                     Function() methods.ExecuteNestedOperation(New WriteVinOperation(Context, VinSelectionSettings.FromQualifierSettings(_device.Settings), _device.VinSelections)))
             End Function
@@ -434,7 +434,7 @@ Namespace EYFR02_1.View
                             Return SyncItemData.MakeParameter(v)
                         End Function),
                     Function(j) methods.ExecuteNestedOperation(New ReadJobOperation(Context, j, _device)).[Select](Function(v) SyncItemData.MakeJob(v)),
-                    Function() methods.ExecuteNestedOperation(New ReadSettingsOperation(Context)).[Select](Function(v) SyncItemData.MakeQualifierSettings(v)),
+                    Function() methods.ExecuteNestedOperation(New EYFR02N.RCP.ReadSettingsOperation(Context)).[Select](Function(v) SyncItemData.MakeQualifierSettings(v)),
                     Function() methods.ExecuteNestedOperation(New ReadIoOperation(Context)).[Select](Function(v) SyncItemData.MakeIo(v)),
                     Function() methods.ExecuteNestedOperation(New ReadVinOperation(Context)).[Select](Function(v) SyncItemData.MakeVinSelection(v)))
             End Function
@@ -612,7 +612,7 @@ Namespace EYFR02_1.View
                 Return New Job(value)
             End Function
 
-            Public Shared Function MakeQualifierSettings(ByVal value As ControllerSettings) As SyncItemData
+            Public Shared Function MakeQualifierSettings(ByVal value As EYFR02N.Model.ControllerSettings) As SyncItemData
                 Return New QualifierSettings(value)
             End Function
 
@@ -628,7 +628,7 @@ Namespace EYFR02_1.View
             ''' Dispatches on the concrete subclass in the same order as SyncItem.Switch. An unknown
             ''' subclass throws ArgumentException.
             ''' </summary>
-            Public Sub [Switch](ByVal onTool As Action(Of Model.Tool), ByVal onParameter As Action(Of Model.Parameter), ByVal onJob As Action(Of Model.Job), ByVal onQualifierSettings As Action(Of ControllerSettings), ByVal onIo As Action(Of IoFile), ByVal onVinSelection As Action(Of Tuple(Of Model.VinSelectionSettings, ICollection(Of Model.VinSelection))))
+            Public Sub [Switch](ByVal onTool As Action(Of Model.Tool), ByVal onParameter As Action(Of Model.Parameter), ByVal onJob As Action(Of Model.Job), ByVal onQualifierSettings As Action(Of EYFR02N.Model.ControllerSettings), ByVal onIo As Action(Of IoFile), ByVal onVinSelection As Action(Of Tuple(Of Model.VinSelectionSettings, ICollection(Of Model.VinSelection))))
                 Dim tData = TryCast(Me, Tool)
                 If tData IsNot Nothing Then
                     onTool(tData.Value)
@@ -718,13 +718,13 @@ Namespace EYFR02_1.View
 
             Private NotInheritable Class QualifierSettings
                 Inherits SyncItemData
-                Private ReadOnly _value As ControllerSettings
+                Private ReadOnly _value As EYFR02N.Model.ControllerSettings
 
-                Public Sub New(ByVal itemValue As ControllerSettings)
+                Public Sub New(ByVal itemValue As EYFR02N.Model.ControllerSettings)
                     _value = itemValue
                 End Sub
 
-                Public ReadOnly Property Value As ControllerSettings
+                Public ReadOnly Property Value As EYFR02N.Model.ControllerSettings
                     Get
                         Return _value
                     End Get

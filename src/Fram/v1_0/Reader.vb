@@ -121,7 +121,7 @@ Namespace Fram.v1_0
             If version.Minor < 9 Then
                 settings.SmartBatteryTimeout = TimeSpan.FromMinutes(20)
             Else
-                settings.SmartBatteryTimeout = TimeSpan.FromMinutes(buffer(72))
+                settings.SmartBatteryTimeout = TimeSpan.FromMinutes(BitConverter.ToUInt16(buffer, 72))
             End If
 
             If version.Minor < 13 Then
@@ -360,6 +360,7 @@ Namespace Fram.v1_0
                         t.SnugTorqueDetectionDelay = TimeSpan.FromSeconds(buffer(33) / 10.0)
                         t.RundownErrorDetection = TimeSpan.FromSeconds(buffer(34) / 10.0)
                         t.MotorSpeedImpacting = BitConverter.ToUInt16(buffer, 35)
+                        t.Unit = CType(buffer(76), TorqueUnit)
                         t.ShutoffTorque = BitConverter.ToUInt32(buffer, 37) / 10.0D
                         t.TorqueMax = BitConverter.ToUInt32(buffer, 41) / 10.0D
                         t.TorqueMin = BitConverter.ToUInt32(buffer, 45) / 10.0D
@@ -371,7 +372,6 @@ Namespace Fram.v1_0
                         t.TorqueOffset = BitConverter.ToInt32(buffer, 69) / 100.0D
                         t.ShutoffImpacts = BitConverter.ToUInt16(buffer, 73)
                         t.FunctionFlag = buffer(75)
-                        t.Unit = CType(buffer(76), TorqueUnit)
                         t.SnugDT = BitConverter.ToUInt32(buffer, 77) / 100.0D
                         t.SnugAngle = BitConverter.ToUInt32(buffer, 81)
                         t.SeatingDetection = CType(buffer(85), SeatingDetection)
@@ -439,10 +439,10 @@ Namespace Fram.v1_0
             Dim group = New Group(number)
 
             group.Name = BitConverter2.ReadString(buffer, 0, 25)
-            ' Bits 0-2 are inverted, so a clear bit means true.
+            ' Bit 0 is inverted, so a clear bit means true.
             group.LockOnDone = (buffer(25) And (1 << 0)) = 0
-            group.BatchOnParameter = (buffer(25) And (1 << 1)) = 0
-            group.Free = (buffer(25) And (1 << 2)) = 0
+            group.BatchOnParameter = (buffer(25) And (1 << 1)) <> 0
+            group.Free = (buffer(25) And (1 << 2)) <> 0
             group.Noks = CType(((buffer(25) >> 3) And &H3), NokHandling)
             group.HasSubItemChanges = (buffer(25) And (1 << 7)) <> 0
 
@@ -482,7 +482,7 @@ Namespace Fram.v1_0
 
             job.Name = BitConverter2.ReadString(buffer, 0, 25)
             job.LockOnDone = ((buffer(25) And (&H1)) = 0)
-            job.BatchOnParameter = ((buffer(25) And (1 << 1)) = 0)
+            job.BatchOnParameter = ((buffer(25) And (1 << 1)) <> 0)
             job.Noks = CType((buffer(25) >> 3) And &H3, NokHandling)
             job.HasSubItemChanges = (buffer(25) And (1 << 7)) <> 0
 

@@ -41,8 +41,8 @@ Namespace Fram.v1_0
             ' ACOP at 128, EIP at 192, ToolsNet at 256, PFCS at 320 and Profinet at 384. Bytes not
             ' written here stay zero.
             Dim buffer = New Byte(895) {}
-            BitConverter2.WriteString(buffer, 0, qualifier.Name, 25)
-            BitConverter2.WriteString(buffer, 25, qualifier.Password, 10)
+            BitConverter2.WriteString(buffer, 0, If(qualifier.Name, ""), 25)
+            BitConverter2.WriteString(buffer, 25, If(qualifier.Password, ""), 10)
             ' A channel of 0 is never stored. It is replaced by 1.
             buffer(35) = If(qualifier.XbeeChannel = CByte(0), 1, qualifier.XbeeChannel)
             Dim flags As Byte = 0
@@ -114,7 +114,8 @@ Namespace Fram.v1_0
             BitConverter2.WriteIp(buffer, 256, toolsNet.PimAddress)
             BitConverter2.WriteUInt16(buffer, 260, toolsNet.PimPort)
             BitConverter2.WriteUInt16(buffer, 262, CUShort(toolsNet.PimRetryInterval.TotalSeconds))
-            BitConverter2.WriteUInt16(buffer, 264, CUShort(toolsNet.KeepAlive.TotalSeconds))
+            BitConverter2.WriteUInt16(buffer, 264, CUShort(toolsNet.ResultTimeout.TotalSeconds))
+            BitConverter2.WriteUInt16(buffer, 266, CUShort(toolsNet.KeepAlive.TotalSeconds))
             BitConverter2.WriteUInt32(buffer, 268, toolsNet.SystemType)
             BitConverter2.WriteUInt32(buffer, 272, toolsNet.SystemNumber)
             BitConverter2.WriteUInt32(buffer, 276, toolsNet.StationNumber)
@@ -313,9 +314,9 @@ Namespace Fram.v1_0
             options = options Or CInt(job.Noks) << 3
             If job.HasSubItemChanges Then options = options Or 128
             buffer(25) = CByte(options)
-            ' Byte 26 comes from NumberOfSteps, not from Steps.Count. The loop below writes every
+            ' Byte 26 comes from Steps.Count, because the loop below writes every
             ' entry in Steps.
-            buffer(26) = CByte(job.NumberOfSteps)
+            buffer(26) = CByte(job.Steps.Count)
 
             ' Steps are four bytes each, starting at 27. Only 55 steps fit before the date stamp
             ' at 248.

@@ -85,5 +85,17 @@ Namespace My.Resources
                 Return ResourceManager.GetString("RestartPrompt", resourceCulture)
             End Get
         End Property
+
+        Public ReadOnly Property HelpIo_MultibitInput_tt() As String
+            Get
+                Return ResourceManager.GetString("HelpIo_MultibitInput_tt", resourceCulture)
+            End Get
+        End Property
+
+        Public ReadOnly Property HelpIo_Board_tt() As String
+            Get
+                Return ResourceManager.GetString("HelpIo_Board_tt", resourceCulture)
+            End Get
+        End Property
     End Module
 End Namespace

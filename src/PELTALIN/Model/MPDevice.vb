@@ -270,7 +270,7 @@ Namespace PELTALIN.Model
 				Return Parameters
 			End Get
 		End Property
-		Public ReadOnly Property Groups As IList(Of Group)
+		Public ReadOnly Property Groups As IList(Of Group) Implements IJobItemSource.Groups
 			Get
 				' This always throws. Callers must check HasGroups, which is always False here,
 				' before reading it.

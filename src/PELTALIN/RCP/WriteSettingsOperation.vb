@@ -15,9 +15,9 @@ Friend NotInheritable Class WriteSettingsOperation
 
     Inherits RcpWriteOperation
 
-    Private ReadOnly _settings As ControllerSettings
+    Private ReadOnly _settings As PELTALIN.Model.ControllerSettings
 
-    Public Sub New(context As RcpDeviceContext, settings As ControllerSettings)
+    Public Sub New(context As RcpDeviceContext, settings As PELTALIN.Model.ControllerSettings)
         MyBase.New(context)
         If settings Is Nothing Then Throw New ArgumentNullException(NameOf(settings))
         _settings = settings
@@ -428,7 +428,7 @@ Friend NotInheritable Class WriteSettingsOperation
         Return BitConverter.GetBytes(settings.Port)
     End Function
 
-    Private Shared Function BuildToolsNetDataRev2(settings As ToolsNetSettings) As Byte()
+    Private Shared Function BuildToolsNetDataRev2(settings As PELTALIN.Model.ToolsNetSettings) As Byte()
         ' This is 50 bytes: PIM endpoint and timings in 0-11, system type at 12, four system
         ' numbers at 16-28, four station numbers at 32-44, retries at 48, and the enable bits at
         ' 49.
@@ -459,7 +459,7 @@ Friend NotInheritable Class WriteSettingsOperation
         Return data
     End Function
 
-    Private Shared Function BuildPfcsData(settings As PfcsSettings) As Byte()
+    Private Shared Function BuildPfcsData(settings As PELTALIN.Model.PfcsSettings) As Byte()
         ' This is 63 bytes: server IP at 0, four solicited ports at 4-11, four unsolicited ports
         ' at 12-19, and four 4-character solicited names at 20-35. Four unsolicited names follow
         ' at 36-51, then the ack timeout and keep-alive in seconds at 52 and 54, retries at 56,
@@ -493,7 +493,7 @@ Friend NotInheritable Class WriteSettingsOperation
         Return data
     End Function
 
-    Private Shared Function BuildPfcsNameData(settings As PfcsSettings, operatorNumber As Integer) As Byte()
+    Private Shared Function BuildPfcsNameData(settings As PELTALIN.Model.PfcsSettings, operatorNumber As Integer) As Byte()
         ' This is 163 bytes: a 3-byte header plus 40 names of 4 characters each, the last ending
         ' at byte 162.
         Dim data = New Byte(162) {}

@@ -338,7 +338,7 @@ Partial Friend NotInheritable Class DeviceSyncWindow
                                   Next
                                   j.CopyTo(device.Operators(item.Item1 - 1).Jobs(j.Number - 1))
                               End Sub,
-                              Sub(q As ControllerSettings)
+                              Sub(q As PELTALIN.Model.ControllerSettings)
                                   q.Qualifier.CopyTo(device.Settings)
                                   q.Acop.CopyTo(device.AcopSettings)
                                   q.Eip.CopyTo(device.EipSettings)
@@ -581,9 +581,9 @@ Partial Friend NotInheritable Class DeviceSyncWindow
         Private NotInheritable Class QualifierSettings
             Inherits SyncItemData
 
-            Public ReadOnly Property Value As ControllerSettings
+            Public ReadOnly Property Value As PELTALIN.Model.ControllerSettings
 
-            Public Sub New(ByVal value As ControllerSettings)
+            Public Sub New(ByVal value As PELTALIN.Model.ControllerSettings)
                 Me.Value = value
             End Sub
         End Class
@@ -633,7 +633,7 @@ Partial Friend NotInheritable Class DeviceSyncWindow
             Return New Job(value)
         End Function
 
-        Public Shared Function MakeQualifierSettings(ByVal value As ControllerSettings) As SyncItemData
+        Public Shared Function MakeQualifierSettings(ByVal value As PELTALIN.Model.ControllerSettings) As SyncItemData
             Return New QualifierSettings(value)
         End Function
 
@@ -649,7 +649,7 @@ Partial Friend NotInheritable Class DeviceSyncWindow
             Return New VinSelection(data)
         End Function
 
-        Public Sub [Switch](ByVal tool As Action(Of Global.WELVANEX.Configurator.Model.Tool), ByVal parameter As Action(Of Global.WELVANEX.Configurator.Model.Parameter), ByVal job As Action(Of Global.WELVANEX.Configurator.Model.Job), ByVal qualifierSettings As Action(Of ControllerSettings), ByVal io As Action(Of IoFile), ByVal inputTool As Action(Of Global.WELVANEX.Configurator.Model.Tool), ByVal vinSelection As Action(Of Tuple(Of VinSelectionSettings, ICollection(Of Global.WELVANEX.Configurator.Model.VinSelection))))
+        Public Sub [Switch](ByVal tool As Action(Of Global.WELVANEX.Configurator.Model.Tool), ByVal parameter As Action(Of Global.WELVANEX.Configurator.Model.Parameter), ByVal job As Action(Of Global.WELVANEX.Configurator.Model.Job), ByVal qualifierSettings As Action(Of PELTALIN.Model.ControllerSettings), ByVal io As Action(Of IoFile), ByVal inputTool As Action(Of Global.WELVANEX.Configurator.Model.Tool), ByVal vinSelection As Action(Of Tuple(Of VinSelectionSettings, ICollection(Of Global.WELVANEX.Configurator.Model.VinSelection))))
             Dim t = TryCast(Me, Tool)
             If t IsNot Nothing Then
                 tool(t.Value)
@@ -772,7 +772,7 @@ Partial Friend NotInheritable Class DeviceSyncWindow
                                                                                                                                                 Return SyncItemData.MakeParameter(v)
                                                                                                                                             End Function),
                 Function(j As Integer) methods.ExecuteNestedOperation(Of Job)(New ReadJobOperation(Context, j, _operator)).Select(Function(v As Job) SyncItemData.MakeJob(v)),
-                Function() methods.ExecuteNestedOperation(Of ControllerSettings)(New ReadSettingsOperation(Context)).Select(Function(v As ControllerSettings) SyncItemData.MakeQualifierSettings(v)),
+                Function() methods.ExecuteNestedOperation(Of PELTALIN.Model.ControllerSettings)(New PELTALIN.RCP.ReadSettingsOperation(Context)).Select(Function(v As PELTALIN.Model.ControllerSettings) SyncItemData.MakeQualifierSettings(v)),
                 Function() methods.ExecuteNestedOperation(Of IoFile)(New ReadIoOperation(Context)).Select(Function(v As IoFile) SyncItemData.MakeIo(v)),
                 Function(it As Integer) methods.ExecuteNestedOperation(Of Tool)(New ReadToolOperation(Context, it, ToolGroup.Input)).Select(Function(v As Tool)
                                                                                                                                                 v.CopyTo(_device.InputTools(v.Number - 1 - 16))
@@ -859,7 +859,7 @@ Partial Friend NotInheritable Class DeviceSyncWindow
                 Function(t As Integer) methods.ExecuteNestedOperation(Of Unit)(New WriteToolOperation(Context, _device.Tools(t - 1))),
                 Function(p As Integer) methods.ExecuteNestedOperation(Of Unit)(New WriteParameterOperation(Context, _operator.Parameters(p - 1))),
                 Function(j As Integer) methods.ExecuteNestedOperation(Of Unit)(New WriteJobOperation(Context, _operator.Jobs(j - 1), False)),
-                Function() methods.ExecuteNestedOperation(Of Unit)(New WriteSettingsOperation(Context, New ControllerSettings(_device.Settings, _device.AcopSettings, _device.EipSettings, _device.ToolsNetSettings, _device.PfcsSettings, _device.ProfinetSettings))),
+                Function() methods.ExecuteNestedOperation(Of Unit)(New PELTALIN.RCP.WriteSettingsOperation(Context, New PELTALIN.Model.ControllerSettings(_device.Settings, _device.AcopSettings, _device.EipSettings, _device.ToolsNetSettings, _device.PfcsSettings, _device.ProfinetSettings))),
                 Function() methods.ExecuteNestedOperation(Of Unit)(New WriteIoOperation(Context, New IoFile(_device.Inputs, _device.Outputs))),
                 Function(it As Integer) methods.ExecuteNestedOperation(Of Unit)(New WriteToolOperation(Context, _device.InputTools(it - 16 - 1))).[Catch](Function(ex As RcpCommandFailedException)
                                                                                                                                                               ' As in the read, code 128 from an input tool write

@@ -74,7 +74,7 @@ Namespace PELTALIN.View
                 ' FileMode.Create truncates an existing file when it is opened, and FileShare.None
                 ' blocks other access while it is written.
                 Using stream = New FileStream(path, FileMode.Create, FileAccess.Write, FileShare.None)
-                    FramSerializer.Write(_app.CurrentDevice, stream)
+                    PELTALIN.Serialization.FramSerializer.Write(_app.CurrentDevice, stream)
                 End Using
 
                 ' The path joins the recent list only after the write finished without an

@@ -38,7 +38,7 @@ DependencyProperty.Register("Tools", GetType(CollectionView), GetType(ParameterE
                 ' Operator numbers and the device's parameter numbers are 1-based, while the
                 ' device lists are indexed from 0. For operator 2 with parameter position 4, this
                 ' reads parameter 5 into Operators(1).Parameters(4).
-                _app.ReadSingleItem(op.Number, New RCP.ReadParameterOperation(_app.CurrentDeviceContext, op.Parameters.CurrentPosition + 1, device), device.Operators(op.Number - 1).Parameters(op.Parameters.CurrentPosition), op.Parameters.CurrentPosition)
+                _app.ReadSingleItem(op.Number, New Configurator.RCP.ReadParameterOperation(_app.CurrentDeviceContext, op.Parameters.CurrentPosition + 1, device), device.Operators(op.Number - 1).Parameters(op.Parameters.CurrentPosition), op.Parameters.CurrentPosition)
             End If
         End Sub
 
@@ -54,7 +54,7 @@ DependencyProperty.Register("Tools", GetType(CollectionView), GetType(ParameterE
                         Dim fullError = selected.Error & Environment.NewLine & selected.Info.Error
                         MessageBox.Show("Cannot write parameter because some settings are invalid." & Environment.NewLine & fullError.Trim(), PathHelper.MessageBoxTitle, MessageBoxButton.OK, MessageBoxImage.Error)
                     Else
-                        _app.WriteSingleItem(op.Number, "Parameter", New RCP.WriteParameterOperation(_app.CurrentDeviceContext, selected))
+                        _app.WriteSingleItem(op.Number, "Parameter", New Configurator.RCP.WriteParameterOperation(_app.CurrentDeviceContext, selected))
                     End If
                 End If
             End If

@@ -115,13 +115,13 @@ Namespace PELTALIN.ViewModel
             End Get
         End Property
 
-        Public ReadOnly Property ToolsNetSettings As ToolsNetSettings
+        Public ReadOnly Property ToolsNetSettings As PELTALIN.Model.ToolsNetSettings
             Get
                 Return _device.ToolsNetSettings
             End Get
         End Property
 
-        Public ReadOnly Property PfcsSettings As PfcsSettings
+        Public ReadOnly Property PfcsSettings As PELTALIN.Model.PfcsSettings
             Get
                 Return _device.PfcsSettings
             End Get

@@ -95,11 +95,7 @@ Namespace PELTALIN.Serialization.Fram.v2
 			result.RequireVinToStart = (buffer(&H39) And 2) <> 0
 			result.ClearVinOnComplete = (buffer(&H39) And 4) <> 0
 			result.BypassVerificationInputs = (buffer(&H39) And 8) <> 0
-			' From minor 7 on, bit 0x40 is not read, and LockOperationInProgress keeps its
-			' default.
-			If version.Minor < 7 Then
-				result.LockOperationInProgress = (buffer(&H39) And &H40) <> 0
-			End If
+			result.LockOperationInProgress = (buffer(&H39) And &H40) <> 0
 			result.RadioTransmitCount = buffer(&H3A)
 			result.RadioBufferSize = buffer(&H3B)
 			result.Noks = CType(buffer(&H3C), NokHandling)
@@ -343,6 +339,7 @@ Namespace PELTALIN.Serialization.Fram.v2
 						t.SnugTorqueDetectionDelay = TimeSpan.FromSeconds(buffer(&H21) / 10)
 						t.RundownErrorDetection = TimeSpan.FromSeconds(buffer(&H22) / 10)
 						t.MotorSpeedImpacting = BitConverter.ToUInt16(buffer, &H23)
+						t.Unit = CType(buffer(&H4C), WELVANEX.Configurator.Model.TorqueUnit)
 						t.ShutoffTorque = BitConverter.ToUInt32(buffer, &H25) / 10D
 						t.TorqueMax = BitConverter.ToUInt32(buffer, &H29) / 10D
 						t.TorqueMin = BitConverter.ToUInt32(buffer, &H2D) / 10D
@@ -354,7 +351,6 @@ Namespace PELTALIN.Serialization.Fram.v2
 						t.TorqueOffset = BitConverter.ToInt32(buffer, &H45) / 100D
 						t.ShutoffImpacts = BitConverter.ToUInt16(buffer, &H49)
 						t.FunctionFlag = buffer(&H4B)
-						t.Unit = CType(buffer(&H4C), WELVANEX.Configurator.Model.TorqueUnit)
 						t.SnugDT = BitConverter.ToUInt32(buffer, &H4D) / 100D
 						t.SnugAngle = BitConverter.ToUInt32(buffer, &H51)
 						t.SeatingDetection = CType(buffer(&H55), WELVANEX.Configurator.Model.SeatingDetection)
@@ -417,10 +413,10 @@ Namespace PELTALIN.Serialization.Fram.v2
 			Dim buffer As Byte() = ReadChunk(_stream, &H100)
 			Dim result As New WELVANEX.Configurator.Model.Job(number)
 			result.Name = BitConverter2.ReadString(buffer, 0, &H19)
-			' Bits 0 and 1 are inverted: a cleared bit sets the option. Bits 3 and 4 hold the NOK
+			' Bit 0 is inverted: a cleared bit sets the option. Bits 3 and 4 hold the NOK
 			' handling.
 			result.LockOnDone = ((buffer(&H19) And 1) = 0)
-			result.BatchOnParameter = ((buffer(&H19) And 2) = 0)
+			result.BatchOnParameter = ((buffer(&H19) And 2) <> 0)
 			result.Noks = CType(((buffer(&H19) >> 3) And 3), NokHandling)
 			result.HasSubItemChanges = ((buffer(&H19) And 128) <> 0)
 			Dim steps As Byte = buffer(&H1A)

@@ -58,7 +58,7 @@ Namespace PELTALIN.Serialization.Fram.v2
    WriteDatelessChunk(buffer)
   End Sub
 
-  Public Sub WritePfcsMachineNames(pfcs As PfcsSettings)
+  Public Sub WritePfcsMachineNames(pfcs As PELTALIN.Model.PfcsSettings)
    ' 4 interfaces of 160 bytes each, holding 40 names of 4 bytes. This block has no checksum or
    ' stamp.
    Dim buffer = New Byte(639) {}
@@ -82,11 +82,11 @@ Namespace PELTALIN.Serialization.Fram.v2
   ''' Writes all settings starting from qualifier name to profinet enabled.
   ''' </summary>
   Public Sub WriteSettings(qualifier As QualifierSettings, acop As AcopSettings, eip As EipSettings,
-                           toolsNet As ToolsNetSettings, pfcs As PfcsSettings, profinet As ProfinetSettings)
+                           toolsNet As PELTALIN.Model.ToolsNetSettings, pfcs As PELTALIN.Model.PfcsSettings, profinet As ProfinetSettings)
    Dim buffer = New Byte(895) {}
 
-   BitConverter2.WriteString(buffer, 0, qualifier.Name, 25)
-   BitConverter2.WriteString(buffer, 25, qualifier.Password, 10)
+   BitConverter2.WriteString(buffer, 0, If(qualifier.Name, ""), 25)
+   BitConverter2.WriteString(buffer, 25, If(qualifier.Password, ""), 10)
    ' Channel 0 is written as 1.
    buffer(35) = If(qualifier.XbeeChannel = 0, CByte(1), qualifier.XbeeChannel)
 
@@ -223,6 +223,7 @@ Namespace PELTALIN.Serialization.Fram.v2
    BitConverter2.WriteUInt32(buffer, 60, tool.LastPmCycleCount)
    BitConverter2.WriteUInt32(buffer, 64, tool.CyclesBetweenPm)
    buffer(68) = CByte(tool.Operator)
+   BitConverter2.WriteString(buffer, 72, tool.Model, 4)
 
    WriteChunk(buffer)
   End Sub
@@ -344,7 +345,7 @@ Namespace PELTALIN.Serialization.Fram.v2
    If job.HasSubItemChanges Then flags = flags Or 128
    buffer(25) = CByte(flags)
 
-   buffer(26) = CByte(job.NumberOfSteps)
+   buffer(26) = CByte(job.Steps.Count)
    ' Each step takes 4 bytes starting at offset 27. Step data must end before offset 248, where
    ' WriteChunk writes the time stamp, so only 55 steps fit intact.
    For stepIndex = 0 To job.Steps.Count - 1

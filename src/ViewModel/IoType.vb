@@ -1,0 +1,6 @@
+Namespace ViewModel
+    Public Enum IoType
+        Input = 0
+        Output = 1
+    End Enum
+End Namespace

@@ -1,0 +1,6 @@
+Namespace ViewModel
+    Public Enum SyncDirection
+        Read
+        Write
+    End Enum
+End Namespace
