@@ -17,7 +17,7 @@ Friend NotInheritable Class StandIn
 
     Public ReadOnly Property Port As Integer
 
-    Public Sub New(ParamArray rows As String())
+    Public Sub New(rows As IEnumerable(Of String))
         File.WriteAllLines(Path.Combine(_dir, "table.txt"), rows)
         For attempt = 1 To 5
             Port = Random.Shared.Next(20000, 60000)
@@ -34,13 +34,17 @@ Friend NotInheritable Class StandIn
         Throw New InvalidOperationException("Device stand-in did not start: " & _process.StandardError.ReadToEnd())
     End Sub
 
+    Public Sub New(ParamArray rows As String())
+        Me.New(DirectCast(rows, IEnumerable(Of String)))
+    End Sub
+
     Private ReadOnly Property LogPath As String
         Get
             Return Path.Combine(_dir, "log.txt")
         End Get
     End Property
 
-    ''' <summary>stubs/DeviceStandIn/bin/&lt;Configuration of this test build&gt;/net10.0/DeviceStandIn.dll</summary>
+    ''' <summary>stubs/DeviceStandIn/bin/&lt;configuration of this test build&gt;/net10.0/DeviceStandIn.dll</summary>
     Private Shared Function StandInDll() As String
         Dim dir = New DirectoryInfo(AppContext.BaseDirectory)
         Dim configuration = dir.Parent.Name
@@ -54,7 +58,7 @@ Friend NotInheritable Class StandIn
         Return New IPEndPoint(IPAddress.Loopback, Port + offset)
     End Function
 
-    ''' <summary>One transceiver per operator port (offset 0-3), kept like Application keeps them.</summary>
+    ''' <summary>One transceiver per operator port (offset 0-3), kept as Application keeps them.</summary>
     Public Function Transceiver(Optional offset As Integer = 0) As ProtocolTransceiver
         If Not _transceivers.ContainsKey(offset) Then
             _transceivers(offset) = New ProtocolTransceiver(New SocketIO(
@@ -68,10 +72,11 @@ Friend NotInheritable Class StandIn
         Return Transceiver(offset).PerformOperationAsync(op).ToList().Timeout(TimeSpan.FromSeconds(60)).Wait()
     End Function
 
-    ''' <summary>Logged RCP requests of one command: revision and payload, in order.</summary>
-    Public Function Requests(command As RCP.RcpCommand) As List(Of (Rev As Integer, Data As Byte()))
-        Return LogLines().Where(Function(p) p(2) <> "OP" AndAlso Convert.ToByte(p(2), 16) = command).
-            Select(Function(p) (Integer.Parse(p(3)), If(p(4) = "-", Array.Empty(Of Byte)(), Convert.FromHexString(p(4))))).ToList()
+    ''' <summary>Logged RCP requests (of one command, if given): command, revision, payload, in order.</summary>
+    Public Function Requests(Optional command As RCP.RcpCommand? = Nothing) As List(Of (Cmd As RCP.RcpCommand, Rev As Integer, Data As Byte()))
+        Return LogLines().Where(Function(p) p(2) <> "OP").
+            Select(Function(p) (CType(Convert.ToByte(p(2), 16), RCP.RcpCommand), Integer.Parse(p(3)), If(p(4) = "-", Array.Empty(Of Byte)(), Convert.FromHexString(p(4))))).
+            Where(Function(r) Not command.HasValue OrElse r.Item1 = command.Value).ToList()
     End Function
 
     ''' <summary>Logged Open Protocol requests: MID and data text.</summary>
@@ -87,17 +92,29 @@ Friend NotInheritable Class StandIn
         End Using
     End Function
 
+    Public Sub Dispose() Implements IDisposable.Dispose
+        For Each t In _transceivers.Values
+            t.Dispose()
+        Next
+        If Not _process.HasExited Then _process.Kill(True)
+        _process.WaitForExit()
+        Directory.Delete(_dir, True)
+    End Sub
+End Class
+
+''' <summary>Builds reply-table data and reads back what the program wrote.</summary>
+Friend Module Table
+
     ''' <summary>
-    ''' Little-endian bytes of the parts: Byte, UShort, Integer, UInteger, ULong, Date (the 7-byte
-    ''' RCP date), String (ASCII text) or Byte().
+    ''' Little-endian bytes of the parts: Integer (one byte), UShort, UInteger, ULong, Date (the
+    ''' 7-byte RCP date), String (ASCII) or Byte().
     ''' </summary>
-    Public Shared Function Bytes(ParamArray parts As Object()) As Byte()
+    Public Function Bytes(ParamArray parts As Object()) As Byte()
         Dim result As New List(Of Byte)
         For Each p In parts
             Select Case True
-                Case TypeOf p Is Byte : result.Add(CByte(p))
+                Case TypeOf p Is Integer : result.Add(CByte(p))
                 Case TypeOf p Is UShort : result.AddRange(BitConverter.GetBytes(CUShort(p)))
-                Case TypeOf p Is Integer : result.AddRange(BitConverter.GetBytes(CInt(p)))
                 Case TypeOf p Is UInteger : result.AddRange(BitConverter.GetBytes(CUInt(p)))
                 Case TypeOf p Is ULong : result.AddRange(BitConverter.GetBytes(CULng(p)))
                 Case TypeOf p Is Date
@@ -111,17 +128,46 @@ Friend NotInheritable Class StandIn
         Return result.ToArray()
     End Function
 
-    Public Shared Function Hex(ParamArray parts As Object()) As String
+    Public Function Hex(ParamArray parts As Object()) As String
         Dim b = Bytes(parts)
         Return If(b.Length = 0, "-", Convert.ToHexString(b))
     End Function
 
-    Public Sub Dispose() Implements IDisposable.Dispose
-        For Each t In _transceivers.Values
-            t.Dispose()
+    Public Function Zeros(count As Integer) As Byte()
+        Return New Byte(count - 1) {}
+    End Function
+
+    Public Function ReadDate(data As Byte()) As Date
+        Return New Date(BitConverter.ToUInt16(data, 0), data(2), data(3), data(4), data(5), data(6))
+    End Function
+
+    ''' <summary>R_FileSize and R_File rows (revision 2) serving the image in chunks.</summary>
+    Public Function FileRows(type As Integer, image As Byte(), chunk As Integer) As IEnumerable(Of String)
+        Return Enumerable.Range(0, (image.Length + chunk - 1) \ chunk).
+            Select(Function(i) $"32 2 {Hex(type, CUInt(i * chunk))} -> 00 {Hex(type, CUInt(i * chunk), image.Skip(i * chunk).Take(chunk).ToArray())}").
+            Prepend($"30 2 {Hex(type)} -> 00 {Hex(type, CUInt(image.Length - 4))}")
+    End Function
+
+    ''' <summary>The file the program stored: WriteFileSize, then consecutive WriteFile chunks.</summary>
+    Public Function WrittenFile(s As StandIn, type As Integer) As Byte()
+        Dim image As New List(Of Byte)
+        For Each r In s.Requests(RCP.RcpCommand.WriteFile)
+            Assert.Equal(Bytes(type, CUInt(image.Count)), r.Data.Take(5))
+            image.AddRange(r.Data.Skip(5))
         Next
-        If Not _process.HasExited Then _process.Kill(True)
-        _process.WaitForExit()
-        Directory.Delete(_dir, True)
+        Assert.Equal(Bytes(type, CUInt(image.Count - 4)), s.Requests(RCP.RcpCommand.WriteFileSize).Single().Data)
+        Return image.ToArray()
+    End Function
+
+    ''' <summary>
+    ''' The last payloads logged for each command equal the expected ones (earlier requests of a
+    ''' command are refused revisions).
+    ''' </summary>
+    Public Sub AssertWrites(s As StandIn, ParamArray expected As (Cmd As RCP.RcpCommand, Data As Byte())())
+        For Each g In expected.GroupBy(Function(e) e.Cmd)
+            Dim actual = s.Requests(g.Key).Select(Function(r) r.Data).ToList()
+            Assert.Equal(g.Select(Function(e) e.Data), actual.Skip(actual.Count - g.Count()))
+        Next
     End Sub
-End Class
+
+End Module

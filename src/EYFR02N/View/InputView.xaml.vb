@@ -139,7 +139,7 @@ Friend NotInheritable Class InputView
     End Sub
 
     Private Sub AddIo(items As IEnumerable(Of IoViewModel))
-        For Each io In items.Where(Function(vm) vm.Type = IoType.Input)
+        For Each io As IoViewModel In items.Where(Function(vm) vm.Type = IoType.Input)
             Dim button = CreateIoSelectorButton(io)
 
             Grid.SetRow(button, io.Position)
@@ -232,7 +232,7 @@ Friend NotInheritable Class InputView
         Dim type As IoType = If(Grid.GetColumn(_currentSender) = 1, IoType.Input, IoType.Output)
         Dim position = Grid.GetRow(_currentSender)
 
-        For Each io In _vm.Items
+        For Each io As IoViewModel In _vm.Items
             If io.Type <> type OrElse io.Position <> position Then
                 Continue For
             End If

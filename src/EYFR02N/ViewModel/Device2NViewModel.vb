@@ -150,7 +150,7 @@ Friend NotInheritable Class Device2NViewModel
     End Sub
 
     Private Sub AddIo(type As IoType, fields As IEnumerable(Of IoFieldBase))
-        For Each io In fields
+        For Each io As IoFieldBase In fields
             Dim number = io.Board
             ' Only board 0 exists here. A field with another board number shows a message but is
             ' still added to board 0.
@@ -172,7 +172,7 @@ Friend NotInheritable Class Device2NViewModel
         ' would invalidate it.
         Dim toRemove = (From v In _board.Items
                         Where v.Type = type AndAlso predicate(v)).ToList
-        For Each io In toRemove
+        For Each io As IoViewModel In toRemove
             _board.Items.Remove(io)
         Next
     End Sub

@@ -228,7 +228,7 @@ Friend Class InputView
         Dim t As IoType = If(Grid.GetColumn(_currentSender) = 1, IoType.Input, IoType.Output)
         Dim position As Integer = Grid.GetRow(_currentSender)
 
-        For Each io In _vm.Items
+        For Each io As IoViewModel In _vm.Items
             If io.Type = t AndAlso io.Position = position Then
                 ' _vm.Items is being enumerated, so the loop must end right after this removal.
                 _vm.Items.Remove(io)

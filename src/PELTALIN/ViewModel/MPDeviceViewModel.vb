@@ -339,19 +339,19 @@ Namespace PELTALIN.ViewModel
             ' Move and Reset are not handled.
             Select Case e.Action
                 Case Specialized.NotifyCollectionChangedAction.Add
-                    For Each io In e.NewItems.Cast(Of IoViewModel)()
+                    For Each io As IoViewModel In e.NewItems.Cast(Of IoViewModel)()
                         OnIoAdded(io)
                     Next
                 Case Specialized.NotifyCollectionChangedAction.Remove
-                    For Each io In e.OldItems.Cast(Of IoViewModel)()
+                    For Each io As IoViewModel In e.OldItems.Cast(Of IoViewModel)()
                         OnIoRemoved(io)
                     Next
                 Case Specialized.NotifyCollectionChangedAction.Replace
-                    For Each io In e.NewItems.Cast(Of IoViewModel)()
+                    For Each io As IoViewModel In e.NewItems.Cast(Of IoViewModel)()
                         OnIoAdded(io)
                     Next
 
-                    For Each io In e.OldItems.Cast(Of IoViewModel)()
+                    For Each io As IoViewModel In e.OldItems.Cast(Of IoViewModel)()
                         OnIoRemoved(io)
                     Next
             End Select
