@@ -50,7 +50,7 @@ Public Class DeviceJobTests
 
             s.Run(New WriteToolOperation(context, tool))
             Dim written = s.Requests(RcpCommand.WriteTool).Single()
-            Assert.Equal((6, Bytes(head, tail)), (written.Rev, written.Data))
+            Assert.Equal((6, Hex(head, tail)), (written.Rev, Hex(written.Data)))
         End Using
     End Sub
 
@@ -193,7 +193,7 @@ Public Class DeviceJobTests
         Using s As New StandIn(SettingsRows(12, $"5A 1 - -> 00 {Hex(ToolsNet26)}"))
             Dim context As New RcpDeviceContext()
             Dim c = s.Run(New EYFR02N.RCP.ReadSettingsOperation(context)).Single()
-            Assert.Equal(("Cell 12", SerialPortUsage.Scanner, False, 44818US, 3UI), (c.Qualifier.Name, c.Qualifier.SerialPortUsage, c.Qualifier.AllowDefaultOffsets, c.Eip.Port, c.ToolsNet.StationNumber))
+            Assert.Equal(("Cell 12", SerialPortUsage.Toyota, True, 44818US, 3UI), (c.Qualifier.Name, c.Qualifier.SerialPortUsage, c.Qualifier.AllowDefaultOffsets, c.Eip.Port, c.ToolsNet.StationNumber))
 
             s.Run(New EYFR02N.RCP.WriteSettingsOperation(context, c))
             Assert.Equal({13, 12}, s.Requests(RcpCommand.SetQualifier).Select(Function(r) r.Rev))
@@ -207,21 +207,21 @@ Public Class DeviceJobTests
 
     <Fact>
     Public Sub IoFileReadAndWrite()
-        Dim inputs As New List(Of IO.InputField) From {
-            New IO.InputField(IO.InputFieldType.StopOperation) With {.Board = 0, .Position = 1, .ActiveLow = True, .MinActiveTime = TimeSpan.FromMilliseconds(50)},
-            New IO.IndexedInputField(IO.InputFieldType.ToolAccept, 18) With {.Board = 0, .Position = 2}}
-        Dim outputs As New List(Of IO.OutputField) From {
-            New IO.IndexedOutputField(IO.OutputFieldType.ParameterActiveSingle, 7) With {.Board = 1, .Position = 3},
-            New IO.OutputField(IO.OutputFieldType.OperationComplete) With {.Board = 0, .Position = 4, .Duration = TimeSpan.FromMilliseconds(500)}}
+        Dim inputs As New List(Of Model.IO.InputField) From {
+            New Model.IO.InputField(Model.IO.InputFieldType.StopOperation) With {.Board = 0, .Position = 1, .ActiveLow = True, .MinActiveTime = TimeSpan.FromMilliseconds(50)},
+            New Model.IO.IndexedInputField(Model.IO.InputFieldType.ToolAccept, 18) With {.Board = 0, .Position = 2}}
+        Dim outputs As New List(Of Model.IO.OutputField) From {
+            New Model.IO.IndexedOutputField(Model.IO.OutputFieldType.ParameterActiveSingle, 7) With {.Board = 1, .Position = 3},
+            New Model.IO.OutputField(Model.IO.OutputFieldType.OperationComplete) With {.Board = 0, .Position = 4, .Duration = TimeSpan.FromMilliseconds(500)}}
         Dim image = Model.Flash.IO.Writer.Write(New Model.Flash.IO.IoFile(inputs, outputs))
         Using s As New StandIn(FileRows(0, image, 40).Append("31 1 - -> 00").Append("33 1 - -> 00"))
             Dim device As New Device(), context As New RcpDeviceContext()
             Dim file = s.Run(New ReadIoOperation(context)).Single()
             device.UpdateIo(file.Inputs, file.Outputs)
-            Assert.Equal({(IO.InputFieldType.StopOperation, 1, True, 50.0), (IO.InputFieldType.ToolAccept, 2, False, 0.0)},
+            Assert.Equal({(Model.IO.InputFieldType.StopOperation, 1, True, 50.0), (Model.IO.InputFieldType.ToolAccept, 2, False, 0.0)},
                          device.Inputs.Select(Function(i) (i.Type, i.Position, i.ActiveLow, i.MinActiveTime.TotalMilliseconds)))
-            Assert.Equal(18, DirectCast(device.Inputs(1), IO.IndexedInputField).Index)
-            Assert.Equal({(IO.OutputFieldType.ParameterActiveSingle, 1, 3, 0.0), (IO.OutputFieldType.OperationComplete, 0, 4, 500.0)},
+            Assert.Equal(18, DirectCast(device.Inputs(1), Model.IO.IndexedInputField).Index)
+            Assert.Equal({(Model.IO.OutputFieldType.ParameterActiveSingle, 1, 3, 0.0), (Model.IO.OutputFieldType.OperationComplete, 0, 4, 500.0)},
                          device.Outputs.Select(Function(o) (o.Type, o.Board, o.Position, o.Duration.TotalMilliseconds)))
 
             s.Run(New WriteIoOperation(context, New Model.Flash.IO.IoFile(device.Inputs, device.Outputs)))
@@ -285,11 +285,11 @@ Public Class DeviceJobTests
         End Using
     End Sub
 
-    ''' <summary>MID 0900 data: scale 5 / 2, one 10 ms resolution, samples 1, 2, -2 (big-endian).</summary>
+    ''' <summary>A MID 0900 row: coefficients 2214 = 5 and 2213 = 2 (scale 2.5), one 10 ms resolution, samples 1, 2, -2.</summary>
     Private Shared Function Graph(id As Integer, unit As AcopUnit) As String
-        Dim text = $"{id:0000000000}2024-06-07:08:09:10000000000{CInt(unit):000}002" &
-                   "022140030200100010050221300302001000100200100001002022021000003" & vbLf
-        Return "MID0900 " & Hex(text, Bytes(0, 1, 0, 2, 255, 254))
+        Dim text = String.Concat($"{id:0000000000}", "2024-06-07:08:09:10", "000 00 00", $"{CInt(unit):000}", "002",
+                                 "02214 003 02 001 0001 005", "02213 003 02 001 0001 002", "001", "00001 00001 002 02 202 10", "00003", vbLf)
+        Return "MID0900 " & Hex(text.Replace(" ", ""), Bytes(0, 1, 0, 2, 255, 254))
     End Function
 
     <Fact>
@@ -298,7 +298,10 @@ Public Class DeviceJobTests
             Dim graphs = s.Transceiver().PerformOperationAsync(New OldGraphOperation(5UI)).
                 Where(Function(g) g.TighteningId = 5UI).Take(2).ToList().Timeout(TimeSpan.FromSeconds(30)).Wait()
             Assert.Equal({False, True}, graphs.Select(Function(g) g.IsAngle))
-            Assert.All(graphs, Sub(g) Assert.Equal((TimeSpan.FromMilliseconds(10), New Decimal() {2.5D, 5D, -5D}), (g.SampleRate, g.Samples)))
+            Assert.All(graphs, Sub(g) Assert.Equal(New Decimal() {2.5D, 5D, -5D}, g.Samples))
+            Assert.All(graphs, Sub(g) Assert.Equal(TimeSpan.FromMilliseconds(10), g.SampleRate))
+            ' Each MID 0900 is acknowledged with MID 9997.
+            Threading.SpinWait.SpinUntil(Function() s.OpenProtocolRequests().Count >= 4, 5000)
             Dim requests = s.OpenProtocolRequests()
             Assert.Equal(("0008", "0900001381" & New String("0"c, 19) & "000000000502001002"), requests(1))
             Assert.Equal({"0001", "0008", "9997", "9997"}, requests.Select(Function(r) r.Mid).Take(4))

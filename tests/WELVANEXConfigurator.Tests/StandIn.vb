@@ -106,14 +106,14 @@ End Class
 Friend Module Table
 
     ''' <summary>
-    ''' Little-endian bytes of the parts: Integer (one byte), UShort, UInteger, ULong, Date (the
+    ''' Little-endian bytes of the parts: Integer or Byte (one byte), UShort, UInteger, ULong, Date (the
     ''' 7-byte RCP date), String (ASCII) or Byte().
     ''' </summary>
     Public Function Bytes(ParamArray parts As Object()) As Byte()
         Dim result As New List(Of Byte)
         For Each p In parts
             Select Case True
-                Case TypeOf p Is Integer : result.Add(CByte(p))
+                Case TypeOf p Is Integer, TypeOf p Is Byte : result.Add(CByte(p))
                 Case TypeOf p Is UShort : result.AddRange(BitConverter.GetBytes(CUShort(p)))
                 Case TypeOf p Is UInteger : result.AddRange(BitConverter.GetBytes(CUInt(p)))
                 Case TypeOf p Is ULong : result.AddRange(BitConverter.GetBytes(CULng(p)))
@@ -165,8 +165,8 @@ Friend Module Table
     ''' </summary>
     Public Sub AssertWrites(s As StandIn, ParamArray expected As (Cmd As RCP.RcpCommand, Data As Byte())())
         For Each g In expected.GroupBy(Function(e) e.Cmd)
-            Dim actual = s.Requests(g.Key).Select(Function(r) r.Data).ToList()
-            Assert.Equal(g.Select(Function(e) e.Data), actual.Skip(actual.Count - g.Count()))
+            Dim actual = s.Requests(g.Key).Select(Function(r) Hex(r.Data)).ToList()
+            Assert.Equal(g.Select(Function(e) Hex(e.Data)), actual.Skip(actual.Count - g.Count()))
         Next
     End Sub
 
