@@ -216,10 +216,10 @@ Namespace RCP
 
         Private Shared Function NetTypeFromEventType(eventId As EventType) As Type
             ' The class name must match the enum name exactly. An undefined enum value turns into
-            ' digits, matches no class and so ends up as Unknown. All assembly types are scanned
-            ' on every call, which happens twice per event.
+            ' digits, matches no class and so ends up as Unknown. The class is looked up by its
+            ' full name on every call, which happens twice per event.
             Dim typeName = eventId.ToString(),
-                    eventTypes = Assembly.GetExecutingAssembly().GetTypes()
+                    eventTypes = {Assembly.GetExecutingAssembly().GetType("WELVANEX.Configurator.Model.Events." & typeName)}.Where(Function(t) t IsNot Nothing)
 
             Return eventTypes.Where(
                 Function(t As Type)

@@ -48,10 +48,11 @@ Public Class DeviceErrorTests
 
     <Fact>
     Public Sub UnsupportedCommandIsSkippedOnlyWhereTheCodeAllowsIt()
-        ' WELVANEX settings without the PFCS, machine-name and Profinet commands; EIP only on operator port 1.
+        ' WELVANEX settings without the PFCS, machine-name and Profinet commands; WriteEip only on
+        ' operator port 1, no R_Tool at all.
         Dim rows = {$"50 1 - -> 00 {Hex(5, 3, 1500US, 2000US, 2500US, 4, 3, 3, 8, 12, "Q")}", $"52 1 - -> 00 {Hex(#1/2/2030#)}",
-                    $"54 1 - -> 00 {Hex(Zeros(13))}", $"56 1 - -> 00 {Hex(Zeros(13))}", $"58 1 - +0 -> 00 {Hex(44818US)}",
-                    $"5A 1 - -> 00 {Hex(Zeros(26))}", "51 1 - -> 00", "53 1 - -> 00", "55 1 - -> 00", "57 1 - -> 00", "59 1 - -> 00", "5B 1 - -> 00"}
+                    $"54 1 - -> 00 {Hex(Zeros(13))}", $"56 1 - -> 00 {Hex(Zeros(13))}", $"58 1 - -> 00 {Hex(44818US)}", $"5A 1 - -> 00 {Hex(Zeros(26))}",
+                    "51 1 - -> 00", "53 1 - -> 00", "55 1 - -> 00", "57 1 - -> 00", "59 1 - +0 -> 00", "5B 1 - -> 00"}
         Using s As New StandIn(rows)
             Dim context As New RcpDeviceContext()
             Dim c = s.Run(New ReadSettingsOperation(context)).Single()
@@ -60,8 +61,8 @@ Public Class DeviceErrorTests
             Assert.Equal({RcpCommand.WritePfcs, RcpCommand.WritePfcsName, RcpCommand.WritePfcsName, RcpCommand.WriteProfinet},
                          s.Requests().Select(Function(r) r.Cmd).SkipWhile(Function(cmd) cmd <> RcpCommand.WritePfcs))
 
-            Dim ex = Assert.Throws(Of RcpCommandFailedException)(Sub() s.Run(New ReadSettingsOperation(New RcpDeviceContext()), 1))
-            Assert.Equal((RcpCommand.R_Comp_Net, CByte(1)), (ex.Command, ex.Code))
+            Dim ex = Assert.Throws(Of RcpCommandFailedException)(Sub() s.Run(New WriteSettingsOperation(context, c), 1))
+            Assert.Equal((RcpCommand.WriteEip, CByte(1)), (ex.Command, ex.Code))
             ex = Assert.Throws(Of RcpCommandFailedException)(Sub() s.Run(New ReadToolOperation(context, 1, ToolGroup.PrimaryRadio)))
             Assert.Equal((RcpCommand.R_Tool, CByte(1)), (ex.Command, ex.Code))
         End Using

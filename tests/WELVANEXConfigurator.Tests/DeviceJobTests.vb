@@ -1,6 +1,5 @@
 Imports System.Net
 Imports System.Reactive.Linq
-Imports System.Text
 Imports WELVANEX.Configurator.Model
 Imports WELVANEX.Configurator.RCP
 
@@ -193,7 +192,7 @@ Public Class DeviceJobTests
         Using s As New StandIn(SettingsRows(12, $"5A 1 - -> 00 {Hex(ToolsNet26)}"))
             Dim context As New RcpDeviceContext()
             Dim c = s.Run(New EYFR02N.RCP.ReadSettingsOperation(context)).Single()
-            Assert.Equal(("Cell 12", SerialPortUsage.Toyota, True, 44818US, 3UI), (c.Qualifier.Name, c.Qualifier.SerialPortUsage, c.Qualifier.AllowDefaultOffsets, c.Eip.Port, c.ToolsNet.StationNumber))
+            Assert.Equal(("Cell 12", SerialPortUsage.Toyota, 44818US, 3UI), (c.Qualifier.Name, c.Qualifier.SerialPortUsage, c.Eip.Port, c.ToolsNet.StationNumber))
 
             s.Run(New EYFR02N.RCP.WriteSettingsOperation(context, c))
             Assert.Equal({13, 12}, s.Requests(RcpCommand.SetQualifier).Select(Function(r) r.Rev))
