@@ -229,7 +229,7 @@ Partial Friend Class OutputView
 
 		output.Board = _vm.Number
 		output.Position = CInt(_buttonIndexes(Me._currentSender))
-		output.Operator = 0
+		output.Operator = _operator
 
 		' ToList takes a copy because the loop removes from dev.Outputs. Any output on this board
 		' whose slots intersect the new one is replaced.
