@@ -218,15 +218,8 @@ Namespace RCP
             ' The class name must match the enum name exactly. An undefined enum value turns into
             ' digits, matches no class and so ends up as Unknown. The class is looked up by its
             ' full name on every call, which happens twice per event.
-            Dim typeName = eventId.ToString(),
-                    eventTypes = {Assembly.GetExecutingAssembly().GetType("WELVANEX.Configurator.Model.Events." & typeName)}.Where(Function(t) t IsNot Nothing)
-
-            Return eventTypes.Where(
-                Function(t As Type)
-                    Return t.Namespace = "WELVANEX.Configurator.Model.Events" AndAlso
-                        GetType(LoggedEvent).IsAssignableFrom(t) AndAlso
-                        String.Equals(t.Name, typeName, StringComparison.Ordinal)
-                End Function).FirstOrDefault()
+            Dim t = Assembly.GetExecutingAssembly().GetType("WELVANEX.Configurator.Model.Events." & eventId.ToString())
+            Return If(t IsNot Nothing AndAlso GetType(LoggedEvent).IsAssignableFrom(t), t, Nothing)
         End Function
 
         ''' <summary>

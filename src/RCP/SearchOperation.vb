@@ -13,6 +13,7 @@ Namespace RCP
     Friend NotInheritable Class SearchOperation
 
         Private Shared ReadOnly ReplyTime As TimeSpan = TimeSpan.FromSeconds(3)
+        Private Shared ReadOnly Framing As New RcpPacketizer()
         Private ReadOnly _context As RcpDeviceContext
 
         Public Sub New(context As RcpDeviceContext)
@@ -49,8 +50,8 @@ Namespace RCP
         ''' Nothing for anything but a well-formed, successful Connect reply.
         ''' </summary>
         Private Shared Function ParseReply(sender As IPEndPoint, reply As Byte()) As DeviceInfo
-            If reply.Length < 9 OrElse reply(0) <> &HA1 OrElse reply(1) <> reply.Length OrElse
-               reply(5) <> RcpCommand.Connect OrElse reply(7) <> 0 OrElse Not ZenroRo.ChecksumHelper.ValidateChecksum(reply) Then Return Nothing
+            If reply.Length < 9 OrElse Not Framing.IsPacketStart(reply(0)) OrElse Framing.PacketState(reply) <> ZenroRo.Reactive.WindowState.Complete OrElse
+               reply(5) <> RcpCommand.Connect OrElse reply(7) <> 0 Then Return Nothing
             Try
                 Return DeviceInfo.FromRcpResponse(sender, reply)
             Catch ex As Exception
