@@ -52,8 +52,7 @@ Namespace RCP
                                       qual.RadioBufferSize = data(11)
                                       qual.XbeeChannel = data(12)
 
-                                      ' The revision byte sits at index 6 in short-protocol frames
-                                      ' and at index 8 otherwise.
+                                      ' The revision that answered sits at index 6 of the reply.
                                       Dim rev = resp(6)
                                       ' Every field past byte 12 only exists from a certain
                                       ' revision on. The "rev >" checks must keep to the layout

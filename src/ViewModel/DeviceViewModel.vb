@@ -58,7 +58,7 @@ Namespace ViewModel
 			If _device.Outputs.Count > 0 Then SyncIo(_device.Outputs, New NotifyCollectionChangedEventArgs(NotifyCollectionChangedAction.Add, _device.Outputs))
 
 			' Boards created by the initial sync above arrive before this handler is attached, so
-			' OnBoardAdded does not run for them.
+			' OnBoardAdded is called for them here.
 			AddHandler _boards.CollectionChanged, AddressOf BoardsChanged
 			For Each b In _boards
 				OnBoardAdded(b)
