@@ -568,6 +568,7 @@ Public Class Application
         ' model for the device is created.
         CurrentDeviceAddress = DeviceAddress.FromDevice(dev, Nothing, info.Version)
         CurrentDevice = dev
+        AddRecentDevice(Nothing)
     End Sub
 
     Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged

@@ -77,7 +77,7 @@ Friend NotInheritable Class ControllerSettingsView
         ' Evaluated before the write and before the completion handler refreshes the device
         ' address, so the comparison uses the address in use before the write. A changed IP
         ' address triggers the restart prompt.
-        Dim restartRequired = Not d.Settings.IpAddress.Equals(_app.CurrentDeviceAddress.Address)
+        Dim restartRequired = Not d.Settings.IpAddress.Equals(_app.CurrentDeviceAddress.Address.Address)
         _app.PerformOperation(Of Unit)(1, New WriteSettingsOperation(_app.CurrentDeviceContext, New EYFR02N.Model.ControllerSettings(d.Settings, d.AcopSettings, d.EipSettings, d.ToolsNetSettings))) _
             .Subscribe(
             Sub(u)

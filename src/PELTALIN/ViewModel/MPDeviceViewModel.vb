@@ -68,7 +68,12 @@ Namespace PELTALIN.ViewModel
             If _device.Inputs.Count > 0 Then SyncIo(_device.Inputs, New System.Collections.Specialized.NotifyCollectionChangedEventArgs(Specialized.NotifyCollectionChangedAction.Add, _device.Inputs))
             If _device.Outputs.Count > 0 Then SyncIo(_device.Outputs, New System.Collections.Specialized.NotifyCollectionChangedEventArgs(Specialized.NotifyCollectionChangedAction.Add, _device.Outputs))
 
+            ' Boards built by the initial sync above arrive before this handler is attached, so
+            ' OnBoardAdded is called for them here.
             AddHandler _boards.CollectionChanged, AddressOf BoardsChanged
+            For Each b In _boards
+                OnBoardAdded(b)
+            Next
 
             _boardsView.MoveCurrentToFirst()
         End Sub
