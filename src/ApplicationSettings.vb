@@ -30,9 +30,9 @@ Public NotInheritable Class ApplicationSettings
     Public Event Updated As EventHandler
 
     Function Save() As XElement
-        ' No "v" attribute is written, so a reloaded entry gets an empty Version.
+        ' The "v" attribute holds the device version and is omitted when there is none.
         Return <Settings>
-                   <RecentDevices><%= From d In _recentDevices Select <d n=<%= d.Name %> a=<%= d.Address.Address %> p=<%= d.Address.Port %> f=<%= d.FileName %>/> %></RecentDevices>
+                   <RecentDevices><%= From d In _recentDevices Select <d n=<%= d.Name %> a=<%= d.Address.Address %> p=<%= d.Address.Port %> f=<%= d.FileName %> v=<%= d.Version %>/> %></RecentDevices>
                </Settings>
     End Function
 
