@@ -118,6 +118,7 @@ Public NotInheritable Class QualifierInterfaceConverter
     Public Function Convert(value As Object, targetType As Type, parameter As Object, culture As Globalization.CultureInfo) As Object Implements IValueConverter.Convert
         ' Replaces every case-sensitive occurrence, so "QualifierSuspended" becomes
         ' "InterfaceSuspended".
+        If value Is Nothing Then Return String.Empty
         Return value.ToString().Replace("Qualifier", "Interface")
     End Function
 
