@@ -20,6 +20,6 @@ Public NotInheritable Class DeviceAddressFileNameEqualityComparer
 
     Public Overloads Function GetHashCode(ByVal obj As DeviceAddress) As Integer Implements System.Collections.Generic.IEqualityComparer(Of DeviceAddress).GetHashCode
         If obj Is Nothing OrElse obj.FileName Is Nothing Then Return 0
-        Return obj.FileName.GetHashCode()
+        Return StringComparer.OrdinalIgnoreCase.GetHashCode(obj.FileName)
     End Function
 End Class
