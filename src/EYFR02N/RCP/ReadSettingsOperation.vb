@@ -170,8 +170,9 @@ Friend NotInheritable Class ReadSettingsOperation
             .ContinueWith(
                 Sub(t)
                     ' ContinueWith runs whether the chain completed, faulted or was cancelled.
-                    ' When a step fails, progress receives the settings as far as they were
-                    ' filled.
+                    ' When a step fails, its error is raised again here and progress is not
+                    ' called.
+                    t.Wait()
                     progress(New EYFR02N.Model.ControllerSettings(general, acop, eip, toolsNet))
                 End Sub)
     End Function
