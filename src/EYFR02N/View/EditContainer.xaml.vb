@@ -53,7 +53,8 @@ Public Class EditContainer
     End Sub
 
     Private Sub Save(ByVal showDialog As Boolean)
-        Dim filename As String = _app.CurrentDeviceAddress.FileName
+        Dim filename As String = Nothing
+        If _app.CurrentDeviceAddress IsNot Nothing Then filename = _app.CurrentDeviceAddress.FileName
         ' Save As always asks for a name. Plain Save asks only when the current device has no file
         ' yet.
         If showDialog OrElse String.IsNullOrWhiteSpace(filename) Then
