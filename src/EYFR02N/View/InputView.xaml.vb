@@ -219,7 +219,7 @@ Friend NotInheritable Class InputView
     End Sub
 
     Private Function GetCurrentDevice() As Device2N
-        Return CType(_app.CurrentDevice, Device2N)
+        Return TryCast(_app.CurrentDevice, Device2N)
     End Function
 
     Private Sub SelectNone(sender As Object, e As RoutedEventArgs)
