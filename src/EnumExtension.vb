@@ -11,12 +11,12 @@ Friend NotInheritable Class EnumExtension
     Private _order As Array
 
     ''' <summary>
-    ''' The constructor stores the type unchecked; only the EnumType setter strips Nullable and
+    ''' The constructor strips Nullable but stores the type unchecked; only the EnumType setter
     ''' validates it.
     ''' </summary>
     Public Sub New(enumType As Type)
         If enumType Is Nothing Then Throw New ArgumentNullException(NameOf(enumType))
-        _type = enumType
+        _type = If(Nullable.GetUnderlyingType(enumType), enumType)
     End Sub
 
     Public Property EnumType As Type
