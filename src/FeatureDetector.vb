@@ -152,7 +152,7 @@ Friend NotInheritable Class FeatureDetector
 
     Private Shared Sub StartMonitorIfNeeded(element As UIElement)
         ' Only creates a monitor when none exists, so an element never holds two subscriptions.
-        ' With an existing monitor nothing is done here, including recalculation.
+        ' With an existing monitor only the availability is recalculated.
         If NeedsMonitor(element) AndAlso GetRcpDeviceContextMonitor(element) Is Nothing Then
             Dim rcpDevice As RcpDeviceContext = GetRcpDeviceContext(element)
             If rcpDevice Is Nothing Then
@@ -163,6 +163,8 @@ Friend NotInheritable Class FeatureDetector
                 SetRcpDeviceContextMonitor(element, New ContextMonitor(rcpDevice, element))
             End If
 
+            RecalculateAvailability(element)
+        ElseIf NeedsMonitor(element) Then
             RecalculateAvailability(element)
         End If
     End Sub
