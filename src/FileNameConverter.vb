@@ -15,7 +15,7 @@ Friend NotInheritable Class FileNameConverter
         ' text.
         If filePath Is Nothing Then Return DependencyProperty.UnsetValue
 
-        Return Path.GetFileName(filePath)
+        Return Path.GetFileNameWithoutExtension(filePath)
     End Function
 
     Public Function ConvertBack(value As Object, targetType As Type, parameter As Object, culture As Globalization.CultureInfo) As Object Implements IValueConverter.ConvertBack
