@@ -404,7 +404,9 @@ Namespace Fram.v1_0
                             ' on parameter.Tool having been set from byte 0 and on
                             ' MotorSpeedImpacting being assigned first. Reordering either step
                             ' changes or breaks the default.
-                            t.SocketLength = ParameterInfo.TorqueBattery.SocketLengthFromMotorSpeed.GetValueFor(parameter.Tool.Model).Invoke(t.MotorSpeedImpacting)
+                            If parameter.Tool IsNot Nothing Then
+                                t.SocketLength = ParameterInfo.TorqueBattery.SocketLengthFromMotorSpeed.GetValueFor(parameter.Tool.Model).Invoke(t.MotorSpeedImpacting)
+                            End If
                             t.SnugTorqueDetectionLevel = 0
                         End If
                     End If
@@ -530,7 +532,12 @@ Namespace Fram.v1_0
         ''' </summary>
         Public Sub ReadMachineNames(pfcs As PfcsSettings)
             Dim buffer(511) As Byte
-            _stream.Read(buffer, 0, buffer.Length)
+            Dim total As Integer = 0
+            Do While total < buffer.Length
+                Dim count As Integer = _stream.Read(buffer, total, buffer.Length - total)
+                If count = 0 Then Exit Do
+                total += count
+            Loop
 
             ' Each name takes four bytes at i * 4, so 100 names fill the first 400 of the 512
             ' bytes.
