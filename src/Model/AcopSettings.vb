@@ -87,10 +87,10 @@ Namespace Model
                 Return _port
             End Get
             Set(value As UInt16)
-                ' The equality test comes first, so setting the current value again does not
-                ' re-validate. An invalid port is refused and the old value kept, while its
+                ' Validation comes before the equality test, so setting the current value again
+                ' re-validates. An invalid port is refused and the old value kept, while its
                 ' message is still recorded. For example, 65531 leaves the port unchanged.
-                If value = _port OrElse Not ValidatePort(value) Then Return
+                If Not ValidatePort(value) OrElse value = _port Then Return
                 _port = value
                 OnPropertyChanged("Port")
             End Set
@@ -194,7 +194,7 @@ Namespace Model
 
         ''' <summary>
         ''' Each default is in range. Port 4545 also clears any earlier port message, because
-        ''' ValidatePort runs whenever the port changes.
+        ''' ValidatePort runs whenever the port is set.
         ''' </summary>
         Public Sub Reset()
             KeepAlive = TimeSpan.FromSeconds(30)
