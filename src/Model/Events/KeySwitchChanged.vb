@@ -14,8 +14,8 @@ Public NotInheritable Class KeySwitchChanged
     End Property
     Public ReadOnly Property Locked As Boolean
         Get
-            ' Reads the status byte, not the payload, so any non-zero status means unlocked.
-            Return Status = 0
+            ' Reads payload byte 0, matching the display text: any non-zero value means unlocked.
+            Return Data(0) = 0
         End Get
     End Property
 End Class
