@@ -129,11 +129,11 @@ Namespace Model.Flash.IO
         End Sub
 
         ''' <summary>
-        ''' Only VerifySocketBinary carries an offset. Other binary inputs write their full width in
+        ''' Only VerifySocketBinary and VerifyToolBinary carry an offset. Other binary inputs write their full width in
         ''' the size byte.
         ''' </summary>
         Private Function HasOffset(field As BinaryInputField) As Boolean
-            Return field.Type = InputFieldType.VerifySocketBinary
+            Return field.Type = InputFieldType.VerifySocketBinary OrElse field.Type = InputFieldType.VerifyToolBinary
         End Function
 
         Private Sub WriteOutputSection([file] As IoFile, writer As BinaryWriter)
@@ -178,10 +178,10 @@ Namespace Model.Flash.IO
         End Sub
 
         ''' <summary>
-        ''' Only SocketActiveBinary carries an offset.
+        ''' Only SocketActiveBinary and ToolActiveBinary carry an offset.
         ''' </summary>
         Private Function HasOffset(field As BinaryOutputField) As Boolean
-            Return field.Type = OutputFieldType.SocketActiveBinary
+            Return field.Type = OutputFieldType.SocketActiveBinary OrElse field.Type = OutputFieldType.ToolActiveBinary
         End Function
 
         ''' <summary>
