@@ -25,7 +25,7 @@ Public NotInheritable Class Job
 	Public Overrides ReadOnly Property IsValid As Boolean
 		Get
 			' A job with no steps is never valid. IsValidOrUndefined lets an empty job pass.
-			Return _steps.Count > 0 AndAlso Not _steps.Any(Function(js) Not js.Item.IsValid)
+			Return _steps.Count > 0 AndAlso Not _steps.Any(Function(js) js.Item Is Nothing OrElse Not js.Item.IsValid)
 		End Get
 	End Property
 
