@@ -656,7 +656,7 @@ Public MustInherit Class ParameterInfo
                            End Function,
                     other:=Function(speed As UShort) As SocketLength
                                Select Case speed
-                                   Case 10500US
+                                   Case 10500US, 11500US
                                        Return SocketLength.Medium
                                    Case 11000US
                                        Return SocketLength.Short
@@ -1097,12 +1097,12 @@ Public MustInherit Class ParameterInfo
 
         ''' <summary>
         ''' Returns the snug value to send for the current seating mode. Each input is scaled by 100
-        ''' first. CUInt and CInt round to the nearest integer, with ties going to the even value,
-        ''' instead of truncating. A negative SnugDT or TorqueMultiplier makes CUInt throw
-        ''' OverflowException.
+        ''' first. CUInt, CLng and CInt round to the nearest integer, with ties going to the even
+        ''' value, instead of truncating. A negative TorqueMultiplier, or a negative SnugDT outside
+        ''' SnugTorque mode, makes CUInt throw OverflowException.
         ''' </summary>
         Private Function CalculateSnugDTSendValue() As UInteger
-            Dim topA = CUInt(_snugDT * 100D)
+            Dim topA = CLng(_snugDT * 100D)
             Dim offB = CInt(_torqueOffset * 100)
             Dim multC = CUInt(_torqueMultiplier * 100)
 
@@ -1116,7 +1116,7 @@ Public MustInherit Class ParameterInfo
                     ' 2000. Then 1000 * 81920 \ 2000 = 40960, and (40960 + 5) \ 10 = 4096. A multC
                     ' of 0 (multiplier below 0.005) throws DivideByZeroException here and in the
                     ' SnugTorque branch.
-                    Dim result As UInteger = topA * 81920UI \ multC
+                    Dim result As UInteger = CUInt(topA * 81920UI \ multC)
                     ' Adding 5 before dividing by 10 rounds the tenfold intermediate value half up
                     ' instead of truncating it.
                     result += 5UI
@@ -1152,7 +1152,7 @@ Public MustInherit Class ParameterInfo
                 ' so the send value is never computed when SnugDT is below the offset and the
                 ' CUInt of a negative difference would throw. 4096 is the largest accepted send
                 ' value.
-                If _snugDT < _torqueOffset OrElse CalculateSnugDTSendValue() > 4096 Then
+                If _snugDT < _torqueOffset OrElse _torqueMultiplier < 0.1D OrElse CalculateSnugDTSendValue() > 4096 Then
                     validationError = "Snug DT is not valid with current calibration."
                 End If
             End If
