@@ -437,7 +437,7 @@ Namespace PELTALIN.Serialization.Fram.v2
 					If paramNumber < parameters.Count Then
 						stepIndex.Item = parameters(paramNumber)
 					Else
-						Throw New ArgumentNullException(String.Format("Invalid parameter number at step {0} in job {1}.", i + 1, number))
+						Throw New ArgumentException(String.Format("Invalid parameter number at step {0} in job {1}.", i + 1, number))
 					End If
 					stepIndex.Batch = buffer(&H1C + i * 4)
 					result.Steps.Add(stepIndex)
