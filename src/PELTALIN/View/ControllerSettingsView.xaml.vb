@@ -40,6 +40,7 @@ Namespace PELTALIN.View
 
       Private Sub ControllerSettingsView_Unloaded(ByVal sender As Object, ByVal e As RoutedEventArgs) Handles Me.Unloaded
          _timer.Stop()
+         RemoveHandler _timer.Tick, AddressOf UpdateTime
       End Sub
 
       Private Sub ReadSettings(ByVal sender As Object, ByVal e As RoutedEventArgs)
