@@ -147,7 +147,7 @@ Friend Class InputView
             Case NotifyCollectionChangedAction.Reset
                 ' ToList is needed because RemoveIo removes from _realButtons while this list is
                 ' enumerated.
-                RemoveIo(_realButtons.Select(Function(b) DirectCast(b.Tag, IoViewModel)).ToList())
+                RemoveIo(_realButtons.Select(Function(b) DirectCast(b.DataContext, IoViewModel)).ToList())
             Case NotifyCollectionChangedAction.Move
                 'Do nothing
         End Select
@@ -362,7 +362,7 @@ Friend Class InputView
     End Sub
 
     Private Function GetCurrentDevice() As MPDevice
-        Return DirectCast(_app.CurrentDevice, MPDevice)
+        Return TryCast(_app.CurrentDevice, MPDevice)
     End Function
 
     Private Sub ReadIo(sender As Object, e As RoutedEventArgs)
