@@ -147,7 +147,7 @@ Friend NotInheritable Partial Class JobEditView
 		Dim step_ = TryCast(e.Parameter, JobStep)
 		If step_ Is Nothing Then Return
 		Dim i = currentJob.Steps.IndexOf(step_)
-		If i < currentJob.Steps.Count - 1 Then currentJob.Steps.Move(i, i + 1)
+		If i >= 0 AndAlso i < currentJob.Steps.Count - 1 Then currentJob.Steps.Move(i, i + 1)
 	End Sub
 
 	Private Sub OnCanMoveDown(sender As Object, e As CanExecuteRoutedEventArgs) '--------------------------------------------------
@@ -159,7 +159,8 @@ Friend NotInheritable Partial Class JobEditView
 		If currentJob Is Nothing Then Return False
 		Dim step_ = TryCast(parameter, JobStep)
 		If step_ Is Nothing Then Return False
-		Return currentJob.Steps.IndexOf(step_) < currentJob.Steps.Count - 1
+		Dim i = currentJob.Steps.IndexOf(step_)
+		Return i >= 0 AndAlso i < currentJob.Steps.Count - 1
 	End Function
 #End Region
 
