@@ -141,6 +141,9 @@ Namespace RCP
             Else
                 ' Body of packet
                 Dim cmdData As Byte() = buffer.ToArray()
+                If cmdData.Length < 8 Then
+                    Return ZenroRo.Reactive.WindowState.Error
+                End If
                 ' The MID is the four characters right after the length field.
                 Dim mid As String = Encoding.ASCII.GetString(cmdData, 4, 4)
                 ' This branch is reached at byte length+1. Example: with "0020" the 21st byte
@@ -168,7 +171,8 @@ Namespace RCP
 
         Private Shared Function MidHasBinaryData(mid As String) As Boolean
             ' Only the graph MID has binary data
-            Return Int32.Parse(mid) = 900
+            Dim value As Integer
+            Return Int32.TryParse(mid, value) AndAlso value = 900
         End Function
 
     End Class
