@@ -60,11 +60,11 @@ Namespace RCP
 
                           If max > min Then
                               ' Example: max 21000 and min 100 are 20900 apart, so min becomes
-                              ' 1001 and count is 19999.
+                              ' 1001 and count is 20000.
                               If max - min >= MaxVisibleEvents Then
                                   min = max - MaxVisibleEvents + 1US
                               End If
-                              count = max - min
+                              count = max - min + 1
                           Else
                               ' Index range wraps around the end of the log
                               count = MaxEventIndex + 1 - (min - max - 1)
@@ -83,25 +83,33 @@ Namespace RCP
                           min = If(min = 0, MaxEventIndex, min - 1US)
 
                           Dim lastIndex As UShort
+                          Dim delivered As Boolean = False
+                          Dim progressed As Boolean = True
                           ' This runs only for events that were actually delivered, so lastIndex
                           ' marks the most recent delivered event.
                           Dim onEvent = Sub(index As UShort, evt As LoggedEvent)
                                             lastIndex = index
+                                            delivered = True
+                                            progressed = True
                                             progress(Either(Of Integer, LoggedEvent).Right(evt))
                                         End Sub
 
                           Dim retry As Func(Of Task, Task) = Nothing
-                          ' A fault restarts the read one below the last delivered event, and does
-                          ' so again after every later fault. Only success or cancellation ends
-                          ' the chain.
+                          ' A fault restarts the read one below the last delivered event, or from
+                          ' max when none has been delivered. A fault after a restart that
+                          ' delivered nothing ends the chain with that fault.
                           retry = Function(t As Task) As Task
                                       If t.Status = TaskStatus.RanToCompletion Then
                                           Return t
                                       ElseIf t.Status = TaskStatus.Canceled Then
                                           Return t
                                       Else
+                                          If Not progressed Then
+                                              Return t
+                                          End If
+                                          progressed = False
                                           ' Continue after the last event that was read
-                                          Dim resumeIndex As UShort = If(lastIndex = 0, MaxEventIndex, lastIndex - 1US)
+                                          Dim resumeIndex As UShort = If(Not delivered, max, If(lastIndex = 0, MaxEventIndex, lastIndex - 1US))
                                           Return ReadEventRange(
                                               methods, cancellationToken,
                                               onEvent,

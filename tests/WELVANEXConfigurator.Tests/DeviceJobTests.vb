@@ -252,7 +252,7 @@ Public Class DeviceJobTests
         Dim passwordChanged = Bytes(12UI, #3/4/2024 5:00:00 AM#, 4, 1)
         Using s As New StandIn($"44 1 - -> 00 {Hex(3US, 1US)}", $"45 1 0300 -> 00 {Hex(powerUp)}", "45 1 0200 -> 05", $"45 1 0100 -> 00 {Hex(passwordChanged)}")
             Dim results = s.Run(New EventOperation(New RcpDeviceContext()))
-            Assert.Equal(2, results(0).Switch(Function(count) count, Function(e) -1))
+            Assert.Equal(3, results(0).Switch(Function(count) count, Function(e) -1))
             Dim events = results.Skip(1).Select(Function(r) r.Switch(Of Model.Events.LoggedEvent)(Function(count) Nothing, Function(e) e)).ToList()
             Dim p = Assert.IsType(Of Model.Events.PowerUp)(events(0))
             Assert.Equal((#3/4/2024 5:06:07 AM#, Model.Events.EventSource.Controller, New Version(2, 5, 1)), (p.Timestamp, p.Source, p.Version))
