@@ -33,7 +33,8 @@ Namespace RCP
         Protected Overrides Function Execute(methods As IProtocolOperationMethods, cancellationToken As CancellationToken, progress As Action(Of Either(Of Long, Tightening))) As Task
             Dim min As UInt32
             Dim max As UInt32
-            Dim lastIndex As UInt32
+            Dim nextIndex As UInt32
+            Dim failedIndex As UInt32? = Nothing
             Return methods.ExecuteNestedOperation(New OldTighteningRangeOperation(Context)).ToTaskWithProgress(cancellationToken,
                 Sub(range)
                     min = range.Item1
@@ -46,16 +47,18 @@ Namespace RCP
                                       progress(Either(Of Long, Tightening).Left(0L))
                                       Return ZenroRo.Extensions.TaskExtensions.Canceled(Of Either(Of Long, Tightening))()
                                   Else
-                                      progress(Either(Of Long, Tightening).Left(CLng(max - min)))
+                                      progress(Either(Of Long, Tightening).Left(CLng(max - min) + 1L))
+                                      nextIndex = min
                                       Dim onTightening = Sub(index As UInt32, t As Tightening)
-                                                             lastIndex = index
+                                                             nextIndex = index + 1UI
                                                              progress(Either(Of Long, Tightening).Right(t))
                                                          End Sub
                                       Dim continuation As Func(Of Task, Task) = Nothing
                                       ' On a fault, reading restarts after the last index that
                                       ' produced a tightening. The new read gets this same
                                       ' continuation, so each further fault restarts the read the
-                                      ' same way.
+                                      ' same way, unless another kind of fault repeats at the same
+                                      ' index.
                                       continuation = Function(t As Task)
                                                          If t.Status = TaskStatus.RanToCompletion Then
                                                              Return t
@@ -66,9 +69,13 @@ Namespace RCP
                                                              ' the last good index, reading resumes at 22 after a
                                                              ' command error but at 21 after any other fault.
                                                              If TypeOf t.Exception?.Flatten().InnerException Is RcpCommandFailedException Then
-                                                                 lastIndex += 1UI
+                                                                 nextIndex += 1UI
+                                                             ElseIf failedIndex.HasValue AndAlso failedIndex.Value = nextIndex Then
+                                                                 Return t
+                                                             Else
+                                                                 failedIndex = nextIndex
                                                              End If
-                                                             Return ReadTighteningRange(methods, cancellationToken, onTightening, lastIndex + 1UI, max).ContinueWith(continuation).Unwrap()
+                                                             Return ReadTighteningRange(methods, cancellationToken, onTightening, nextIndex, max).ContinueWith(continuation).Unwrap()
                                                          End If
                                                      End Function
                                       Return ReadTighteningRange(methods, cancellationToken, onTightening, min, max).ContinueWith(continuation).Unwrap()

@@ -275,7 +275,7 @@ Public Class DeviceJobTests
         Using s As New StandIn($"41 1 00000000 -> 80 {Hex(5UI, 7UI)}", $"40 7 05000000 -> 00 {Hex(TighteningRecord(5))}",
                                "40 7 06000000 -> 05", $"40 7 07000000 -> 00 {Hex(TighteningRecord(7))}")
             Dim results = s.Run(New OldTighteningOperation(New RcpDeviceContext()))
-            Assert.Equal(2L, results(0).Switch(Function(count) count, Function(t) -1L))
+            Assert.Equal(3L, results(0).Switch(Function(count) count, Function(t) -1L))
             Dim read = results.Skip(1).Select(Function(r) r.Switch(Of Tightening)(Function(count) Nothing, Function(t) t)).ToList()
             Assert.Equal({5UI, 7UI}, read.Select(Function(t) t.TighteningId))
             Dim t7 = read(1)
