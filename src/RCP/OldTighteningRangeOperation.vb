@@ -22,6 +22,8 @@ Namespace RCP
             Return methods.SendCommand(Context.BuildCommand(RcpCommand.R_HeuristicTighteningRange, New Byte(3) {}), cancellationToken) _
                   .ContinueWith(Sub(resp As Threading.Tasks.Task)
                                     'the device answers with error code 0x80, which carries the limits
+                                    If resp.IsCanceled Then Throw New OperationCanceledException(cancellationToken)
+                                    If resp.Exception Is Nothing Then Throw New InvalidOperationException("The device did not return the tightening range in an error response.")
                                     Dim error1 = TryCast(resp.Exception.Flatten().InnerException, RcpCommandFailedException)
                                     If error1 Is Nothing OrElse error1.Code <> &H80 Then Throw resp.Exception
 
