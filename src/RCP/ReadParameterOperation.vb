@@ -123,7 +123,8 @@ Namespace RCP
             Using ms = New MemoryStream(commandData), reader As New BinaryReader(ms)
                 ' ParamB data has no type or revision header. It is always read as a revision 1
                 ' battery layout from byte 0.
-                ParseCommon(param, commandData, reader, ToolType.Battery, 1)
+                ParseCommon(param, reader)
+                param.Name = RcpDeviceContext.ReadFinalString(commandData, 10, 25)
 
                 param.Info.Match(Sub(b) ParseBattery(b, reader),
                                  Sub(s) Throw New ArgumentException("Invalid tool type in comand response."),
