@@ -11,9 +11,9 @@ Friend Module TaskHelper
         If predicate Is Nothing Then Throw New ArgumentNullException(NameOf(predicate))
         If [step] Is Nothing Then Throw New ArgumentNullException(NameOf([step]))
         If iteration Is Nothing Then Throw New ArgumentNullException(NameOf(iteration))
-        ' If the predicate rejects the seed, the result is TaskExtensions.Canceled, not the
-        ' Return task used when a loop ends normally.
-        If Not predicate(seed) Then Return ZenroRo.Extensions.TaskExtensions.Canceled(Of Object)()
+        ' If the predicate rejects the seed, the result is the same Return task used when a
+        ' loop ends normally.
+        If Not predicate(seed) Then Return ZenroRo.Extensions.TaskExtensions.[Return](Of Object)(Nothing)
 
         ' The lambda is declared first as Nothing so that it can call itself for the next
         ' step.
