@@ -62,7 +62,8 @@ Friend Module TorqueBatteryCsvLoader
         Using reader As New IO.StreamReader(fileName, True)
 
             ' Header line
-            If Not reader.ReadLine.StartsWith("Parameter Name,Model Number,Mode", StringComparison.OrdinalIgnoreCase) Then
+            Dim header As String = reader.ReadLine
+            If header Is Nothing OrElse Not header.StartsWith("Parameter Name,Model Number,Mode", StringComparison.OrdinalIgnoreCase) Then
                 ' Only the start of the header is checked, so extra trailing columns are
                 ' allowed.
                 Throw New IO.FileFormatException("Invalid header for Parameter CSV file.")
