@@ -46,6 +46,7 @@ Namespace View
 		End Sub
 
 		Private Sub ControllerSettingsView_Unloaded(sender As Object, e As RoutedEventArgs) Handles Me.Unloaded
+			RemoveHandler _timer.Tick, AddressOf UpdateTime
 			_timer.Stop()
 		End Sub
 
