@@ -145,11 +145,13 @@ Namespace View
                     nums = SyncItemHelper.Jobs(itemsWithError).ToList()
                     If nums.Count > 0 Then lines.Add($"Job {String.Join(", ", nums)}")
 
-                    If currentDevice.Settings.HasError Then lines.Add("General Settings")
-                    If currentDevice.AcopSettings.HasError Then lines.Add("ACOP Settings")
-                    If currentDevice.ToolsNetSettings.HasError Then lines.Add("ToolsNet Settings")
-                    If currentDevice.EipSettings.HasError Then lines.Add("EtherNet/IP Settings")
-                    If currentDevice.ProfinetSettings.HasError Then lines.Add("Profinet Settings")
+                    If itemsWithError.Contains(SyncItem.MakeQualifierSettings()) Then
+                        If currentDevice.Settings.HasError Then lines.Add("General Settings")
+                        If currentDevice.AcopSettings.HasError Then lines.Add("ACOP Settings")
+                        If currentDevice.ToolsNetSettings.HasError Then lines.Add("ToolsNet Settings")
+                        If currentDevice.EipSettings.HasError Then lines.Add("EtherNet/IP Settings")
+                        If currentDevice.ProfinetSettings.HasError Then lines.Add("Profinet Settings")
+                    End If
 
                     MessageBox.Show(String.Join(Environment.NewLine, lines), PathHelper.MessageBoxTitle, MessageBoxButton.OK, MessageBoxImage.Error)
 
