@@ -32,6 +32,13 @@ Friend NotInheritable Class EventWindow
       ReadEvents(sender, e)
    End Sub
 
+   Private Sub EventWindow_Closed(sender As Object, e As EventArgs) Handles Me.Closed
+      If _eventOperation IsNot Nothing Then
+         _eventOperation.Dispose()
+         _eventOperation = Nothing
+      End If
+   End Sub
+
     ''' <summary>
     ''' A second click cancels the upload and keeps the events received so far.
     ''' </summary>
