@@ -192,7 +192,7 @@ Partial Friend NotInheritable Class InputView
     End Sub
 
     Private Function GetCurrentDevice() As Model.Device
-        Return CType(_app.CurrentDevice, Model.Device)
+        Return TryCast(_app.CurrentDevice, Model.Device)
     End Function
 
     Private Sub SelectOperator(sender As Object, e As RoutedEventArgs)
@@ -248,6 +248,10 @@ Partial Friend NotInheritable Class InputView
         End If
 
         Dim d As Model.Device = GetCurrentDevice()
+        If d Is Nothing Then
+            CloseInputPopup()
+            Exit Sub
+        End If
         input.Board = _vm.Number
         input.Position = _buttonIndexes(_currentSender)
         input.[Operator] = _operator
@@ -352,7 +356,7 @@ Partial Friend NotInheritable Class InputView
 
         ' The device is checked when the result arrives, not when the read starts.
         subscriber.Subscribe(Sub(io)
-                                 Dim d As Model.Device = CType(_app.CurrentDevice, Model.Device)
+                                 Dim d As Model.Device = TryCast(_app.CurrentDevice, Model.Device)
                                  If d Is Nothing Then
                                      MessageBox.Show("Could not read I/O configuration because the wrong device type was selected.", PathHelper.MessageBoxTitle, MessageBoxButton.OK, MessageBoxImage.Error)
                                      Return
