@@ -59,8 +59,8 @@ Friend Partial Class InterfaceNameEntry
 
     Private Shared Sub RefreshView(d As DependencyObject, e As DependencyPropertyChangedEventArgs)
         Dim c = DirectCast(d, InterfaceNameEntry)
-        ' A fresh view is built each time. Start must be from 0 to Names.Count - 1, or the
-        ' constructor throws, so an empty Names throws for any Start.
+        ' A fresh view is built each time. Start must be from 0 to Names.Count, or the
+        ' constructor throws.
         Dim v = If(c.Names Is Nothing, Nothing, New OffsetObservableCollection(Of String)(c.Names, c.Start))
         Call c.SetValue(NamesViewPropertyKey, v)
     End Sub
@@ -83,16 +83,15 @@ Friend Partial Class InterfaceNameEntry
             If base Is Nothing Then
                 Throw New ArgumentNullException("base")
             End If
-            ' An offset equal to Count is rejected, so the window holds at least one item when it
-            ' is created.
-            If offset < 0 OrElse offset >= base.Count Then
-                Throw New ArgumentOutOfRangeException("offset", "Offset must be non-negative and less than the length of the base.")
+            ' An offset equal to Count is accepted, so the window may be empty when it is created.
+            If offset < 0 OrElse offset > base.Count Then
+                Throw New ArgumentOutOfRangeException("offset", "Offset must be non-negative and not greater than the length of the base.")
             End If
 
             _base = base
             _offset = offset
 
-            AddHandler base.CollectionChanged, AddressOf OnBaseCollectionChanged
+            CollectionChangedEventManager.AddHandler(base, AddressOf OnBaseCollectionChanged)
         End Sub
 
         Public ReadOnly Property Count As Integer Implements ICollection(Of T).Count
@@ -140,9 +139,8 @@ Friend Partial Class InterfaceNameEntry
         End Sub
 
         Public Function Contains(item As T) As Boolean Implements ICollection(Of T).Contains
-            ' IndexOf finds the first match, so a value whose first copy lies before the offset
-            ' reports False even if a later copy lies in the window.
-            Return _base.IndexOf(item) >= _offset
+            ' IndexOf searches only the window, so any copy inside the window reports True.
+            Return IndexOf(item) >= 0
         End Function
 
         Public Function GetEnumerator() As IEnumerator(Of T) Implements IEnumerable(Of T).GetEnumerator
@@ -150,9 +148,11 @@ Friend Partial Class InterfaceNameEntry
         End Function
 
         Public Function IndexOf(item As T) As Integer Implements IList(Of T).IndexOf
-            ' With offset 2, base index 4 gives 2. A value that is not found gives -1 - offset,
-            ' and any negative result means it is outside the window.
-            Return _base.IndexOf(item) - _offset
+            ' With offset 2, base index 4 gives 2. A value that is not in the window gives -1.
+            For i = _offset To _base.Count - 1
+                If EqualityComparer(Of T).Default.Equals(_base(i), item) Then Return i - _offset
+            Next
+            Return -1
         End Function
 
         Public Function Remove(item As T) As Boolean Implements ICollection(Of T).Remove
@@ -164,13 +164,25 @@ Friend Partial Class InterfaceNameEntry
         End Function
 
         Private Sub OnBaseCollectionChanged(sender As Object, e As NotifyCollectionChangedEventArgs)
-            ' Only Reset events and events whose OldStartingIndex is at or past the offset are
+            ' Only Reset events and events whose starting index is at or past the offset are
             ' passed on. Their index is shifted into window terms, so with offset 2, old index 5
             ' becomes 3.
-            If e.OldStartingIndex >= _offset OrElse
-                    e.Action = NotifyCollectionChangedAction.Reset Then
-                RaiseEvent CollectionChanged(Me, New NotifyCollectionChangedEventArgs(e.Action, e.NewItems, e.OldItems, e.OldStartingIndex - _offset))
-            End If
+            Select Case e.Action
+                Case NotifyCollectionChangedAction.Reset
+                    RaiseEvent CollectionChanged(Me, New NotifyCollectionChangedEventArgs(NotifyCollectionChangedAction.Reset))
+                Case NotifyCollectionChangedAction.Add
+                    If e.NewStartingIndex >= _offset Then RaiseEvent CollectionChanged(Me, New NotifyCollectionChangedEventArgs(e.Action, e.NewItems, e.NewStartingIndex - _offset))
+                Case NotifyCollectionChangedAction.Remove
+                    If e.OldStartingIndex >= _offset Then RaiseEvent CollectionChanged(Me, New NotifyCollectionChangedEventArgs(e.Action, e.OldItems, e.OldStartingIndex - _offset))
+                Case NotifyCollectionChangedAction.Replace
+                    If e.OldStartingIndex >= _offset Then RaiseEvent CollectionChanged(Me, New NotifyCollectionChangedEventArgs(e.Action, e.NewItems, e.OldItems, e.OldStartingIndex - _offset))
+                Case NotifyCollectionChangedAction.Move
+                    If e.OldStartingIndex >= _offset AndAlso e.NewStartingIndex >= _offset Then
+                        RaiseEvent CollectionChanged(Me, New NotifyCollectionChangedEventArgs(e.Action, e.OldItems, e.NewStartingIndex - _offset, e.OldStartingIndex - _offset))
+                    ElseIf e.OldStartingIndex >= _offset OrElse e.NewStartingIndex >= _offset Then
+                        RaiseEvent CollectionChanged(Me, New NotifyCollectionChangedEventArgs(NotifyCollectionChangedAction.Reset))
+                    End If
+            End Select
         End Sub
 
         Public Event CollectionChanged As NotifyCollectionChangedEventHandler Implements INotifyCollectionChanged.CollectionChanged
