@@ -22,7 +22,7 @@ Friend NotInheritable Class JobEditView
 #Region "Reading / Writing"
     Private Sub ReadJob(sender As Object, e As RoutedEventArgs)
         Dim vw = TryCast(DataContext, CollectionView)
-        If vw Is Nothing Then
+        If vw Is Nothing OrElse vw.CurrentItem Is Nothing Then
             Return
         End If
 
