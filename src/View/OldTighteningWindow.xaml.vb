@@ -66,7 +66,9 @@ Namespace View
       Dim angleGraph As ToolGraph = Nothing
       ' Only graphs for the chosen tightening are kept. Take(2) ends the sequence after the torque
       ' and angle graphs.
-      _app.PerformOperation(Of ToolGraph)(_vm.Operator, New OldGraphOperation(tightening.TighteningId)) _
+      Dim sd As New SerialDisposable
+      _tighteningOperation = sd
+      sd.Disposable = _app.PerformOperation(Of ToolGraph)(_vm.Operator, New OldGraphOperation(tightening.TighteningId)) _
         .Where(Function(g) g.TighteningId = tightening.TighteningId) _
         .Take(2) _
         .Subscribe(
@@ -219,7 +221,7 @@ Namespace View
             t.Timestamp, _
             t.JobNumber, _
             t.ParameterNumber, _
-            t.ParameterName, _
+            CsvField(t.ParameterName), _
             t.LastParameterWriteTime, _
             t.ToolSerialNumber, _
             t.Ok, _
@@ -244,11 +246,19 @@ Namespace View
             t.RundownAngle, _
             t.NumberOfPulses, _
             GetErrorCodeExtendedMessage(t.ErrorCodeExtended),
-            t.VIN))
+            CsvField(t.VIN)))
         Next
       End Using
       MessageBox.Show("File save complete", PathHelper.MessageBoxTitle, MessageBoxButton.OK, MessageBoxImage.Information)
     End Sub
+
+    Private Shared Function CsvField(value As Object) As String
+      Dim s = If(value Is Nothing, String.Empty, value.ToString())
+      If s.IndexOfAny({","c, """"c, ControlChars.Cr, ControlChars.Lf}) >= 0 Then
+        Return """" & s.Replace("""", """""") & """"
+      End If
+      Return s
+    End Function
 
     Private Function GetFileNamePrefix() As String
       ' Example: Kind Original with device name "Line1" gives "Original Line1 ". Other kinds add
