@@ -347,7 +347,7 @@ Friend NotInheritable Class OutputView
             Sub(io)
                 ' The device type is checked only once the read has finished, so a read that
                 ' returns under a different device type is discarded and not applied.
-                Dim device = CType(_app.CurrentDevice, Device)
+                Dim device = TryCast(_app.CurrentDevice, Device)
                 If device Is Nothing Then
                     MessageBox.Show("Could not read I/O configuration because the wrong device type was selected.", PathHelper.MessageBoxTitle, MessageBoxButton.OK, MessageBoxImage.Error)
                     Return
@@ -358,7 +358,7 @@ Friend NotInheritable Class OutputView
     End Sub
 
     Private Sub WriteIo(sender As Object, e As RoutedEventArgs)
-        Dim device = CType(_app.CurrentDevice, Device)
+        Dim device = TryCast(_app.CurrentDevice, Device)
         If device Is Nothing Then
             MessageBox.Show("Could not write I/O configuration because the wrong device type was selected.", PathHelper.MessageBoxTitle, MessageBoxButton.OK, MessageBoxImage.Error)
             Return
