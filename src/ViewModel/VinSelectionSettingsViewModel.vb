@@ -72,7 +72,7 @@ Friend NotInheritable Class VinSelectionSettingsViewModel
 
             ' MatchIndex is 1-based. For example, MatchIndex 3 with MatchValue "A?B" selects
             ' positions 3 and 5, which are list items 2 and 4.
-            For i As Integer = 0 To Math.Min(selection.MatchValue.Length, MatchCharacters.Count) - 1
+            For i As Integer = Math.Max(0, 1 - selection.MatchIndex) To Math.Min(selection.MatchValue.Length, MatchCharacters.Count - selection.MatchIndex + 1) - 1
                 MatchCharacters(i + selection.MatchIndex - 1).Selected = selection.MatchValue(i) <> "?"c
             Next
         Finally
