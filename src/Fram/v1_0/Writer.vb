@@ -228,13 +228,11 @@ Namespace Fram.v1_0
                                                                 buffer(33) = CByte(t.SnugTorqueDetectionDelay.TotalSeconds * 10.0R)
                                                                 buffer(34) = CByte(t.RundownErrorDetection.TotalSeconds * 10.0R)
                                                                 BitConverter2.WriteUInt16(buffer, 35, t.MotorSpeedImpacting)
-                                                                ' Torque is stored ×10 in 4-byte fields. Because
-                                                                ' Convert.ToUInt16 limits the value to 0–65535, the
-                                                                ' upper two bytes are always zero. For example, 12.3
-                                                                ' is written as 123.
-                                                                BitConverter2.WriteUInt32(buffer, 37, Convert.ToUInt16(t.ShutoffTorque * 10))
-                                                                BitConverter2.WriteUInt32(buffer, 41, Convert.ToUInt16(t.TorqueMax * 10))
-                                                                BitConverter2.WriteUInt32(buffer, 45, Convert.ToUInt16(t.TorqueMin * 10))
+                                                                ' Torque is stored ×10 in 4-byte fields. For example,
+                                                                ' 12.3 is written as 123.
+                                                                BitConverter2.WriteUInt32(buffer, 37, Convert.ToUInt32(t.ShutoffTorque * 10))
+                                                                BitConverter2.WriteUInt32(buffer, 41, Convert.ToUInt32(t.TorqueMax * 10))
+                                                                BitConverter2.WriteUInt32(buffer, 45, Convert.ToUInt32(t.TorqueMin * 10))
                                                                 BitConverter2.WriteUInt32(buffer, 49, t.RundownAngleMax)
                                                                 BitConverter2.WriteUInt32(buffer, 53, t.AngleMax)
                                                                 BitConverter2.WriteUInt32(buffer, 57, t.RundownAngleMin)
