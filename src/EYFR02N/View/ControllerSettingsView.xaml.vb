@@ -36,6 +36,7 @@ Friend NotInheritable Class ControllerSettingsView
     Private Sub ControllerSettingsView_Unloaded(sender As Object, e As RoutedEventArgs) Handles Me.Unloaded
         ' Stopping on unload ends the ticks while the view is not shown.
         _timer.Stop()
+        RemoveHandler _timer.Tick, AddressOf UpdateTime
     End Sub
 
     Private Sub ReadSettings(sender As Object, e As RoutedEventArgs)
