@@ -185,7 +185,7 @@ Partial Friend Class OutputView
 	End Sub
 
 	Private Function GetCurrentDevice() As Device2N
-		Return _app.CurrentDevice
+		Return TryCast(_app.CurrentDevice, Device2N)
 	End Function
 
 	Private Sub SelectOperator(sender As Object, e As RoutedEventArgs)
