@@ -139,10 +139,12 @@ Namespace EYFR02_1.View
                     If invalidParam.Count > 0 Then errors.Add(String.Format("Parameter {0}", String.Join(", ", invalidParam)))
                     Dim invalidJobs = SyncItemHelper.Jobs(invalidItems).ToList()
                     If invalidJobs.Count > 0 Then errors.Add(String.Format("Job {0}", String.Join(", ", invalidJobs)))
-                    If device.Settings.HasError Then errors.Add("General Settings")
-                    If device.AcopSettings.HasError Then errors.Add("ACOP Settings")
-                    If device.ToolsNetSettings.HasError Then errors.Add("ToolsNet Settings")
-                    If device.EipSettings.HasError Then errors.Add("EtherNet/IP Settings")
+                    If invalidItems.Contains(SyncItem.MakeQualifierSettings()) Then
+                        If device.Settings.HasError Then errors.Add("General Settings")
+                        If device.AcopSettings.HasError Then errors.Add("ACOP Settings")
+                        If device.ToolsNetSettings.HasError Then errors.Add("ToolsNet Settings")
+                        If device.EipSettings.HasError Then errors.Add("EtherNet/IP Settings")
+                    End If
                     MessageBox.Show(String.Join(Environment.NewLine, errors), PathHelper.MessageBoxTitle, MessageBoxButton.OK, MessageBoxImage.Error)
                     Return False
                 End If

@@ -158,21 +158,24 @@ Partial Friend NotInheritable Class DeviceSyncWindow
                 End If
 
                 ' The qualifier item has no number to list above, so its failure shows up through
-                ' these section names. They are checked on the device directly.
-                If device.Settings.HasError Then
-                    message2.Add("General Settings")
-                End If
-                If device.AcopSettings.HasError Then
-                    message2.Add("ACOP Settings")
-                End If
-                If device.ToolsNetSettings.HasError Then
-                    message2.Add("ToolsNet Settings")
-                End If
-                If device.EipSettings.HasError Then
-                    message2.Add("EtherNet/IP Settings")
-                End If
-                If device.ProfinetSettings.HasError Then
-                    message2.Add("Profinet Settings")
+                ' these section names. They are checked on the device directly, when that item is
+                ' selected.
+                If haveError.Contains(SyncItem.MakeQualifierSettings()) Then
+                    If device.Settings.HasError Then
+                        message2.Add("General Settings")
+                    End If
+                    If device.AcopSettings.HasError Then
+                        message2.Add("ACOP Settings")
+                    End If
+                    If device.ToolsNetSettings.HasError Then
+                        message2.Add("ToolsNet Settings")
+                    End If
+                    If device.EipSettings.HasError Then
+                        message2.Add("EtherNet/IP Settings")
+                    End If
+                    If device.ProfinetSettings.HasError Then
+                        message2.Add("Profinet Settings")
+                    End If
                 End If
                 Dim message2String = String.Join(Environment.NewLine, message2)
                 MessageBox.Show(message2String, PathHelper.MessageBoxTitle, MessageBoxButton.OK, MessageBoxImage.Error)
