@@ -229,8 +229,8 @@ Friend NotInheritable Class JobEditView
         End If
 
         Dim i = currentJob.Steps.IndexOf(step_)
-        ' The last step has no place to go and stays where it is.
-        If i < currentJob.Steps.Count - 1 Then
+        ' The last step has no place to go and stays where it is, as does a step of another job.
+        If i >= 0 AndAlso i < currentJob.Steps.Count - 1 Then
             currentJob.Steps.Move(i, i + 1)
         End If
     End Sub
@@ -255,7 +255,8 @@ Friend NotInheritable Class JobEditView
             Return False
         End If
 
-        Return currentJob.Steps.IndexOf(step_) < currentJob.Steps.Count - 1
+        Dim i = currentJob.Steps.IndexOf(step_)
+        Return i >= 0 AndAlso i < currentJob.Steps.Count - 1
     End Function
 #End Region
 
