@@ -45,10 +45,12 @@ Partial Public Class EditContainer
 
    ''' <summary>
    ''' The stored file name is reused unless Save As was chosen or the name is blank. Cancelling the
-   ''' dialog aborts without writing. This assumes CurrentDeviceAddress is set.
+   ''' dialog aborts without writing. With no CurrentDeviceAddress, as for the device shown at
+   ''' start, the name is blank.
    ''' </summary>
    Private Sub Save(showDialog As Boolean)
-      Dim fileName As String = _app.CurrentDeviceAddress.FileName
+      Dim fileName As String = Nothing
+      If _app.CurrentDeviceAddress IsNot Nothing Then fileName = _app.CurrentDeviceAddress.FileName
       If showDialog OrElse String.IsNullOrWhiteSpace(fileName) Then
          Dim sfd As New SaveFileDialog
          sfd.Title = "Save Configuration"
