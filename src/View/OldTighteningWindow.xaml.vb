@@ -32,6 +32,13 @@ Namespace View
       DataContext = viewModel
     End Sub
 
+    Private Sub OldTighteningWindow_Closed(sender As Object, e As EventArgs) Handles Me.Closed
+      If _tighteningOperation IsNot Nothing Then
+        _tighteningOperation.Dispose()
+        _tighteningOperation = Nothing
+      End If
+    End Sub
+
     Public Shared ReadOnly Property ReadGraphCommand As ICommand
       Get
         Return _readGraphCommand
