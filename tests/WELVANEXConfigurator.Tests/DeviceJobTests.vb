@@ -200,6 +200,11 @@ Public Class DeviceJobTests
                          (RcpCommand.SetEip, Eip), (RcpCommand.SetToolsnetNetwork, ToolsNet26))
             AssertTimeWritten(s)
         End Using
+        ' Without the ToolsNet command the read fails instead of reporting the settings read so far.
+        Using s As New StandIn(SettingsRows(12))
+            Dim ex = Assert.Throws(Of RcpCommandFailedException)(Sub() s.Run(New EYFR02N.RCP.ReadSettingsOperation(New RcpDeviceContext())))
+            Assert.Equal((RcpCommand.LoadToolsNetCommand, CByte(1)), (ex.Command, ex.Code))
+        End Using
     End Sub
 
 #End Region
@@ -260,6 +265,11 @@ Public Class DeviceJobTests
             Assert.Equal((Model.Events.EventSource.Input, False), (pw.Source, pw.IsDefault))
             Assert.Equal({3, 2, 1}, s.Requests(RcpCommand.Event).Select(Function(r) CInt(BitConverter.ToUInt16(r.Data, 0))))
         End Using
+        ' An event too short to parse fails every read: one retry from the top, then the read fails.
+        Using s As New StandIn($"44 1 - -> 00 {Hex(3US, 1US)}", "45 1 - -> 00 0E000000")
+            Assert.ThrowsAny(Of ArgumentException)(Sub() s.Run(New EventOperation(New RcpDeviceContext())))
+            Assert.Equal({3, 3}, s.Requests(RcpCommand.Event).Select(Function(r) CInt(BitConverter.ToUInt16(r.Data, 0))))
+        End Using
     End Sub
 
     ''' <summary>A tightening record of revision 7.</summary>
@@ -281,6 +291,12 @@ Public Class DeviceJobTests
             Dim t7 = read(1)
             Assert.Equal((305, "Wheel nut", "TS-77", True, 15.34D, 45UI, TimeSpan.FromSeconds(2.5), True, 500UI, CUShort(42), "VIN123"),
                          (t7.JobNumber, t7.ParameterName, t7.ToolSerialNumber, t7.Ok, t7.Torque, t7.Angle, t7.RunDuration, t7.HasGraph, t7.RundownAngle, t7.NumberOfPulses, t7.VIN))
+        End Using
+        ' Failures at the first and at the last index: reading goes on at 6 and then completes.
+        Using s As New StandIn($"41 1 00000000 -> 80 {Hex(5UI, 7UI)}", "40 7 05000000 -> 05", $"40 7 06000000 -> 00 {Hex(TighteningRecord(6))}", "40 7 07000000 -> 05")
+            Dim results = s.Run(New OldTighteningOperation(New RcpDeviceContext()))
+            Assert.Equal(6UI, results.Skip(1).Single().Switch(Function(count) 0UI, Function(t) t.TighteningId))
+            Assert.Equal({5UI, 6UI, 7UI}, s.Requests(RcpCommand.Tightening).Select(Function(r) BitConverter.ToUInt32(r.Data, 0)))
         End Using
     End Sub
 

@@ -206,7 +206,7 @@ Public Class FileRoundTripTests
                 t.Unit = TorqueUnit.FtLb : t.NoLoadSpeed = 2000 : t.RetighteningPrevention = TimeSpan.FromSeconds(1.5)
                 t.SoftStartDuration = TimeSpan.FromSeconds(0.5) : t.SnugTorqueDetectionDelay = TimeSpan.FromSeconds(2.5)
                 t.RundownErrorDetection = TimeSpan.FromSeconds(1.5) : t.SocketLength = SocketLength.Medium
-                t.TorqueMultiplier = 12.5D : t.TorqueOffset = -0.5D : t.ShutoffTorque = 50D + p.Number : t.TorqueMax = 90.5D : t.TorqueMin = 40D
+                t.TorqueMultiplier = 12.5D : t.TorqueOffset = -0.5D : t.ShutoffTorque = 50D + p.Number : t.TorqueMax = 6590.5D : t.TorqueMin = 40D
                 t.RundownAngleMax = 720 : t.AngleMax = 360 : t.RundownAngleMin = 10 : t.AngleMin = 20 : t.ShutoffImpacts = 3
                 t.SnugDT = 12.25D : t.SnugAngle = 30 : t.SeatingDetection = SeatingDetection.Graph : t.SendGraph = SendGraph.Reject
                 t.FunctionFlag = &HA5 : t.FunctionFlag2 = 0 : t.RehitTime = TimeSpan.FromSeconds(0.5) : t.SnugTorqueDetectionLevel = 7
@@ -239,9 +239,11 @@ Public Class FileRoundTripTests
         inputs.Add(New InputField(InputFieldType.StopOperation) With {.Board = 1, .Position = 16, .MinInactiveTime = TimeSpan.FromMilliseconds(1230)})
         inputs.Add(New BinaryInputField(InputFieldType.JobSelectBinary, 3) With {.Board = 1, .Position = 4})
         inputs.Add(New IndexedInputField(InputFieldType.ToolAccept, 18) With {.Board = 0, .Position = 8})
+        inputs.Add(New BinaryInputField(InputFieldType.VerifyToolBinary, 3) With {.Board = 2, .Position = 1, .Offset = 5})
         outputs.Add(New IndexedOutputField(OutputFieldType.ToolActive, 2) With {.Board = 0, .Position = 12, .Latched = True})
         outputs.Add(New OutputField(OutputFieldType.OperationComplete) With {.Board = 2, .Position = 1, .Duration = TimeSpan.FromMilliseconds(750), .NormallyClosed = True})
         outputs.Add(New BinaryOutputField(OutputFieldType.JobActiveBinary, 3) With {.Board = 1, .Position = 5})
+        outputs.Add(New BinaryOutputField(OutputFieldType.ToolActiveBinary, 2) With {.Board = 2, .Position = 3, .Offset = 70})
         vins.Add(New VinSelection With {.ItemType = ItemType.Job, .ItemNumber = 4, .Batch = 2, .MatchIndex = 3, .MatchValue = "1FT"})
         vins.Add(New VinSelection With {.ItemType = ItemType.Parameter, .ItemNumber = 9, .Batch = 1, .MatchIndex = 11, .MatchValue = "X7"})
     End Sub
