@@ -364,7 +364,7 @@ Public Class Application
         ''' 7.
         ''' </summary>
         Protected Overrides Function Execute(methods As IProtocolOperationMethods, cancellationToken As CancellationToken, progress As Action(Of Byte())) As Task
-            Dim completion = methods.SendCommand(Context.BuildCommand(CType(&H6, RcpCommand)), cancellationToken) _
+            Dim completion = methods.SendCommand(Context.BuildCommand(RcpCommand.ReadMac), cancellationToken) _
             .ContinueWith(Function(t As Task(Of Byte()))
 
                               ' Any other reply, or a cancelled or failed send, yields six zero
@@ -483,7 +483,7 @@ Public Class Application
 
         _settings.RecentDevices.Insert(0, address)
         ' Keeps the 10 most recent entries; adding an 11th distinct entry drops the oldest.
-        While _settings.RecentDevices.Count > 10
+        While _settings.RecentDevices.Count > ApplicationSettings.MaxRecentDevices
             _settings.RecentDevices.RemoveAt(_settings.RecentDevices.Count - 1)
         End While
     End Sub

@@ -12,7 +12,7 @@ Public NotInheritable Class BatchCompleteConverter
         If tighteningResult Is Nothing Then Return DependencyProperty.UnsetValue
         ' Returns a Boolean that is True once Count reaches Batch: 5 of 5 and 6 of 5 give True, 4
         ' of 5 gives False. A Batch of 0 is always True.
-        Return CUInt(tighteningResult.Count) >= CUInt(tighteningResult.Batch)
+        Return tighteningResult.Count >= tighteningResult.Batch
     End Function
     Public Function ConvertBack(value As Object, targetType As Type, parameter As Object, culture As System.Globalization.CultureInfo) As Object Implements System.Windows.Data.IValueConverter.ConvertBack
         ' Bindings using this converter must be one-way; a two-way binding throws when the target

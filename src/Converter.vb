@@ -16,7 +16,7 @@ Public NotInheritable Class IoOperatorVisibilityConverter
         If ioItem Is Nothing Then Return DependencyProperty.UnsetValue
         Dim interfaceUsed As Boolean
         ' Type 0 reads Code as an input field, and any other Type reads it as an output field.
-        If ioItem.Type = 0 Then
+        If ioItem.Type = ViewModel.IoType.Input Then
             interfaceUsed = UsesInterface(CType(ioItem.Code, Model.IO.InputFieldType))
         Else
             interfaceUsed = UsesInterface(CType(ioItem.Code, Model.IO.OutputFieldType))

@@ -49,13 +49,13 @@ Friend NotInheritable Class EnumExtension
         If _order Is Nothing OrElse _order.Length = 0 Then
             Return EnumDescription.DescribeAll(_type)
         Else
-            Dim descrption As New List(Of EnumDescription.DescribedEnumerationMember)()
+            Dim descriptions As New List(Of EnumDescription.DescribedEnumerationMember)()
             ' Each Order item must be a boxed enum value; strings are rejected by Describe. Order
             ' is used as given and EnumType is ignored.
             For Each value In _order
-                descrption.Add(EnumDescription.Describe(value))
+                descriptions.Add(EnumDescription.Describe(value))
             Next
-            Return descrption.ToArray()
+            Return descriptions.ToArray()
         End If
     End Function
 End Class

@@ -15,10 +15,10 @@ Friend Module FramSerializer
         Dim framReader As New Reader(stream)
 
         Dim counters = framReader.ReadCounters()
-        Dim setting = framReader.ReadSettings()
+        Dim settingsAndVersion = framReader.ReadSettings()
 
-        Dim settings = setting.Item1
-        Dim fileVersion = setting.Item2
+        Dim settings = settingsAndVersion.Item1
+        Dim fileVersion = settingsAndVersion.Item2
 
         Dim result As New Device(settings.Qualifier, settings.Acop, settings.Eip, settings.ToolsNet, settings.Pfcs, settings.Profinet)
 
@@ -55,7 +55,7 @@ Friend Module FramSerializer
         Else
             ' Input tools are numbered from 17, because the parser index starts at 1.
             ReadItems(framReader, result.InputTools, 8, Function(r, i)
-                                                            Dim inputTool = r.ReadTool(i + 16, ToolGroup.Input, fileVersion)
+                                                            Dim inputTool = r.ReadTool(i + Device.NumberOfTools, ToolGroup.Input, fileVersion)
                                                             inputTool.Type = ToolType.Input
                                                             Return inputTool
                                                         End Function)

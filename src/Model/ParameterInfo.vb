@@ -1102,9 +1102,9 @@ Public MustInherit Class ParameterInfo
         ''' SnugTorque mode, makes CUInt throw OverflowException.
         ''' </summary>
         Private Function CalculateSnugDTSendValue() As UInteger
-            Dim topA = CLng(_snugDT * 100D)
-            Dim offB = CInt(_torqueOffset * 100)
-            Dim multC = CUInt(_torqueMultiplier * 100)
+            Dim snugScaled = CLng(_snugDT * 100D)
+            Dim offsetScaled = CInt(_torqueOffset * 100)
+            Dim multiplierScaled = CUInt(_torqueMultiplier * 100)
 
             Select Case _seatingDetection
                 Case SeatingDetection.PulseStart
@@ -1112,11 +1112,11 @@ Public MustInherit Class ParameterInfo
                     ' no calibration and no clamp.
                     Return CUInt(_snugDT * 100D)
                 Case SeatingDetection.Graph
-                    ' Worked example: SnugDT 10 and TorqueMultiplier 20 give topA 1000 and multC
-                    ' 2000. Then 1000 * 81920 \ 2000 = 40960, and (40960 + 5) \ 10 = 4096. A multC
-                    ' of 0 (multiplier below 0.005) throws DivideByZeroException here and in the
-                    ' SnugTorque branch.
-                    Dim result As UInteger = CUInt(topA * 81920UI \ multC)
+                    ' Worked example: SnugDT 10 and TorqueMultiplier 20 give snugScaled 1000 and
+                    ' multiplierScaled 2000. Then 1000 * 81920 \ 2000 = 40960, and (40960 + 5) \ 10 =
+                    ' 4096. A multiplierScaled of 0 (multiplier below 0.005) throws DivideByZeroException
+                    ' here and in the SnugTorque branch.
+                    Dim result As UInteger = CUInt(snugScaled * 81920UI \ multiplierScaled)
                     ' Adding 5 before dividing by 10 rounds the tenfold intermediate value half up
                     ' instead of truncating it.
                     result += 5UI
@@ -1130,7 +1130,7 @@ Public MustInherit Class ParameterInfo
                     ' 40960 \ (2000 * 5) = 3276, then (3276 + 5) \ 10 = 328. The difference is
                     ' converted with CUInt, so SnugDT below TorqueOffset would throw
                     ' OverflowException.
-                    Dim result As UInteger = CUInt(topA - offB) * 40960UI \ (multC * 5UI)
+                    Dim result As UInteger = CUInt(snugScaled - offsetScaled) * 40960UI \ (multiplierScaled * 5UI)
                     result += 5UI
                     result \= 10UI
                     If result > 524287 Then result = 524287

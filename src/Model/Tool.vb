@@ -138,7 +138,7 @@ Namespace Model
 		End Property
 
 		''' <summary>
-		''' A current device is required. Any kind other than Device1 is cast to MPDevice, so a
+		''' A current device is required. Any kind other than WELVANEX is cast to MPDevice, so a
 		''' device of another type throws InvalidCastException.
 		''' </summary>
 		Private Shared Function GetInputs() As IList(Of InputField)

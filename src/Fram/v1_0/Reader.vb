@@ -251,7 +251,7 @@ Namespace Fram.v1_0
                 ' From minor 18 the address is 64 bits. Bits 0-15 come from offset 1, bits 16-31
                 ' from offset 86 and bits 32-63 from offset 88. For example, 0x0001, 0x0002 and
                 ' 0x00000003 give 0x0000000300020001.
-                tool.Address = CULng(tool.Address) Or (CULng(BitConverter.ToUInt16(buffer, 86)) << 16) Or (CULng(BitConverter.ToUInt32(buffer, 88)) << 32)
+                tool.Address = tool.Address Or (CULng(BitConverter.ToUInt16(buffer, 86)) << 16) Or (CULng(BitConverter.ToUInt32(buffer, 88)) << 32)
             End If
 
             Return tool
@@ -450,7 +450,7 @@ Namespace Fram.v1_0
 
             ' There are 16 slots of two bytes from offset 26: a parameter number, then a batch
             ' count. The last slot ends at byte 57.
-            For i = 0 To 15
+            For i = 0 To Model.Group.MaxNumberOfParameters - 1
                 Dim parameter = New GroupParameter()
                 Dim parameterNumber As Byte = buffer(26 + i * 2)
                 If parameterNumber = 0 Then
@@ -493,7 +493,7 @@ Namespace Fram.v1_0
             Dim stepTotal As Integer = buffer(26)
             ' With the cap of 30, the highest i is 30. Its flag byte is at 29 + 120 = 149, inside
             ' the 256-byte chunk.
-            If stepTotal > 30 Then Throw New ArgumentException(String.Format("Too many steps in job {0}.", number))
+            If stepTotal > Model.Job.MaxNumberOfSteps Then Throw New ArgumentException(String.Format("Too many steps in job {0}.", number))
             For i = 0 To stepTotal
                 Dim itemIndex As Byte = buffer(27 + i * 4)
                 Dim [step] = New JobStep()

@@ -190,7 +190,7 @@ Namespace Fram.v1_0
             buffer(1) = 0
             BitConverter2.WriteString(buffer, 2, parameter.Name, 25)
             buffer(27) = parameter.Batch
-            Dim options = CInt(0)
+            Dim options As Integer = 0
             ' This bit is inverted: it is set when the parameter does not lock on batch.
             If Not parameter.LockOnBatch Then options = options Or 1
             ' Noks starts at bit 3, and bit 7 is HasSubItemChanges. CByte throws if the combined
@@ -276,7 +276,7 @@ Namespace Fram.v1_0
             End If
 
             BitConverter2.WriteString(buffer, 0, group.Name, 25)
-            Dim options = CInt(0)
+            Dim options As Integer = 0
             ' Bit 0 is set when the group does not lock on done. Bit 1 is batch on parameter and
             ' bit 2 is free. Noks starts at bit 3 and bit 7 is HasSubItemChanges.
             If Not group.LockOnDone Then options = options Or 1
@@ -289,9 +289,9 @@ Namespace Fram.v1_0
             ' Entries are two bytes each, starting at 26. Only 47 entries, at indexes 0 to 46, fit
             ' before the date stamp at 120.
             For i As Integer = 0 To group.Parameters.Count - 1
-                Dim params = group.Parameters(i)
-                buffer(26 + i * 2) = CByte(Model.NamedModelBase.NumberIfNotNull(params.Parameter))
-                buffer(27 + i * 2) = params.Batch
+                Dim groupParameter = group.Parameters(i)
+                buffer(26 + i * 2) = CByte(Model.NamedModelBase.NumberIfNotNull(groupParameter.Parameter))
+                buffer(27 + i * 2) = groupParameter.Batch
             Next
 
             WriteChunk(buffer)
@@ -306,7 +306,7 @@ Namespace Fram.v1_0
             End If
 
             BitConverter2.WriteString(buffer, 0, job.Name, 25)
-            Dim options = CInt(0)
+            Dim options As Integer = 0
             If Not job.LockOnDone Then options = options Or 1
             If job.BatchOnParameter Then options = options Or 2
             options = options Or CInt(job.Noks) << 3

@@ -19,7 +19,7 @@ Public NotInheritable Class FirmwareUpdate
     Public Sub New(ByVal timestamp As DateTime, ByVal source As EventSource, ByVal status As Byte, ByVal data() As Byte)
         MyBase.New(EventType.FirmwareUpdate, timestamp, source, status, data)
         If data Is Nothing Then Throw New ArgumentNullException("data")
-        If data.Length < 4 Then Throw New ArgumentException("Not enough event data", "data")
+        If data.Length < DataLength Then Throw New ArgumentException("Not enough event data", "data")
     End Sub
     ''' <summary>
     ''' Gets the display name of the event.

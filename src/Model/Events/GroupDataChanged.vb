@@ -11,7 +11,7 @@ Namespace Model.Events
             ' These checks run after MyBase.New, so the base receives the array before it is
             ' validated. Bytes after the first are accepted and ignored.
             If data Is Nothing Then Throw New ArgumentNullException("data")
-            If data.Length < 1 Then Throw New ArgumentException("Not enough event data", "data")
+            If data.Length < DataLength Then Throw New ArgumentException("Not enough event data", "data")
         End Sub
         Public Overrides ReadOnly Property DisplayName As String
             Get

@@ -10,7 +10,7 @@ Public Class JobDataChanged
         MyBase.New(EventType.JobDataChanged, timestamp, source, status, data)
         If data Is Nothing Then Throw New ArgumentNullException("data")
         ' Longer payloads pass; only the first byte is read.
-        If data.Length < 1 Then Throw New ArgumentException("Not enough event data", "data")
+        If data.Length < DataLength Then Throw New ArgumentException("Not enough event data", "data")
     End Sub
     Public Overrides ReadOnly Property DisplayName As String
         Get

@@ -19,18 +19,18 @@ Public MustInherit Class NetworkConnectionBase
     Public ReadOnly Property RemoteIp() As IPAddress
         Get
             ' The bytes are used in stored order, e.g. C0 A8 00 01 gives 192.168.0.1.
-            Dim a(3) As Byte
-            Array.Copy(Data, 0, a, 0, 4)
-            Return New IPAddress(a)
+            Dim addressBytes(3) As Byte
+            Array.Copy(Data, 0, addressBytes, 0, 4)
+            Return New IPAddress(addressBytes)
         End Get
     End Property
     Public ReadOnly Property RemoteMac() As Byte()
         Get
             ' A new array is returned on each call, so callers can change it without altering
             ' Data.
-            Dim a(5) As Byte
-            Array.Copy(Data, 4, a, 0, 6)
-            Return a
+            Dim macBytes(5) As Byte
+            Array.Copy(Data, 4, macBytes, 0, 6)
+            Return macBytes
         End Get
     End Property
     Public ReadOnly Property Protocol() As Byte

@@ -9,7 +9,7 @@ Public NotInheritable Class ParameterDataChanged
     Public Sub New(ByVal timestamp As DateTime, ByVal source As EventSource, ByVal status As Byte, ByVal data() As Byte)
         MyBase.New(EventType.ParameterDataChanged, timestamp, source, status, data)
         If data Is Nothing Then Throw New ArgumentNullException("data")
-        If data.Length < 1 Then Throw New ArgumentException("Not enough event data", "data")
+        If data.Length < DataLength Then Throw New ArgumentException("Not enough event data", "data")
     End Sub
     Public Overrides ReadOnly Property DisplayName As String
         Get

@@ -46,13 +46,13 @@ Friend Module Reader
     End Sub
 
     ''' <summary>
-    ''' Each device record is 4 bytes: board, board type, and 2 ignored bytes.
+    ''' Each device record is 4 bytes: inputs, outputs, and 2 ignored bytes.
     ''' </summary>
     Private Function ReadDevice(binaryReader As BinaryReader) As IoDevice
-        Dim board As Byte = binaryReader.ReadByte()
-        Dim boardType As Byte = binaryReader.ReadByte()
+        Dim inputs As Byte = binaryReader.ReadByte()
+        Dim outputs As Byte = binaryReader.ReadByte()
         Call binaryReader.ReadInt16() ' unused
-        Return New IoDevice(board, boardType)
+        Return New IoDevice(inputs, outputs)
     End Function
 
     ''' <summary>

@@ -85,7 +85,7 @@ Namespace Model.Flash.IO
 
 
                                                                    Dim indexed = TryCast(i, IndexedInputField)
-                                                                   Dim offset As Byte = 0
+                                                                   Dim options As Byte = 0
 
                                                                    If indexed IsNot Nothing Then
                                                                        ' Tool indexes 17 to 24 become 1 to 8, so 20 is
@@ -102,7 +102,7 @@ Namespace Model.Flash.IO
                                                                        If binary IsNot Nothing Then
                                                                            If HasOffset(binary) Then
                                                                                'The lowest five offset bits are encoded together with the size (three bits), the remaining bits go into the flags
-                                                                               offset = CType((binary.Offset And &H60) >> 4, Byte)
+                                                                               options = CType((binary.Offset And &H60) >> 4, Byte)
                                                                                ' Only 3 bits are left for the width here, so a
                                                                                ' width above 7 loses its high bits.
                                                                                w.Write(CType((binary.NumberOfInputs And &H7) Or ((binary.Offset And &H1F) << 3), Byte))
@@ -115,8 +115,8 @@ Namespace Model.Flash.IO
                                                                    End If
 
                                                                    ' Flag bit 0 is ActiveLow.
-                                                                   If i.ActiveLow Then offset = offset Or CType(1, Byte)
-                                                                   w.Write(CType(offset, Byte))
+                                                                   If i.ActiveLow Then options = options Or CType(1, Byte)
+                                                                   w.Write(options)
                                                                    ' Times are stored in 10 ms units, so 250 ms is
                                                                    ' written as 25. The conversion rounds half to even,
                                                                    ' so 15 ms becomes 2. Anything above 655350 ms
@@ -146,7 +146,7 @@ Namespace Model.Flash.IO
                                                                      w.Write(CType(o.Operator, Byte))
 
                                                                      Dim indexed = TryCast(o, IndexedOutputField)
-                                                                     Dim offset As Byte = 0
+                                                                     Dim options As Byte = 0
                                                                      If indexed IsNot Nothing Then
                                                                          w.Write(CType(indexed.Index, Byte))
                                                                      Else
@@ -154,7 +154,7 @@ Namespace Model.Flash.IO
                                                                          If binary IsNot Nothing Then
                                                                              If HasOffset(binary) Then
                                                                                  'The lowest five offset bits are encoded together with the size (three bits), the remaining bits go into the flags
-                                                                                 offset = CType((binary.Offset And &H60) >> 3, Byte)
+                                                                                 options = CType((binary.Offset And &H60) >> 3, Byte)
                                                                                  w.Write(CType((binary.NumberOfOutputs And &H7) Or ((binary.Offset And &H1F) << 3), Byte))
                                                                              Else
                                                                                  w.Write(CType(binary.NumberOfOutputs, Byte))
@@ -166,10 +166,10 @@ Namespace Model.Flash.IO
 
                                                                      ' Flag bit 0 is NormallyClosed and flag bit 1 is
                                                                      ' Latched.
-                                                                     If o.NormallyClosed Then offset = offset Or CType(1, Byte)
-                                                                     If o.Latched Then offset = offset Or CType(2, Byte)
+                                                                     If o.NormallyClosed Then options = options Or CType(1, Byte)
+                                                                     If o.Latched Then options = options Or CType(2, Byte)
 
-                                                                     w.Write(CType(offset, Byte))
+                                                                     w.Write(options)
                                                                      ' Duration is stored in 10 ms units with the same
                                                                      ' rounding and the same 655350 ms limit as the input
                                                                      ' times. Each output entry is 8 bytes.
