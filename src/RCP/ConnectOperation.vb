@@ -17,7 +17,7 @@ Namespace RCP
         ) As Task
             ' The result is built from the given address, not from an address in the reply, and is
             ' passed to progress once.
-            Return Context.SendRevisedCommand(methods, cancellationToken, RcpCommand.Connect, CByte(4)) _
+            Return Context.SendRevisedCommand(methods, cancellationToken, RcpCommand.Connect, 4) _
                 .Then(Function(response As Byte())
                           Return DeviceInfo.FromRcpResponse(_address, response).Return()
                       End Function) _

@@ -68,7 +68,7 @@ Namespace RCP
             ' Each block has 17 fixed characters (5+3+2+3+4) followed by dataLength characters of
             ' value. This matches the 17 per coefficient in dataOffset.
             For _i = 1 To coeffCount
-                Dim index2 As Integer = ReadInteger(reader, 5),
+                Dim pid As Integer = ReadInteger(reader, 5),
                     dataLength As Integer = ReadInteger(reader, 3)
 
                 length += dataLength
@@ -80,9 +80,9 @@ Namespace RCP
 
                 Dim value As Integer = ReadInteger(reader, dataLength)
                 ' Only 2214 and 2213 are accepted. A repeated index overwrites the earlier value.
-                If index2 = 2214 Then
+                If pid = 2214 Then
                     probe1Index = value
-                ElseIf index2 = 2213 Then
+                ElseIf pid = 2213 Then
                     probe2Index = value
                 Else
                     Throw New ArgumentException("Unknown parameter field in graph.")
@@ -108,7 +108,7 @@ Namespace RCP
             ' Each block has 18 fixed characters (5+5+3+2+3) followed by dataLength characters.
             ' With no blocks, res stays TimeSpan.Zero. With two blocks, the second one wins.
             For _i = 1 To resCount
-                Dim index2 As Integer = ReadInteger(reader, 5),
+                Dim pid As Integer = ReadInteger(reader, 5),
                     unitIndex As Integer = ReadInteger(reader, 5),
                     dataLength As Integer = ReadInteger(reader, 3)
 
@@ -143,7 +143,7 @@ Namespace RCP
             Dim buffer As New List(Of Decimal)()
 
             Using input As New MemoryStream(data, dataOffset, bufferLength),
-                reader2 As New BinaryReader(input)
+                sampleReader As New BinaryReader(input)
 
                 ' Position < Length - 1 guarantees that two bytes remain for every sample.
                 While buffer.Count < count AndAlso input.Position < input.Length - 1
@@ -151,8 +151,8 @@ Namespace RCP
                     ' The bytes are swapped so that BitConverter on a little-endian machine reads
                     ' the big-endian value. It is signed, so the bytes FF FE give -2 before
                     ' scaling.
-                    sample(1) = reader2.ReadByte() ' Big-endian
-                    sample(0) = reader2.ReadByte()
+                    sample(1) = sampleReader.ReadByte() ' Big-endian
+                    sample(0) = sampleReader.ReadByte()
 
                     buffer.Add(New Decimal(BitConverter.ToInt16(sample, 0)) * scaling)
                 End While

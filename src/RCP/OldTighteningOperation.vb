@@ -89,7 +89,7 @@ Namespace RCP
                                                                                                            ' Every revision carries the same 4-byte index.
                                                                                                            ' BitConverter writes it in the machine's byte
                                                                                                            ' order.
-                                                                                                           Return Context.SendRevisedCommand(methods, cancellationToken, CByte(64), {
+                                                                                                           Return Context.SendRevisedCommand(methods, cancellationToken, RcpCommand.Tightening, {
                                                                                                                                                 Function() BitConverter.GetBytes(index),
                                                                                                                                                 Function() BitConverter.GetBytes(index),
                                                                                                                                                 Function() BitConverter.GetBytes(index),

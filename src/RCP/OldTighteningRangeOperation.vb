@@ -20,14 +20,14 @@ Namespace RCP
             ' The payload is four zero bytes. The limits arrive only inside an error response with
             ' code 0x80, so the continuation expects a faulted task. Any other error is rethrown.
             Return methods.SendCommand(Context.BuildCommand(RcpCommand.R_HeuristicTighteningRange, New Byte(3) {}), cancellationToken) _
-                  .ContinueWith(Sub(resp As Threading.Tasks.Task)
+                  .ContinueWith(Sub(sendTask As Threading.Tasks.Task)
                                     'the device answers with error code 0x80, which carries the limits
-                                    If resp.IsCanceled Then Throw New OperationCanceledException(cancellationToken)
-                                    If resp.Exception Is Nothing Then Throw New InvalidOperationException("The device did not return the tightening range in an error response.")
-                                    Dim error1 = TryCast(resp.Exception.Flatten().InnerException, RcpCommandFailedException)
-                                    If error1 Is Nothing OrElse error1.Code <> &H80 Then Throw resp.Exception
+                                    If sendTask.IsCanceled Then Throw New OperationCanceledException(cancellationToken)
+                                    If sendTask.Exception Is Nothing Then Throw New InvalidOperationException("The device did not return the tightening range in an error response.")
+                                    Dim failure = TryCast(sendTask.Exception.Flatten().InnerException, RcpCommandFailedException)
+                                    If failure Is Nothing OrElse failure.Code <> &H80 Then Throw sendTask.Exception
 
-                                    Dim data = error1.ErrorData
+                                    Dim data = failure.ErrorData
                                     ' ErrorData holds the lower limit in bytes 0-3 and the upper
                                     ' limit in bytes 4-7, in BitConverter byte order.
                                     Dim lower = BitConverter.ToUInt32(data, 0)

@@ -26,10 +26,10 @@ Namespace RCP
         ''' maximum of 1 keeps only the first byte.
         ''' </summary>
         Protected Shared Function CreateBufferWithFinalString(baseLength As Integer, final As String, maxStringLength As Integer) As Byte()
-            Dim description() = Encoding.UTF8.GetBytes(final)
-            Dim dataLength = Math.Min(description.Length, maxStringLength)
+            Dim finalBytes() = Encoding.UTF8.GetBytes(final)
+            Dim dataLength = Math.Min(finalBytes.Length, maxStringLength)
             Dim buffer(baseLength + dataLength - 1) As Byte
-            Array.Copy(description, 0, buffer, baseLength, dataLength)
+            Array.Copy(finalBytes, 0, buffer, baseLength, dataLength)
             Return buffer
         End Function
 

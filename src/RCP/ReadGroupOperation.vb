@@ -72,7 +72,7 @@ Namespace RCP
                           ' 16 fixed slots of (parameter index, batch) occupy bytes 2-33. Index 0
                           ' marks an empty slot; any other index is 1-based into
                           ' _device.Parameters.
-                          For i = 0 To 15
+                          For i = 0 To Model.Group.MaxNumberOfParameters - 1
                               Dim parameterIndex = data(pos)
                               Dim batch = data(pos + 1)
                               pos += 2

@@ -59,23 +59,23 @@ Namespace RCP
                           job.HasSubItemChanges = (data(1) And &H80) <> 0
                           ' At most 30 steps are parsed. Each step is 3 bytes: item, batch, flags.
                           Dim numSteps = data(2)
-                          If numSteps > 30 Then numSteps = 30
+                          If numSteps > Model.Job.MaxNumberOfSteps Then numSteps = Model.Job.MaxNumberOfSteps
                           Dim pos = 3
                           For i = 0 To numSteps - 1
-                              Dim step1 As New Model.JobStep()
+                              Dim jobStep As New Model.JobStep()
                               Dim stepItem = data(pos)
-                              step1.Batch = data(pos + 1)
+                              jobStep.Batch = data(pos + 1)
                               Dim flags = data(pos + 2)
                               pos += 3
                               If stepItem <> 0 Then
                                   ' Flag bit 0 selects a group only when the source has groups.
                                   ' Otherwise the 1-based item indexes parameters.
                                   If (flags And 1) <> 0 AndAlso _items.HasGroups Then
-                                      step1.Item = _items.Groups(stepItem - 1)
+                                      jobStep.Item = _items.Groups(stepItem - 1)
                                   Else
-                                      step1.Item = _items.Parameters(stepItem - 1)
+                                      jobStep.Item = _items.Parameters(stepItem - 1)
                                   End If
-                                  job.Steps.Add(step1)
+                                  job.Steps.Add(jobStep)
                               End If
                           Next
 

@@ -97,10 +97,10 @@ Namespace RCP
             End Select
         End Function
 
-        Private Sub ParseAnyResponse(param As Parameter, data As Byte())
+        Private Sub ParseAnyResponse(param As Parameter, response As Byte())
             ' ParamX data starts with tool type and response revision, so the common fields begin
             ' at byte 2.
-            Dim commandData = RcpDeviceContext.ExtractCommandData(data)
+            Dim commandData = RcpDeviceContext.ExtractCommandData(response)
             Using ms = New MemoryStream(commandData), reader As New BinaryReader(ms)
                 Dim [type] = CType(reader.ReadByte(), ToolType)
                 Dim responseRevision = reader.ReadByte()
@@ -118,8 +118,8 @@ Namespace RCP
 
         End Sub
 
-        Private Sub ParseBatteryResponse(param As Parameter, data As Byte())
-            Dim commandData = RcpDeviceContext.ExtractCommandData(data)
+        Private Sub ParseBatteryResponse(param As Parameter, response As Byte())
+            Dim commandData = RcpDeviceContext.ExtractCommandData(response)
             Using ms = New MemoryStream(commandData), reader As New BinaryReader(ms)
                 ' ParamB data has no type or revision header. It is always read as a revision 1
                 ' battery layout from byte 0.
@@ -193,10 +193,10 @@ Namespace RCP
             ' for example, 18 gives InputTools(1). Those lists must hold 16 and 8 entries.
             If toolIndex = 0 Then
                 param.Tool = Nothing
-            ElseIf toolIndex <= 16 Then
+            ElseIf toolIndex <= Model.Device.NumberOfTools Then
                 param.Tool = _tools.Tools(toolIndex - 1)
-            ElseIf toolIndex <= 16 + 8 Then
-                param.Tool = _tools.InputTools(toolIndex - 16 - 1)
+            ElseIf toolIndex <= Model.Device.NumberOfTools + Model.Device.NumberOfInputTools Then
+                param.Tool = _tools.InputTools(toolIndex - Model.Device.NumberOfTools - 1)
             Else
                 param.Tool = Nothing
             End If

@@ -30,8 +30,8 @@ Namespace RCP
             Dim acop As New AcopSettings
             Dim eip As New EipSettings
             Dim toolsnet As New ToolsNetSettings
-            Dim prof As New PfcsSettings
-            Dim profnet As New ProfinetSettings
+            Dim pfcs As New PfcsSettings
+            Dim profinet As New ProfinetSettings
 
             ' 13 matches the highest revision handled by the name-offset table below. A reply with
             ' a higher revision ends up in Case Else and throws.
@@ -175,30 +175,30 @@ Namespace RCP
                                       toolsnet.Retries = response(24)
                                       toolsnet.Enabled = response(25) <> 0
                                       ' The reply to this command is parsed by the next step into
-                                      ' the PFCS settings (prof).
+                                      ' the PFCS settings (pfcs).
                                       Return methods.SendCommand(Context.BuildCommand(RcpCommand.R_ToolsNetTcpIp, 1), cancellationToken)
                                   End Function) _
                             .ParseAndNextEvenIfUnsupported(
                                                                   Sub(pd As Byte())
-                                                                      prof.ServerAddress = BitConverter2.ReadIp(pd, 0)
+                                                                      pfcs.ServerAddress = BitConverter2.ReadIp(pd, 0)
                                                                       ' This block reads through BitConverter, which
                                                                       ' follows the host byte order, and not through
                                                                       ' BitConverter2 like the blocks above.
-                                                                      prof.SolicitedPort = BitConverter.ToUInt16(pd, 4)
-                                                                      prof.UnsolicitedPort = BitConverter.ToUInt16(pd, 12)
-                                                                      prof.SolicitedName = BitConverter2.ReadString(pd, 20, 4)
-                                                                      prof.UnsolicitedName = BitConverter2.ReadString(pd, 36, 4)
-                                                                      prof.AckTimeout = TimeSpan.FromSeconds(BitConverter.ToUInt16(pd, 52))
-                                                                      prof.KeepAlive = TimeSpan.FromSeconds(BitConverter.ToUInt16(pd, 54))
-                                                                      prof.Retries = pd(56)
+                                                                      pfcs.SolicitedPort = BitConverter.ToUInt16(pd, 4)
+                                                                      pfcs.UnsolicitedPort = BitConverter.ToUInt16(pd, 12)
+                                                                      pfcs.SolicitedName = BitConverter2.ReadString(pd, 20, 4)
+                                                                      pfcs.UnsolicitedName = BitConverter2.ReadString(pd, 36, 4)
+                                                                      pfcs.AckTimeout = TimeSpan.FromSeconds(BitConverter.ToUInt16(pd, 52))
+                                                                      pfcs.KeepAlive = TimeSpan.FromSeconds(BitConverter.ToUInt16(pd, 54))
+                                                                      pfcs.Retries = pd(56)
                                                                       ' Only bit 0 of each flag byte is used. Other bits
                                                                       ' set in bytes 57 to 62 are ignored.
-                                                                      prof.SolicitedEnabled = (pd(57) And &H1) <> 0
-                                                                      prof.UnsolicitedEnabled = (pd(58) And &H1) <> 0
-                                                                      prof.SolicitedAuto = (pd(59) And &H1) <> 0
-                                                                      prof.UnsolicitedAuto = (pd(60) And &H1) <> 0
-                                                                      prof.StoreResultsAcrossDowntime = (pd(61) And &H1) <> 0
-                                                                      prof.SingleSolicitedName = (pd(62) And &H1) <> 0
+                                                                      pfcs.SolicitedEnabled = (pd(57) And &H1) <> 0
+                                                                      pfcs.UnsolicitedEnabled = (pd(58) And &H1) <> 0
+                                                                      pfcs.SolicitedAuto = (pd(59) And &H1) <> 0
+                                                                      pfcs.UnsolicitedAuto = (pd(60) And &H1) <> 0
+                                                                      pfcs.StoreResultsAcrossDowntime = (pd(61) And &H1) <> 0
+                                                                      pfcs.SingleSolicitedName = (pd(62) And &H1) <> 0
                                                                   End Sub,
                                                                   Function() As Task(Of Byte())
                                                                       ' This reply fills ParameterNames(0..49) in the next
@@ -210,7 +210,7 @@ Namespace RCP
                                                                       ' Each of the 50 names takes 4 bytes, so the reply
                                                                       ' has to hold at least 200 bytes.
                                                                       For i = 0 To 49
-                                                                          prof.ParameterNames(i) = BitConverter2.ReadString(resp, i * 4, 4)
+                                                                          pfcs.ParameterNames(i) = BitConverter2.ReadString(resp, i * 4, 4)
                                                                       Next
                                                                   End Sub,
                                                                   Function() As Task(Of Byte())
@@ -221,7 +221,7 @@ Namespace RCP
                             .ParseAndNextEvenIfUnsupported(
                                                                   Sub(resp As Byte())
                                                                       For i = 0 To 49
-                                                                          prof.ParameterNames(i + 50) = BitConverter2.ReadString(resp, i * 4, 4)
+                                                                          pfcs.ParameterNames(i + 50) = BitConverter2.ReadString(resp, i * 4, 4)
                                                                       Next
                                                                   End Sub,
                                                                   Function() As Task(Of Byte())
@@ -229,13 +229,13 @@ Namespace RCP
                                                                   End Function) _
                             .ParseAndCompleteEvenIfUnsupported(
                                                                   Sub(pd As Byte())
-                                                                      profnet.Enabled = pd(0) <> 0
+                                                                      profinet.Enabled = pd(0) <> 0
                                                                   End Sub,
                                                                   Sub()
                                                                       ' This is the only call to progress. It happens
                                                                       ' after the ProfinetEnable reply, so callers never
                                                                       ' see partial settings.
-                                                                      progress.Invoke(New ControllerSettings(qual, acop, eip, toolsnet, prof, profnet))
+                                                                      progress.Invoke(New ControllerSettings(qual, acop, eip, toolsnet, pfcs, profinet))
                                                                   End Sub)
 
         End Function

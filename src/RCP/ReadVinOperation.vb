@@ -32,7 +32,7 @@ Namespace RCP
                     ' ParseSettings runs inside the progress callback, so the settings are parsed
                     ' again for every result the nested file read reports. Each report pairs them
                     ' with that collection.
-                    Return methods.ExecuteNestedOperation(New ReadVinFileOperatiaon(Context)).ToTaskWithProgress(
+                    Return methods.ExecuteNestedOperation(New ReadVinFileOperation(Context)).ToTaskWithProgress(
                         cancellationToken, Sub(vinSels) progress.Invoke(Tuple.Create(ParseSettings(vinResp), vinSels)))
                 End Function)
         End Function
@@ -51,7 +51,7 @@ Namespace RCP
         ''' <summary>
         ''' Reads file &amp;H1 and turns its bytes into VinSelection entries through VinReader.
         ''' </summary>
-        Private NotInheritable Class ReadVinFileOperatiaon
+        Private NotInheritable Class ReadVinFileOperation
             Inherits ReadFileOperation(Of ICollection(Of VinSelection))
 
             Public Sub New(context As RcpDeviceContext)

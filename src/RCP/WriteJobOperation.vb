@@ -31,20 +31,20 @@ Friend NotInheritable Class WriteJobOperation
         If _includeSubItems Then
             ' Each parameter is written once even if several steps use it; a non-group step whose
             ' item is not a Parameter makes DirectCast throw.
-            Dim stepNumbers = _job.Steps.Where(Function(js) Not js.IsGroup).Select(Function(js) DirectCast(js.Item, Parameter)) _
+            Dim parameterWrites = _job.Steps.Where(Function(js) Not js.IsGroup).Select(Function(js) DirectCast(js.Item, Parameter)) _
                 .Distinct(New NumberEqualityComparer()) _
                 .Select(Function(p) methods.ExecuteNestedOperation(New WriteParameterOperation(Context, p)))
-            Dim stepGroups = _job.Steps.Where(Function(js) js.IsGroup).Select(Function(js) DirectCast(js.Item, [Group])) _
+            Dim groupWrites = _job.Steps.Where(Function(js) js.IsGroup).Select(Function(js) DirectCast(js.Item, [Group])) _
                 .Distinct(New NumberEqualityComparer()) _
                 .Select(Function(g) methods.ExecuteNestedOperation(New WriteGroupOperation(Context, g)))
             ' Rx Concat runs the nested writes one at a time, all parameters before any group, so
             ' a group is written only after the parameters it may reference.
-            sendParams = stepNumbers.Concat(stepGroups).Concat()
+            sendParams = parameterWrites.Concat(groupWrites).Concat()
         End If
 
         ' The first bytes are a 3-byte header plus 3 per step, e.g. 4 steps give 3 + 12 = 15.
-        Dim stepCount = 3 * _job.NumberOfSteps
-        Dim buffer = CreateBufferWithFinalString(3 + stepCount, _job.Name, 25)
+        Dim stepBytes = 3 * _job.NumberOfSteps
+        Dim buffer = CreateBufferWithFinalString(3 + stepBytes, _job.Name, 25)
         ' CByte throws OverflowException for values above 255.
         buffer(0) = CByte(_job.Number)
         ' The option bit is set when the job does not lock on done.

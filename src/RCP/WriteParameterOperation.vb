@@ -193,9 +193,9 @@ Namespace RCP
             '     Ushort  Reserved               -             -
             '     Byte  Tool model                0-5           -           1:HSB-A3, 2:HSB-N3, 3:SBT-N3, 4:SBT, 5:EYF-Smart Battery-N3, 6:EYF-Impulse Screwdriver-N3
 
-            Dim finalString As Byte() = CreateBufferWithFinalString(12, _parameter.Name, 25)
+            Dim commonBytes As Byte() = CreateBufferWithFinalString(12, _parameter.Name, 25)
 
-            Using stream As New IO.MemoryStream(finalString)
+            Using stream As New IO.MemoryStream(commonBytes)
                 Using writer As New IO.BinaryWriter(stream)
 
                     ' Common data
@@ -213,7 +213,7 @@ Namespace RCP
 
             ' WriteNone writes only the non-socket common data, then zeros for the completion
             ' bits, reserved words and tool model.
-            Return Context.BuildCommand(RcpCommand.WriteNone, 1, finalString)
+            Return Context.BuildCommand(RcpCommand.WriteNone, 1, commonBytes)
 
         End Function
 
@@ -235,9 +235,9 @@ Namespace RCP
             ' Only revision 1 has a size; Execute always passes 1.
             If revision = 1 Then size = 11
 
-            Dim finalString As Byte() = CreateBufferWithFinalString(size, _parameter.Name, 25)
+            Dim commonBytes As Byte() = CreateBufferWithFinalString(size, _parameter.Name, 25)
 
-            Using stream As New IO.MemoryStream(finalString)
+            Using stream As New IO.MemoryStream(commonBytes)
                 Using writer As New IO.BinaryWriter(stream)
 
                     ' Common data
@@ -250,7 +250,7 @@ Namespace RCP
                 End Using
             End Using
 
-            Return Context.BuildCommand(RcpCommand.WriteInput, 1, finalString)
+            Return Context.BuildCommand(RcpCommand.WriteInput, 1, commonBytes)
 
         End Function
 

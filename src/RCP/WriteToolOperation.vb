@@ -31,7 +31,7 @@ Namespace RCP
         ''' </summary>
         Protected Overrides Function Execute(methods As IProtocolOperationMethods, cancellationToken As CancellationToken, progress As Action(Of Unit)) As Task
             Dim builders() As Func(Of Byte()) = { AddressOf BuildRevision1, AddressOf BuildRevision2, AddressOf BuildRevision3, AddressOf BuildRevision4, AddressOf BuildRevision5, AddressOf BuildRevision6 }
-            Return Context.SendRevisedCommand(methods, cancellationToken, CByte(33), builders)
+            Return Context.SendRevisedCommand(methods, cancellationToken, RcpCommand.WriteTool, builders)
         End Function
 
         ''' <summary>

@@ -26,7 +26,7 @@ Namespace RCP
         ''' file write reports progress.
         ''' </summary>
         Protected Overrides Function Execute(methods As IProtocolOperationMethods, cancellationToken As CancellationToken, progress As Action(Of Unit)) As Task
-            Return methods.SendCommand(Context.BuildCommand(CByte(97), BuildSettingsData()), cancellationToken).
+            Return methods.SendCommand(Context.BuildCommand(RcpCommand.WriteVin, BuildSettingsData()), cancellationToken).
                 Then(Function(t) methods.ExecuteNestedOperation(New WriteVinFileOperation(Context, _vins)).ToTaskWithProgress(cancellationToken, progress))
         End Function
 

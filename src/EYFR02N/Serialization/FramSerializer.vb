@@ -45,13 +45,13 @@ Namespace EYFR02N.Serialization
             ' offset, I/O and VIN data are read from the wrong place.
             stream.Seek(22016, System.IO.SeekOrigin.Current)
             ReadItems(reader, device.Jobs, 100, Function(r, i) r.ReadJob(i, device.Parameters, New List(Of Group)()))
-            Dim [date] = New Byte(8 - 1) {}
-            stream.Read([date], 0, [date].Length)
+            Dim offsetBytes = New Byte(8 - 1) {}
+            stream.Read(offsetBytes, 0, offsetBytes.Length)
             ' Eight bytes: byte 0 is the sign (non-zero means negative), bytes 1 to 4 the whole
             ' days as an Int32, then hours, minutes and seconds. For example, -1.02:30:00 is
             ' stored as 1, days 1, 2, 30, 0.
-            Dim timeOffset = New TimeSpan(BitConverter.ToInt32([date], 1), [date](5), [date](6), [date](7))
-            If Not [date](0) = 0 Then timeOffset = -timeOffset
+            Dim timeOffset = New TimeSpan(BitConverter.ToInt32(offsetBytes, 1), offsetBytes(5), offsetBytes(6), offsetBytes(7))
+            If Not offsetBytes(0) = 0 Then timeOffset = -timeOffset
             device.Settings.TimeOffset = timeOffset
 
             ReadIo(stream, device)

@@ -57,7 +57,7 @@ Friend NotInheritable Class WriteSettingsOperation
                 .Then(
                     Function(r) methods.SendCommand(Context.BuildCommand(RcpCommand.SetAcop, BuildAcopData(_settings.Acop)), cancellationToken)) _
                 .Then(
-                    Function(r) methods.SendCommand(Context.BuildCommand(RcpCommand.SetToolsNet, CByte(2), BuildToolsNetDataRev2(_settings.ToolsNet)), cancellationToken)) _
+                    Function(r) methods.SendCommand(Context.BuildCommand(RcpCommand.SetToolsNet, 2, BuildToolsNetDataRev2(_settings.ToolsNet)), cancellationToken)) _
                 .Then(
                     Function(r) _
                         methods _

@@ -11,10 +11,10 @@ Friend Module FramSerializer
         If stream Is Nothing Then Throw New ArgumentNullException("stream")
         If Not stream.CanRead Then Throw New ArgumentException("Stream must be readable.", "stream")
         Dim reader As New Reader(stream)
-        Dim ctrs = reader.ReadSharedCounters()
-        Dim sv = reader.ReadSettings()
-        Dim settings = sv.Item1
-        Dim version = sv.Item2
+        Dim counters = reader.ReadSharedCounters()
+        Dim settingsAndVersion = reader.ReadSettings()
+        Dim settings = settingsAndVersion.Item1
+        Dim version = settingsAndVersion.Item2
         ' Counters and settings are read before the version is known. Only major version 2 is
         ' accepted.
         If version.Major <> 2 Then Throw New ArgumentException("Invalid saved data version.")
@@ -22,7 +22,7 @@ Friend Module FramSerializer
         ReadItems(reader, result.Tools, 16, Function(r, i) reader.ReadTool(i, ToolGroup.PrimaryRadio))
         ' Zip pairs counters with tools by position and stops at the shorter list, so extra
         ' counters are ignored.
-        For Each z In result.Tools.Zip(ctrs.ToolCycle, Function(t, c) Tuple.Create(t, c))
+        For Each z In result.Tools.Zip(counters.ToolCycle, Function(t, c) Tuple.Create(t, c))
             z.Item1.CycleCount = z.Item2
         Next
         stream.Position += 1024 'RESERVED
@@ -37,15 +37,15 @@ Friend Module FramSerializer
         ' This absolute seek fixes where input tools start, whatever the skips above did.
         stream.Seek(1024 * 37, SeekOrigin.Begin)
         ReadItems(reader, result.InputTools, 8, Function(r, i)
-                                                    Dim t = reader.ReadTool(i + 16, ToolGroup.Input)
+                                                    Dim t = reader.ReadTool(i + MPDevice.NumberOfTools, ToolGroup.Input)
                                                     t.Type = ToolType.Input
                                                     Return t
                                                 End Function)
 
         stream.Seek(1024 * 53, SeekOrigin.Begin)
 
-        For jopNum As Int32 = 0 To 3
-            Dim op = result.Operators(jopNum)
+        For opNum As Int32 = 0 To 3
+            Dim op = result.Operators(opNum)
             ReadItems(reader, op.Jobs, 20, Function(r, jn) r.ReadJob(jn, op.Parameters))
         Next
 
@@ -95,7 +95,6 @@ Friend Module FramSerializer
             If chunk Is Nothing Then
                 Continue For
             End If
-            Dim size As Int32 = chunk.Length
             'Don't parse for now.
         Next
     End Sub

@@ -423,7 +423,7 @@ Namespace PELTALIN.Serialization.Fram.v2
 			' At most 30 steps. The loop runs from 0 to steps inclusive, so it reads steps + 1
 			' four-byte slots. With steps = 30, the last slot starts at 0x1B + 120 = 0x93, well
 			' inside the 256-byte record.
-			If steps > &H1E Then
+			If steps > WELVANEX.Configurator.Model.Job.MaxNumberOfSteps Then
 				Throw New ArgumentException(String.Format("Too many steps in job {0}.", number))
 			End If
 			For i As Integer = 0 To steps
@@ -431,16 +431,16 @@ Namespace PELTALIN.Serialization.Fram.v2
 				' marks an empty slot, which is skipped without adding a step.
 				Dim paramNumber As Byte = buffer(&H1B + i * 4)
 				If paramNumber <> 0 Then
-					Dim stepIndex As New WELVANEX.Configurator.Model.JobStep
+					Dim jobStep As New WELVANEX.Configurator.Model.JobStep
 					paramNumber -= 1
 					Dim unknown As Byte = buffer(&H1D + i * 4)
 					If paramNumber < parameters.Count Then
-						stepIndex.Item = parameters(paramNumber)
+						jobStep.Item = parameters(paramNumber)
 					Else
 						Throw New ArgumentException(String.Format("Invalid parameter number at step {0} in job {1}.", i + 1, number))
 					End If
-					stepIndex.Batch = buffer(&H1C + i * 4)
-					result.Steps.Add(stepIndex)
+					jobStep.Batch = buffer(&H1C + i * 4)
+					result.Steps.Add(jobStep)
 				End If
 			Next
 			Return result
