@@ -74,22 +74,22 @@ Namespace View
 		End Sub
 
 		Private Sub WriteSettings(sender As Object, e As RoutedEventArgs)
-			Dim _dev As Device = CType(_app.CurrentDevice, Device)
+			Dim currentDevice As Device = CType(_app.CurrentDevice, Device)
 			' If any of these four settings objects reports an error, the write is refused before
 			' anything is sent to the device.
-			If _dev.Settings.HasError OrElse _dev.AcopSettings.HasError OrElse _dev.EipSettings.HasError OrElse _dev.ToolsNetSettings.HasError Then
+			If currentDevice.Settings.HasError OrElse currentDevice.AcopSettings.HasError OrElse currentDevice.EipSettings.HasError OrElse currentDevice.ToolsNetSettings.HasError Then
 				MessageBox.Show($"Cannot write controller settings because some settings are invalid.",
 												PathHelper.MessageBoxTitle,
 												MessageBoxButton.OK, MessageBoxImage.Error)
 				Return
 			End If
 			_app.PerformOperation(Of System.Reactive.Unit)(1, New WriteSettingsOperation(_app.CurrentDeviceContext, _
-																														  New ControllerSettings(_dev.Settings,
-																																																			_dev.AcopSettings,
-																																																			_dev.EipSettings,
-																																																			_dev.ToolsNetSettings,
-																																						 _dev.PfcsSettings,
-								 _dev.ProfinetSettings))) _
+																														  New ControllerSettings(currentDevice.Settings,
+																																																			currentDevice.AcopSettings,
+																																																			currentDevice.EipSettings,
+																																																			currentDevice.ToolsNetSettings,
+																																						 currentDevice.PfcsSettings,
+								 currentDevice.ProfinetSettings))) _
 				 .Subscribe(Sub(u)
 								' Nothing to do
 							End Sub,
@@ -106,10 +106,10 @@ Namespace View
 		End Sub
 
 		Private Sub SetTimeNow(sender As Object, e As RoutedEventArgs)
-			Dim _dvm = TryCast(DataContext, DeviceViewModel)
-			If _dvm IsNot Nothing Then
+			Dim viewModel = TryCast(DataContext, DeviceViewModel)
+			If viewModel IsNot Nothing Then
 				' An offset of zero puts the shown time back to the current time.
-				_dvm.Settings.TimeOffset = TimeSpan.Zero
+				viewModel.Settings.TimeOffset = TimeSpan.Zero
 			End If
 		End Sub
 
@@ -122,22 +122,22 @@ Namespace View
 		End Sub
 
 		Private Sub EditPfcsParameterNames(sender As Object, e As RoutedEventArgs)
-			Dim _dvm = TryCast(DataContext, DeviceViewModel)
+			Dim viewModel = TryCast(DataContext, DeviceViewModel)
 			' Without a device view model, no dialog is opened.
-			If _dvm Is Nothing Then Return
-			Dim _dlg = New PfcsMachineNamesWindow With {
-				.DataContext = _dvm.PfcsSettings
+			If viewModel Is Nothing Then Return
+			Dim dialog = New PfcsMachineNamesWindow With {
+				.DataContext = viewModel.PfcsSettings
 			}
-			_dlg.ShowDialog()
+			dialog.ShowDialog()
 		End Sub
 
 		Private Sub SelectSerialPrintFields(sender As Object, e As RoutedEventArgs)
-			Dim _dvm = TryCast(DataContext, DeviceViewModel)
-			If _dvm Is Nothing Then Return
-			Dim _dlg = New SerialPrintFieldsWindow With {
-				.DataContext = _dvm.Settings
+			Dim viewModel = TryCast(DataContext, DeviceViewModel)
+			If viewModel Is Nothing Then Return
+			Dim dialog = New SerialPrintFieldsWindow With {
+				.DataContext = viewModel.Settings
 			}
-			_dlg.ShowDialog()
+			dialog.ShowDialog()
 		End Sub
 	End Class
 End Namespace

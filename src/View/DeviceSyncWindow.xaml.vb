@@ -128,7 +128,7 @@ Namespace View
                                                                    currentDevice.EipSettings.HasError OrElse
                                                                    currentDevice.ProfinetSettings.HasError,
                                                         Function() False,
-                                                        Function(number) currentDevice.InputTools(number - 16 - 1).HasError,
+                                                        Function(number) currentDevice.InputTools(number - Device.NumberOfTools - 1).HasError,
                                                         Function() False
                                                      )
                                                  End Function).ToList()
@@ -162,26 +162,25 @@ Namespace View
                 ' the deferred step after the write completes, so the device address is only
                 ' refreshed after a successful write. Defer makes the address be built from the
                 ' device state at that moment. Returning Empty adds no progress entries.
-                Dim pb = _app.PerformOperation(
+                Dim writeProgress = _app.PerformOperation(
                     1,
                     New SyncWriteOperation(_app.CurrentDeviceContext, items, currentDevice)
                 ).Do(Sub(x) Return, Sub(ex) Return, Sub() Return) _
                       .Concat(Observable.Defer(
                           Function()
                               '' Update current device file details
-                              Dim a = _app
-                              If a.CurrentDeviceAddress Is Nothing Then
+                              If _app.CurrentDeviceAddress Is Nothing Then
                                   ' With no address yet, a new one is built with no file name and
                                   ' version 0.0.0. The branch below keeps the existing file name
                                   ' and version.
-                                  a.CurrentDeviceAddress = DeviceAddress.FromDevice(a.CurrentDevice, Nothing, New Version(0, 0, 0))
+                                  _app.CurrentDeviceAddress = DeviceAddress.FromDevice(_app.CurrentDevice, Nothing, New Version(0, 0, 0))
                               Else
-                                  a.CurrentDeviceAddress = DeviceAddress.FromDevice(a.CurrentDevice, a.CurrentDeviceAddress.FileName, a.CurrentDeviceAddress.Version)
+                                  _app.CurrentDeviceAddress = DeviceAddress.FromDevice(_app.CurrentDevice, _app.CurrentDeviceAddress.FileName, _app.CurrentDeviceAddress.Version)
                               End If
                               Return Observable.Empty(Of Tuple(Of Integer, String))()
                           End Function))
 
-                progress = New ProgressViewModel(pb) With {.Title = "Writing device data"}
+                progress = New ProgressViewModel(writeProgress) With {.Title = "Writing device data"}
             Else
                 ' Reads go into a clone of the current device. The current device is only changed
                 ' from the completion handler through CopyToCurrent, and the error handler does
@@ -224,11 +223,10 @@ Namespace View
                                             Function() False)
                                     End Function).Any()
                             If changes Then
-                                Dim a = _app
-                                If a.CurrentDeviceAddress Is Nothing Then
-                                    a.CurrentDeviceAddress = DeviceAddress.FromDevice(a.CurrentDevice, Nothing, New Version(0, 0, 0))
+                                If _app.CurrentDeviceAddress Is Nothing Then
+                                    _app.CurrentDeviceAddress = DeviceAddress.FromDevice(_app.CurrentDevice, Nothing, New Version(0, 0, 0))
                                 Else
-                                    a.CurrentDeviceAddress = DeviceAddress.FromDevice(a.CurrentDevice, a.CurrentDeviceAddress.FileName, a.CurrentDeviceAddress.Version)
+                                    _app.CurrentDeviceAddress = DeviceAddress.FromDevice(_app.CurrentDevice, _app.CurrentDeviceAddress.FileName, _app.CurrentDeviceAddress.Version)
                                 End If
                             End If
                         End Sub)}
@@ -262,8 +260,8 @@ Namespace View
                             ' Tool numbers above 16 are input tools and index InputTools from
                             ' zero. For example, tool 17 maps to InputTools(0), while tool 5 maps
                             ' to Tools(4).
-                            If p.Tool.Number > 16 Then
-                                p.SwapTool(currentDevice.InputTools(p.Tool.Number - 1 - 16))
+                            If p.Tool.Number > Device.NumberOfTools Then
+                                p.SwapTool(currentDevice.InputTools(p.Tool.Number - 1 - Device.NumberOfTools))
                             Else
                                 p.SwapTool(currentDevice.Tools(p.Tool.Number - 1))
                             End If
@@ -314,7 +312,7 @@ Namespace View
                     End Sub,
                     Sub(it)
                         '' Update current device to reflect changes
-                        it.CopyTo(currentDevice.InputTools(it.Number - 16 - 1))
+                        it.CopyTo(currentDevice.InputTools(it.Number - Device.NumberOfTools - 1))
                     End Sub,
                     Sub(vinData)
                         '' Update current device to reflect changes
@@ -343,7 +341,7 @@ Namespace View
             For Each tItem In current.InputTools
                 ' Input tool numbers start at 17, so subtracting 17 gives the zero-based index
                 ' into InputTools.
-                tItem.CopyTo(clone.InputTools(tItem.Number - 1 - 16))
+                tItem.CopyTo(clone.InputTools(tItem.Number - 1 - Device.NumberOfTools))
             Next
             For Each pItem In current.Parameters
                 pItem.CopyTo(clone.Parameters(pItem.Number - 1))
@@ -477,7 +475,7 @@ Namespace View
                             ExecuteNestedOperation(Of Tool)(New ReadToolOperation(Context, it, ToolGroup.Input)).
                             [Select](Function(v)
                                          '' update device reference and also keep a list for later use
-                                         v.CopyTo(_device.InputTools(v.Number - 1 - 16))
+                                         v.CopyTo(_device.InputTools(v.Number - 1 - Device.NumberOfTools))
                                          Return SyncItemData.MakeInputTool(v)
                                      End Function).
                             [Catch](Function(ex As RcpCommandFailedException)
@@ -577,7 +575,7 @@ Namespace View
                     Function(j) methods.ExecuteNestedOperation(Of Unit)(New WriteJobOperation(Context, _device.Jobs(j - 1), False)),
                     Function() methods.ExecuteNestedOperation(Of Unit)(New WriteSettingsOperation(Context, New ControllerSettings(_device.Settings, _device.AcopSettings, _device.EipSettings, _device.ToolsNetSettings, _device.PfcsSettings, _device.ProfinetSettings))),
                     Function() methods.ExecuteNestedOperation(Of Unit)(New WriteIoOperation(Context, New Flash.IO.IoFile(_device.Inputs, _device.Outputs))),
-                    Function(it) methods.ExecuteNestedOperation(Of Unit)(New WriteToolOperation(Context, _device.InputTools(it - 16 - 1))).
+                    Function(it) methods.ExecuteNestedOperation(Of Unit)(New WriteToolOperation(Context, _device.InputTools(it - Device.NumberOfTools - 1))).
                                          [Catch](Function(ex As RcpCommandFailedException)
                                                      ' Code 128 ends this input tool's write quietly, the
                                                      ' same as on read. Any other code is rethrown and

@@ -37,7 +37,7 @@ Friend NotInheritable Class GroupEditView
             Dim group As Model.Group = TryCast(lcv.CurrentItem, Model.Group)
             ' A group holds at most 16 parameters, matching CanAddParameter. Nothing here prevents
             ' adding the same parameter twice.
-            If group Is Nothing OrElse group.Parameters.Count = 16 Then Exit Sub
+            If group Is Nothing OrElse group.Parameters.Count = Model.Group.MaxNumberOfParameters Then Exit Sub
             Dim param As Model.Parameter = TryCast(e.Parameter, Model.Parameter)
             If param IsNot Nothing Then
                 ' The new entry starts with the parameter's Batch value.
@@ -60,7 +60,7 @@ Friend NotInheritable Class GroupEditView
             Return False
         Else
             Dim group As Model.Group = TryCast(lcv.CurrentItem, Model.Group)
-            If group Is Nothing OrElse group.Parameters.Count = 16 Then Return False
+            If group Is Nothing OrElse group.Parameters.Count = Model.Group.MaxNumberOfParameters Then Return False
             Return TypeOf parameter Is Model.Parameter
         End If
     End Function

@@ -87,7 +87,7 @@ Friend NotInheritable Class JobEditView
 
         Dim currentJob = TryCast(vw.CurrentItem, Job)
         If currentJob Is Nothing OrElse
-                currentJob.NumberOfSteps = 30 Then
+                currentJob.NumberOfSteps = Job.MaxNumberOfSteps Then
             Return
         End If
 
@@ -124,7 +124,7 @@ Friend NotInheritable Class JobEditView
         Return currentJob IsNot Nothing AndAlso
                (TypeOf parameter Is Parameter OrElse
                 TypeOf parameter Is Group) AndAlso
-               currentJob.NumberOfSteps <> 30
+               currentJob.NumberOfSteps <> Job.MaxNumberOfSteps
     End Function
 
     Private Sub OnRemoveStep(sender As Object, e As ExecutedRoutedEventArgs)

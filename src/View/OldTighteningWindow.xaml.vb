@@ -73,9 +73,9 @@ Namespace View
       Dim angleGraph As ToolGraph = Nothing
       ' Only graphs for the chosen tightening are kept. Take(2) ends the sequence after the torque
       ' and angle graphs.
-      Dim sd As New SerialDisposable
-      _tighteningOperation = sd
-      sd.Disposable = _app.PerformOperation(Of ToolGraph)(_vm.Operator, New OldGraphOperation(tightening.TighteningId)) _
+      Dim serialDisposable As New SerialDisposable
+      _tighteningOperation = serialDisposable
+      serialDisposable.Disposable = _app.PerformOperation(Of ToolGraph)(_vm.Operator, New OldGraphOperation(tightening.TighteningId)) _
         .Where(Function(g) g.TighteningId = tightening.TighteningId) _
         .Take(2) _
         .Subscribe(
@@ -88,9 +88,9 @@ Namespace View
           End Sub,
           Sub(ex)
             CleanupGraphOperation("failed")
-            Dim a = TryCast(ex, AggregateException)
+            Dim aggregateEx = TryCast(ex, AggregateException)
             ' An AggregateException is flattened and its first inner message is shown.
-            MessageBox.Show(If(a IsNot Nothing, a.Flatten().InnerException, ex).Message, PathHelper.MessageBoxTitle, MessageBoxButton.OK, MessageBoxImage.Error)
+            MessageBox.Show(If(aggregateEx IsNot Nothing, aggregateEx.Flatten().InnerException, ex).Message, PathHelper.MessageBoxTitle, MessageBoxButton.OK, MessageBoxImage.Error)
           End Sub,
           Sub()
             CleanupGraphOperation("completed")
@@ -148,9 +148,9 @@ Namespace View
         ' The holder is stored before subscribing, so a completion or failure raised inside
         ' Subscribe still finds and disposes it. A SerialDisposable that is already disposed
         ' disposes the subscription as soon as it is assigned.
-        Dim sd As New SerialDisposable
-        _tighteningOperation = sd
-        sd.Disposable = _app.PerformOperation(Of Either(Of Long, Tightening))(1, New OldTighteningOperation(_app.CurrentDeviceContext)) _
+        Dim serialDisposable As New SerialDisposable
+        _tighteningOperation = serialDisposable
+        serialDisposable.Disposable = _app.PerformOperation(Of Either(Of Long, Tightening))(1, New OldTighteningOperation(_app.CurrentDeviceContext)) _
           .Subscribe(
             Sub(ei)
               ei.

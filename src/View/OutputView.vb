@@ -79,7 +79,7 @@ Friend NotInheritable Class OutputView
         Next
 
         'Update visibility of none buttons affected by previous internal I/O
-        Dim vis = TryCast(FindResource("InternalVisConv"), InternalIoVisibilityConverter)
+        Dim conv = TryCast(FindResource("InternalVisConv"), InternalIoVisibilityConverter)
 
         For Each btn In _noneOutputs
             If Not grdIo.Children.Contains(btn) Then
@@ -89,7 +89,7 @@ Friend NotInheritable Class OutputView
             ' computes the new visibility.
             btn.Visibility = Visibility.Visible
             btn.IsEnabled = _vm IsNot Nothing
-            btn.Visibility = vis.CalculateVisibility(board, btn)
+            btn.Visibility = conv.CalculateVisibility(board, btn)
         Next
 
         If board IsNot Nothing Then
@@ -246,8 +246,8 @@ Friend NotInheritable Class OutputView
         ' Any existing output on this board whose range overlaps the new one is replaced. ToList
         ' materialises the matches before removal, so the collection is not changed while it is
         ' enumerated.
-        For Each d In device.Outputs.Where(Function(i) IoOverlaps(i, output)).ToList
-            device.Outputs.Remove(d)
+        For Each existing In device.Outputs.Where(Function(i) IoOverlaps(i, output)).ToList
+            device.Outputs.Remove(existing)
         Next
 
         device.Outputs.Add(output)
@@ -279,17 +279,17 @@ Friend NotInheritable Class OutputView
 
     Private Sub BinaryOutput(sender As Object, e As RoutedEventArgs)
         Dim btn = DirectCast(sender, Button)
-        Dim value = Int32.Parse(btn.Content.ToString)
+        Dim size = Int32.Parse(btn.Content.ToString)
         ' Board number 0 has 12 positions and other boards have 16.
         Dim max = If(_vm.Number = 0, 12, 16)
         Dim pos = _buttonIndexes(_currentSender)
         ' Clamps the width so the field ends at the last position. For example, on board 0 with
         ' pos 10 and width 5, 15 exceeds 12, so the width becomes 12 - 10 + 1 = 3, covering
         ' positions 10 to 12.
-        If pos + value > max Then
-            value = max - pos + 1
+        If pos + size > max Then
+            size = max - pos + 1
         End If
-        AddOutput(New BinaryOutputField(CType(btn.Tag, OutputFieldType), value))
+        AddOutput(New BinaryOutputField(CType(btn.Tag, OutputFieldType), size))
     End Sub
 
     ''' <summary>

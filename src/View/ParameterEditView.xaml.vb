@@ -71,11 +71,11 @@ Partial Friend NotInheritable Class ParameterEditView
             ' the trailing line break left when the second error text is empty.
             If p.HasError OrElse p.Info.HasError Then
 
-                Dim error1 As String = p.Error
-                Dim error2 As String = p.Info.Error
+                Dim parameterError As String = p.Error
+                Dim infoError As String = p.Info.Error
 
                 MessageBox.Show(
-                    ("Cannot write parameter because some settings are invalid." & System.Environment.NewLine & (error1 & (System.Environment.NewLine & (error2)))).Trim(),
+                    ("Cannot write parameter because some settings are invalid." & System.Environment.NewLine & (parameterError & (System.Environment.NewLine & (infoError)))).Trim(),
                     ZenroRo.PathHelper.MessageBoxTitle,
                     MessageBoxButton.OK,
                     MessageBoxImage.Error)
