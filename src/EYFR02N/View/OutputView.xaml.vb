@@ -228,7 +228,7 @@ Partial Friend Class OutputView
 		Dim dev = GetCurrentDevice()
 
 		output.Board = _vm.Number
-		output.Position = CInt(_buttonIndexes(Me._currentSender))
+		output.Position = _buttonIndexes(Me._currentSender)
 		output.Operator = _operator
 
 		' ToList takes a copy because the loop removes from dev.Outputs. Any output on this board

@@ -134,27 +134,27 @@ Partial Friend NotInheritable Class DeviceSyncWindow
             ' values do not block them.
             Dim haveError = OperatorHaveError(items, device, 1).Concat(OperatorHaveError(items2, device, 2)).Concat(OperatorHaveError(items3, device, 3)).Concat(OperatorHaveError(items4, device, 4)).ToList()
             If haveError.Count > 0 Then
-                Dim message2 As New List(Of String)
-                message2.Add("Could not sync because some items have invalid data:")
+                Dim errorLines As New List(Of String)
+                errorLines.Add("Could not sync because some items have invalid data:")
 
-                Dim numbers2 = SyncItemHelper.Tools(haveError).ToList()
-                If numbers2.Count > 0 Then
-                    message2.Add($"Tool {String.Join(", ", numbers2)}")
+                Dim toolNumbers = SyncItemHelper.Tools(haveError).ToList()
+                If toolNumbers.Count > 0 Then
+                    errorLines.Add($"Tool {String.Join(", ", toolNumbers)}")
                 End If
 
-                Dim numbers7 = SyncItemHelper.InputTools(haveError).ToList()
-                If numbers7.Count > 0 Then
-                    message2.Add($"Input Tool {String.Join(", ", numbers7)}")
+                Dim inputToolNumbers = SyncItemHelper.InputTools(haveError).ToList()
+                If inputToolNumbers.Count > 0 Then
+                    errorLines.Add($"Input Tool {String.Join(", ", inputToolNumbers)}")
                 End If
 
-                Dim numbers3 = SyncItemHelper.Parameters(haveError).ToList()
-                If numbers3.Count > 0 Then
-                    message2.Add($"Parameter {String.Join(", ", numbers3)}")
+                Dim parameterNumbers = SyncItemHelper.Parameters(haveError).ToList()
+                If parameterNumbers.Count > 0 Then
+                    errorLines.Add($"Parameter {String.Join(", ", parameterNumbers)}")
                 End If
 
-                Dim numbers4 = SyncItemHelper.Jobs(haveError).ToList()
-                If numbers4.Count > 0 Then
-                    message2.Add($"Job {String.Join(", ", numbers4)}")
+                Dim jobNumbers = SyncItemHelper.Jobs(haveError).ToList()
+                If jobNumbers.Count > 0 Then
+                    errorLines.Add($"Job {String.Join(", ", jobNumbers)}")
                 End If
 
                 ' The qualifier item has no number to list above, so its failure shows up through
@@ -162,41 +162,41 @@ Partial Friend NotInheritable Class DeviceSyncWindow
                 ' selected.
                 If haveError.Contains(SyncItem.MakeQualifierSettings()) Then
                     If device.Settings.HasError Then
-                        message2.Add("General Settings")
+                        errorLines.Add("General Settings")
                     End If
                     If device.AcopSettings.HasError Then
-                        message2.Add("ACOP Settings")
+                        errorLines.Add("ACOP Settings")
                     End If
                     If device.ToolsNetSettings.HasError Then
-                        message2.Add("ToolsNet Settings")
+                        errorLines.Add("ToolsNet Settings")
                     End If
                     If device.EipSettings.HasError Then
-                        message2.Add("EtherNet/IP Settings")
+                        errorLines.Add("EtherNet/IP Settings")
                     End If
                     If device.ProfinetSettings.HasError Then
-                        message2.Add("Profinet Settings")
+                        errorLines.Add("Profinet Settings")
                     End If
                 End If
-                Dim message2String = String.Join(Environment.NewLine, message2)
-                MessageBox.Show(message2String, PathHelper.MessageBoxTitle, MessageBoxButton.OK, MessageBoxImage.Error)
+                Dim errorMessage = String.Join(Environment.NewLine, errorLines)
+                MessageBox.Show(errorMessage, PathHelper.MessageBoxTitle, MessageBoxButton.OK, MessageBoxImage.Error)
                 Return False
             End If
 
-            Dim op2 = New Func(Of IList(Of SyncItem), Integer, Integer, IObservable(Of Tuple(Of Integer, String)))(
-                    Function(items5, opNum, offset)
+            Dim runOperator = New Func(Of IList(Of SyncItem), Integer, Integer, IObservable(Of Tuple(Of Integer, String)))(
+                    Function(operatorItems, opNum, offset)
                         ' Defer means PerformOperation for an operator is called only when Concat
                         ' subscribes to it. That happens after the previous operator's operation
                         ' has completed, so the four operators run one after another, never side
                         ' by side.
                         Return Observable.Defer(Function()
-                                                    Return _app.PerformOperation(Of Tuple(Of Integer, String))(opNum, New SyncWriteOperation(_app.CurrentDeviceContext, items5, device, device.Operators(opNum - 1))).Select(Function(os) Tuple.Create(AdjustProgress(os.Item1, offset), os.Item2))
+                                                    Return _app.PerformOperation(Of Tuple(Of Integer, String))(opNum, New SyncWriteOperation(_app.CurrentDeviceContext, operatorItems, device, device.Operators(opNum - 1))).Select(Function(os) Tuple.Create(AdjustProgress(os.Item1, offset), os.Item2))
                                                 End Function)
                     End Function)
             ' Progress indices from each operator's operation restart at 0, so each operator's
             ' indices are shifted by the number of items queued before it. With 5, 3, 0 and 2
             ' items, operator 2's item 0 reports 5 and operator 4's item 1 reports 9, within the
             ' 0..10 range set below.
-            Dim op = op2(items, 1, 0).Concat(op2(items2, 2, items.Count)).Concat(op2(items3, 3, items.Count + items2.Count)).Concat(op2(items4, 4, items.Count + items2.Count + items3.Count))
+            Dim op = runOperator(items, 1, 0).Concat(runOperator(items2, 2, items.Count)).Concat(runOperator(items3, 3, items.Count + items2.Count)).Concat(runOperator(items4, 4, items.Count + items2.Count + items3.Count))
             Dim operation = op.Do(Sub(v As Tuple(Of Integer, String))
                                   End Sub, Sub(ex As Exception)
                                            End Sub, Sub()
@@ -218,7 +218,7 @@ Partial Friend NotInheritable Class DeviceSyncWindow
                                                                                  Return si.Switch(Function(t As Integer) False, Function(p As Integer) False, Function(j As Integer) False, Function() True, Function() False, Function(i As Integer) False, Function() False)
                                                                              End Function)
                                                      If updated Then
-                                                         DirectCast(System.Windows.Application.Current, Application).RefreshCurrentDeviceAddress()
+                                                         _app.RefreshCurrentDeviceAddress()
                                                      End If
 
                                                      ' Empty: this step adds nothing to the progress
@@ -232,20 +232,20 @@ Partial Friend NotInheritable Class DeviceSyncWindow
             ' CopyToCurrent runs on completion. A read that ends in error leaves it as it was.
             Dim readDevice = CloneCurrentDevice()
             Dim data As New List(Of Tuple(Of Integer, SyncItemData))
-            Dim op2 = New Func(Of IList(Of SyncItem), Integer, Integer, IObservable(Of ZenroRo.Either(Of Tuple(Of Integer, String), Tuple(Of Integer, SyncItemData))))(
-                Function(items5, opNum, offset)
+            Dim runOperator = New Func(Of IList(Of SyncItem), Integer, Integer, IObservable(Of ZenroRo.Either(Of Tuple(Of Integer, String), Tuple(Of Integer, SyncItemData))))(
+                Function(operatorItems, opNum, offset)
                     Return Observable.Defer(Function()
                                                 ' Progress gets the operator offset. Each data value
                                                 ' is tagged with its operator number so
                                                 ' CopyToCurrent knows which operator's parameters
                                                 ' and jobs it belongs to.
-                                                Return SelectEither(_app.PerformOperation(Of ZenroRo.Either(Of Tuple(Of Integer, String), SyncItemData))(opNum, New SyncReadOperation(_app.CurrentDeviceContext, items5, readDevice, readDevice.Operators(opNum - 1))), Function(os As Tuple(Of Integer, String)) Tuple.Create(AdjustProgress(os.Item1, offset), os.Item2), Function(sid As SyncItemData) Tuple.Create(opNum, sid))
+                                                Return SelectEither(_app.PerformOperation(Of ZenroRo.Either(Of Tuple(Of Integer, String), SyncItemData))(opNum, New SyncReadOperation(_app.CurrentDeviceContext, operatorItems, readDevice, readDevice.Operators(opNum - 1))), Function(os As Tuple(Of Integer, String)) Tuple.Create(AdjustProgress(os.Item1, offset), os.Item2), Function(sid As SyncItemData) Tuple.Create(opNum, sid))
                                             End Function)
                 End Function)
             ' Publish().RefCount() shares one run of the read between the Left() progress stream
             ' and the Right() data subscription below. Without it, each subscriber would start its
             ' own pass over the controller. The run starts with the first subscriber.
-            Dim operation = op2(items, 1, 0).Concat(op2(items2, 2, items.Count)).Concat(op2(items3, 3, items.Count + items2.Count)).Concat(op2(items4, 4, items.Count + items2.Count + items3.Count)).Publish().RefCount()
+            Dim operation = runOperator(items, 1, 0).Concat(runOperator(items2, 2, items.Count)).Concat(runOperator(items3, 3, items.Count + items2.Count)).Concat(runOperator(items4, 4, items.Count + items2.Count + items3.Count)).Publish().RefCount()
             vm = New ProgressViewModel(operation.Left())
             vm.Title = "Reading device data"
             ' Collects (operator number, data) pairs in arrival order for the copy at completion.
@@ -318,12 +318,12 @@ Partial Friend NotInheritable Class DeviceSyncWindow
                               End Sub,
                               Sub(p As Parameter)
                                   If p.Tool IsNot Nothing Then
-                                      If p.Tool.Number > 16 Then
+                                      If p.Tool.Number > MPDevice.NumberOfTools Then
                                           ' Tool numbers above 16 name input tools. Input tool 17
                                           ' is InputTools(0). The parameter is pointed at the
                                           ' current device's tool object rather than the clone's
                                           ' before it is copied.
-                                          p.SwapTool(device.InputTools(p.Tool.Number - 1 - 16))
+                                          p.SwapTool(device.InputTools(p.Tool.Number - 1 - MPDevice.NumberOfTools))
                                       Else
                                           p.SwapTool(device.Tools(p.Tool.Number - 1))
                                       End If
@@ -357,7 +357,7 @@ Partial Friend NotInheritable Class DeviceSyncWindow
                                   End If
                               End Sub,
                               Sub(it As Tool)
-                                  it.CopyTo(device.InputTools(it.Number - 16 - 1))
+                                  it.CopyTo(device.InputTools(it.Number - MPDevice.NumberOfTools - 1))
                               End Sub,
                               Sub(vinData As Tuple(Of VinSelectionSettings, ICollection(Of VinSelection)))
                                   vinData.Item1.UpdateQualifierSettings(device.Settings)
@@ -389,7 +389,7 @@ Partial Friend NotInheritable Class DeviceSyncWindow
         For Each sourceInputTool In current.InputTools
             ' Input tools are numbered from 17, so index = Number - 17: input tool 20 goes to
             ' InputTools(3).
-            sourceInputTool.CopyTo(clone.InputTools(sourceInputTool.Number - 1 - 16))
+            sourceInputTool.CopyTo(clone.InputTools(sourceInputTool.Number - 1 - MPDevice.NumberOfTools))
         Next
         For Each sourceOperator In current.Operators
             For Each sourceParameter In sourceOperator.Parameters
@@ -778,7 +778,7 @@ Partial Friend NotInheritable Class DeviceSyncWindow
                 Function() methods.ExecuteNestedOperation(Of PELTALIN.Model.ControllerSettings)(New PELTALIN.RCP.ReadSettingsOperation(Context)).Select(Function(v As PELTALIN.Model.ControllerSettings) SyncItemData.MakeQualifierSettings(v)),
                 Function() methods.ExecuteNestedOperation(Of IoFile)(New ReadIoOperation(Context)).Select(Function(v As IoFile) SyncItemData.MakeIo(v)),
                 Function(it As Integer) methods.ExecuteNestedOperation(Of Tool)(New ReadToolOperation(Context, it, ToolGroup.Input)).Select(Function(v As Tool)
-                                                                                                                                                v.CopyTo(_device.InputTools(v.Number - 1 - 16))
+                                                                                                                                                v.CopyTo(_device.InputTools(v.Number - 1 - MPDevice.NumberOfTools))
                                                                                                                                                 Return SyncItemData.MakeInputTool(v)
                                                                                                                                             End Function).[Catch](Function(ex As RcpCommandFailedException)
                                                                                                                                                                       ' For input tools, failure code 128 is swallowed.
@@ -864,7 +864,7 @@ Partial Friend NotInheritable Class DeviceSyncWindow
                 Function(j As Integer) methods.ExecuteNestedOperation(Of Unit)(New WriteJobOperation(Context, _operator.Jobs(j - 1), False)),
                 Function() methods.ExecuteNestedOperation(Of Unit)(New PELTALIN.RCP.WriteSettingsOperation(Context, New PELTALIN.Model.ControllerSettings(_device.Settings, _device.AcopSettings, _device.EipSettings, _device.ToolsNetSettings, _device.PfcsSettings, _device.ProfinetSettings))),
                 Function() methods.ExecuteNestedOperation(Of Unit)(New WriteIoOperation(Context, New IoFile(_device.Inputs, _device.Outputs))),
-                Function(it As Integer) methods.ExecuteNestedOperation(Of Unit)(New WriteToolOperation(Context, _device.InputTools(it - 16 - 1))).[Catch](Function(ex As RcpCommandFailedException)
+                Function(it As Integer) methods.ExecuteNestedOperation(Of Unit)(New WriteToolOperation(Context, _device.InputTools(it - MPDevice.NumberOfTools - 1))).[Catch](Function(ex As RcpCommandFailedException)
                                                                                                                                                               ' As in the read, code 128 from an input tool write
                                                                                                                                                               ' is dropped without an error. Other codes are
                                                                                                                                                               ' rethrown and collected.

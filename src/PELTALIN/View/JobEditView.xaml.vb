@@ -73,7 +73,7 @@ Friend NotInheritable Partial Class JobEditView
 		Dim currentJob = GetCurrentJob()
 		' The 30-step limit is checked here as well as in CanAddStep, so executing the command
 		' directly still respects it.
-		If currentJob Is Nothing OrElse currentJob.NumberOfSteps = 30 Then Return
+		If currentJob Is Nothing OrElse currentJob.NumberOfSteps = Job.MaxNumberOfSteps Then Return
 
 		Dim stepParameter = TryCast(e.Parameter, Parameter)
 		If stepParameter IsNot Nothing Then
@@ -88,7 +88,7 @@ Friend NotInheritable Partial Class JobEditView
 
 	Private Function CanAddStep(item As Object) As Boolean '------------------------------------------------------------------
 		Dim currentJob = GetCurrentJob()
-		If currentJob Is Nothing OrElse currentJob.NumberOfSteps = 30 Then Return False
+		If currentJob Is Nothing OrElse currentJob.NumberOfSteps = Job.MaxNumberOfSteps Then Return False
 		Return TypeOf item Is Parameter
 	End Function
 #End Region

@@ -126,10 +126,10 @@ Namespace PELTALIN.View
         End Sub
         Private Sub AddIo(items As IEnumerable(Of IoViewModel))
             For Each item In items.Where(Function(vm) vm.Type = IoType.Output)
-                Dim available As Button = CreateIoSelectorButton(item)
-                Grid.SetRow(available, item.Position)
+                Dim button As Button = CreateIoSelectorButton(item)
+                Grid.SetRow(button, item.Position)
                 If item.Type = IoType.Output Then
-                    Grid.SetColumn(available, 1)
+                    Grid.SetColumn(button, 1)
                     ' An output covers terminals Position to Position + Size - 1, and their "None"
                     ' placeholders are hidden. Example: position 3 size 4 hides placeholder
                     ' indexes 2 to 5. A range past 16 throws IndexOutOfRangeException.
@@ -137,9 +137,9 @@ Namespace PELTALIN.View
                         _noneOutputs(p - 1).Visibility = Visibility.Collapsed
                     Next
                 End If
-                grdIo.Children.Add(available)
-                _realButtons.Add(available)
-                _buttonIndexes.Add(available, item.Position)
+                grdIo.Children.Add(button)
+                _realButtons.Add(button)
+                _buttonIndexes.Add(button, item.Position)
             Next
         End Sub
 
@@ -269,9 +269,9 @@ Namespace PELTALIN.View
             ' Board 0 has 12 terminals and every other board has 16. The size is clamped so the
             ' field ends on the last terminal. Example: board 0, position 10, size 5 gives 15 >
             ' 12, so size becomes 12 - 10 + 1 = 3, covering terminals 10 to 12.
-            Dim maxSize As Integer = If(_vm.Number = 0, 12, 16)
+            Dim maxPosition As Integer = If(_vm.Number = 0, 12, 16)
             Dim currentPosition As Integer = _buttonIndexes(_currentSender)
-            If (currentPosition + size) > maxSize Then size = maxSize - currentPosition + 1
+            If (currentPosition + size) > maxPosition Then size = maxPosition - currentPosition + 1
 
             AddOutput(New BinaryOutputField(CType(senderButton.Tag, OutputFieldType), size))
         End Sub

@@ -265,14 +265,12 @@ Namespace PELTALIN.ViewModel
 
         Private Sub AddIo(type As IoType, fields As IEnumerable(Of IoFieldBase))
             For Each field In fields
-                Dim tmp = field
-
-                Dim targetBoard = _boards.FirstOrDefault(Function(b) b.Number = tmp.Board)
+                Dim targetBoard = _boards.FirstOrDefault(Function(b) b.Number = field.Board)
 
                 ' A field for an unknown board creates that board and appends it at the end, not
                 ' in number order and without the limit of four.
                 If targetBoard Is Nothing Then
-                    targetBoard = New BoardViewModel(tmp.Board)
+                    targetBoard = New BoardViewModel(field.Board)
                     _boards.Add(targetBoard)
                 End If
 

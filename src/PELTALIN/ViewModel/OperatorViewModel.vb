@@ -16,9 +16,9 @@ Namespace PELTALIN.ViewModel
          _operator = [operator]
 
          ' The views are built once over the operator's own lists, so every read returns the same
-         ' views. DirectCast throws if either list does not implement IList.
-         _parameters = New System.Windows.Data.ListCollectionView(DirectCast([operator].Parameters, System.Collections.IList))
-         _jobs = New System.Windows.Data.ListCollectionView(DirectCast([operator].Jobs, System.Collections.IList))
+         ' views.
+         _parameters = New System.Windows.Data.ListCollectionView([operator].Parameters)
+         _jobs = New System.Windows.Data.ListCollectionView([operator].Jobs)
 
       End Sub
 
