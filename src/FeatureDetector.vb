@@ -153,7 +153,8 @@ Friend NotInheritable Class FeatureDetector
     Private Shared Sub StartMonitorIfNeeded(element As UIElement)
         ' Only creates a monitor when none exists, so an element never holds two subscriptions.
         ' With an existing monitor only the availability is recalculated.
-        If NeedsMonitor(element) AndAlso GetRcpDeviceContextMonitor(element) Is Nothing Then
+        If Not NeedsMonitor(element) Then Return
+        If GetRcpDeviceContextMonitor(element) Is Nothing Then
             Dim rcpDevice As RcpDeviceContext = GetRcpDeviceContext(element)
             If rcpDevice Is Nothing Then
                 ' Stays null until a context arrives, and RcpDeviceContextPropertyChanged then
@@ -162,11 +163,9 @@ Friend NotInheritable Class FeatureDetector
             Else
                 SetRcpDeviceContextMonitor(element, New ContextMonitor(rcpDevice, element))
             End If
-
-            RecalculateAvailability(element)
-        ElseIf NeedsMonitor(element) Then
-            RecalculateAvailability(element)
         End If
+
+        RecalculateAvailability(element)
     End Sub
 
     Private Shared Sub StopMonitorIfNeeded(element As UIElement)
