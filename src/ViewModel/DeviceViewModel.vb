@@ -252,24 +252,25 @@ Namespace ViewModel
 					RemoveIoWhere(type, Function(v) fields.Any(Function(f) f.Board = v.BoardNumber AndAlso f.Position = v.Position))
 
 				Case NotifyCollectionChangedAction.Replace
-					AddIo(type, e.NewItems.Cast(Of IoFieldBase))
-
 					' Find all the IO
 					Dim fields = e.OldItems.Cast(Of IoFieldBase).ToList()
 
 					' Search for an io view model of that type and location on one of boards and remove it.
+					' This goes first, so a new field at the same place is not removed with the old one.
 					RemoveIoWhere(type, Function(v) fields.Any(Function(f) f.Board = v.BoardNumber AndAlso f.Position = v.Position))
+
+					AddIo(type, e.NewItems.Cast(Of IoFieldBase))
 
 				Case NotifyCollectionChangedAction.Reset
 					' Just clear everything out.
 					RemoveIoWhere(type, Function(v) True)
-					' Boards are removed one at a time so that each removal raises a Remove event
-					' and OnBoardRemoved unhooks its handler. BoardsChanged ignores Reset, so
-					' Clear would leave the handlers attached. Every board is dropped, whichever
-					' list was reset.
-					While _boards.Count > 0
-						_boards.RemoveAt(_boards.Count - 1)
-					End While
+					' Boards left empty are removed one at a time so that each removal raises a
+					' Remove event and OnBoardRemoved unhooks its handler. BoardsChanged ignores
+					' Reset, so Clear would leave the handlers attached. Boards that still hold
+					' fields of the other list stay.
+					For Each emptyBoard In _boards.Where(Function(b) b.Items.Count = 0).ToList()
+						_boards.Remove(emptyBoard)
+					Next
 
 			End Select
 
@@ -371,11 +372,12 @@ Namespace ViewModel
 						OnIoRemoved(item)
 					Next
 				Case NotifyCollectionChangedAction.Replace
-					For Each item As IoViewModel In e.NewItems
-						OnIoAdded(item)
-					Next
+					' The old fields go first, as OnIoRemoved removes every field at their place.
 					For Each item As IoViewModel In e.OldItems
 						OnIoRemoved(item)
+					Next
+					For Each item As IoViewModel In e.NewItems
+						OnIoAdded(item)
 					Next
 			End Select
 

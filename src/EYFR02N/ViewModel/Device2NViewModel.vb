@@ -137,11 +137,12 @@ Friend NotInheritable Class Device2NViewModel
                     Function(o) o.Board = v.BoardNumber AndAlso
                                 o.Position = v.Position))
             Case NotifyCollectionChangedAction.Replace
-                AddIo(type, e.NewItems.Cast(Of IoFieldBase)())
+                ' The old items go first, so a new field at the same slot is not removed too.
                 Dim removeIo = e.OldItems.Cast(Of IoFieldBase)().ToList()
                 RemoveIoWhere(type, Function(v) removeIo.Any(
                     Function(o) o.Board = v.BoardNumber AndAlso
                                 o.Position = v.Position))
+                AddIo(type, e.NewItems.Cast(Of IoFieldBase)())
             Case NotifyCollectionChangedAction.Reset
                 ' Reset clears every board item of this type.
                 RemoveIoWhere(type, Function(v) True)
@@ -190,13 +191,14 @@ Friend NotInheritable Class Device2NViewModel
                 For Each i As IoViewModel In e.OldItems
                     OnIoRemoved(i)
                 Next
-            ' New fields are added to the device before the old ones are removed.
+            ' Old fields are removed from the device before the new ones are added, as
+            ' OnIoRemoved removes every field at their slot.
             Case NotifyCollectionChangedAction.Replace
-                For Each i As IoViewModel In e.NewItems
-                    OnIoAdded(i)
-                Next
                 For Each i As IoViewModel In e.OldItems
                     OnIoRemoved(i)
+                Next
+                For Each i As IoViewModel In e.NewItems
+                    OnIoAdded(i)
                 Next
         End Select
         _isModifyingBoards = False

@@ -244,20 +244,21 @@ Namespace PELTALIN.ViewModel
                     ' board items are separate view models and not the fields themselves.
                     RemoveIoWhere(type, Function(v) fields.Any(Function(o) o.Board = v.BoardNumber AndAlso o.Position = v.Position))
                 Case Specialized.NotifyCollectionChangedAction.Replace
-                    AddIo(type, e.NewItems.Cast(Of IoFieldBase))
+                    ' The old items go first, so a new field at the same place is not removed too.
                     Dim fields = e.OldItems.Cast(Of IoFieldBase).ToList()
                     RemoveIoWhere(type, Function(v) fields.Any(Function(o) o.Board = v.BoardNumber AndAlso o.Position = v.Position))
+                    AddIo(type, e.NewItems.Cast(Of IoFieldBase))
                 Case Specialized.NotifyCollectionChangedAction.Reset
-                    ' A reset of either list drops every board, even boards still holding items of
-                    ' the other type.
+                    ' A reset of either list drops the boards it leaves empty; boards still holding
+                    ' items of the other type stay.
                     RemoveIoWhere(type, Function(v) True)
 
-                    ' Boards are removed one at a time from the end so each removal raises a
-                    ' Remove event, and OnBoardRemoved unhooks that board. A Clear would raise
-                    ' Reset, which BoardsChanged ignores.
-                    While _boards.Count > 0
-                        _boards.RemoveAt(_boards.Count - 1)
-                    End While
+                    ' Boards are removed one at a time so each removal raises a Remove event, and
+                    ' OnBoardRemoved unhooks that board. A Clear would raise Reset, which
+                    ' BoardsChanged ignores.
+                    For Each emptyBoard In _boards.Where(Function(b) b.Items.Count = 0).ToList()
+                        _boards.Remove(emptyBoard)
+                    Next
             End Select
 
             _isModifyingIo = False
@@ -350,12 +351,13 @@ Namespace PELTALIN.ViewModel
                         OnIoRemoved(io)
                     Next
                 Case Specialized.NotifyCollectionChangedAction.Replace
-                    For Each io As IoViewModel In e.NewItems.Cast(Of IoViewModel)()
-                        OnIoAdded(io)
-                    Next
-
+                    ' The old fields go first, as OnIoRemoved removes every field at their place.
                     For Each io As IoViewModel In e.OldItems.Cast(Of IoViewModel)()
                         OnIoRemoved(io)
+                    Next
+
+                    For Each io As IoViewModel In e.NewItems.Cast(Of IoViewModel)()
+                        OnIoAdded(io)
                     Next
             End Select
 
