@@ -121,6 +121,24 @@ Public Class FileRoundTripTests
         Next
     End Sub
 
+    <Fact>
+    Public Sub JobReadsOnlyItsStoredStepCount()
+        Dim d As New Device(), m As New PELTALIN.Model.MPDevice()
+        FillJobs(d.Jobs, d.Parameters, Nothing)
+        FillJobs(m.Operators(0).Jobs, m.Operators(0).Parameters, Nothing)
+        Dim eqc As New MemoryStream(), eqm As New MemoryStream()
+        FramSerializer.Write(d, eqc)
+        PELTALIN.Serialization.FramSerializer.Write(m, eqm)
+        For Each image In {eqc, eqm}
+            ' Job 0 has three steps; its stored count is lowered to 2, so the third slot is left over.
+            Dim bytes = image.ToArray()
+            Dim job = Text.Encoding.ASCII.GetString(bytes).IndexOf("Job 0 set")
+            bytes(job + 26) = 2 : bytes(job + 255) = CByte((bytes(job + 255) + 1) Mod 256) ' the byte sum stays valid
+            Dim read = If(image Is eqc, FramSerializer.Read(New MemoryStream(bytes)).Jobs(0), PELTALIN.Serialization.FramSerializer.Read(New MemoryStream(bytes)).Operators(0).Jobs(0))
+            Assert.Equal(2, read.Steps.Count)
+        Next
+    End Sub
+
 #Region "Helpers"
 
     ''' <summary>Writes the device to a temporary file, reads it back and removes the file.</summary>

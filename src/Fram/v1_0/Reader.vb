@@ -491,10 +491,10 @@ Namespace Fram.v1_0
             ' Each step takes four bytes from offset 27: item number, batch, and a flag byte in
             ' which bit 1 selects a group instead of a parameter.
             Dim stepTotal As Integer = buffer(26)
-            ' With the cap of 30, the highest i is 30. Its flag byte is at 29 + 120 = 149, inside
+            ' With the cap of 30, the highest i is 29. Its flag byte is at 29 + 116 = 145, inside
             ' the 256-byte chunk.
             If stepTotal > Model.Job.MaxNumberOfSteps Then Throw New ArgumentException(String.Format("Too many steps in job {0}.", number))
-            For i = 0 To stepTotal
+            For i = 0 To stepTotal - 1
                 Dim itemIndex As Byte = buffer(27 + i * 4)
                 Dim [step] = New JobStep()
 

@@ -420,13 +420,12 @@ Namespace PELTALIN.Serialization.Fram.v2
 			result.Noks = CType(((buffer(&H19) >> 3) And 3), NokHandling)
 			result.HasSubItemChanges = ((buffer(&H19) And 128) <> 0)
 			Dim steps As Byte = buffer(&H1A)
-			' At most 30 steps. The loop runs from 0 to steps inclusive, so it reads steps + 1
-			' four-byte slots. With steps = 30, the last slot starts at 0x1B + 120 = 0x93, well
-			' inside the 256-byte record.
+			' At most 30 steps, one four-byte slot each. With steps = 30, the last slot starts at
+			' 0x1B + 116 = 0x8F, well inside the 256-byte record.
 			If steps > WELVANEX.Configurator.Model.Job.MaxNumberOfSteps Then
 				Throw New ArgumentException(String.Format("Too many steps in job {0}.", number))
 			End If
-			For i As Integer = 0 To steps
+			For i As Integer = 0 To steps - 1
 				' Each slot holds the 1-based parameter number at +0 and the batch at +1. A 0
 				' marks an empty slot, which is skipped without adding a step.
 				Dim paramNumber As Byte = buffer(&H1B + i * 4)
