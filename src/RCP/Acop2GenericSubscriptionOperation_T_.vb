@@ -28,9 +28,9 @@ Namespace RCP
                            As IObservable(Of T)
             ' Each subscription starts its own command exchange and packet subscriptions. The
             ' sequence produces parsed values but never completes on its own; it only ends through
-            ' an error or disposal. Every matching value message is acknowledged with MID 9997
-            ' before parsing. The acknowledgement echoes sequence 0 unchanged and otherwise sends
-            ' the received sequence plus one.
+            ' an error or disposal. While AcknowledgeValues is set, every matching value message
+            ' is acknowledged with MID 9997 before parsing. The acknowledgement echoes sequence 0
+            ' unchanged and otherwise sends the received sequence plus one, 99 wrapping to 1.
             Return Observable _
                 .Create(Of T) _
                 (Function(obs)
@@ -78,9 +78,11 @@ Namespace RCP
                      Dim sub1 = methods.UnsolicitedPackets _
                          .Select(Function(b) New AcopCommandOverlay(b)) _
                          .Where(Function(c) c.Mid = ValueMid AndAlso c.Revision = Revision) _
-                         .Do(Sub(c) methods.WriteData(AcopCommand.FromCommand(9997, 1, _
+                         .Do(Sub(c)
+                                 If AcknowledgeValues Then methods.WriteData(AcopCommand.FromCommand(9997, 1, _
                                                                               If(c.SequenceNumber = 0, 0, _
-                                                                                 c.SequenceNumber + 1)))) _
+                                                                                 c.SequenceNumber Mod 99 + 1)))
+                             End Sub) _
                          .Select(AddressOf ParseCommand) _
                          .Subscribe(obs)
 

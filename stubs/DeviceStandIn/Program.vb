@@ -11,9 +11,11 @@
 '   The first row with the same command, a revision equal or *, a payload starting with the
 '   prefix and, when given, the same local port answers. No row for the command -> code 1;
 '   rows but none for the revision -> code 2 with data [highest revision]; else unmatched -> 1.
-'   MID0900  data  : an Open Protocol MID 0900 rev 001 pushed (in file order) after MID 0008.
+'   MID0900  [seq=NN]  data  : an Open Protocol MID 0900 rev 001 pushed (in file order) after MID
+'     0008, with header sequence NN (blank when not given).
 '
-' Log lines: "time port|udp cmd revision payload" (hex, '-' = empty); "time port OP mid revision data".
+' Log lines: "time port|udp cmd revision payload" (hex, '-' = empty);
+'   "time port OP mid revision sequence|- data".
 Imports System.IO
 Imports System.Net
 Imports System.Net.Sockets
@@ -32,7 +34,7 @@ Module Program
     End Class
 
     Private ReadOnly _rows As New List(Of Row)
-    Private ReadOnly _graphs As New List(Of Byte())
+    Private ReadOnly _graphs As New List(Of (Sequence As String, Data As Byte()))
     Private ReadOnly _logLock As New Object
     Private _logFile As String = ""
 
@@ -78,7 +80,8 @@ Module Program
             If parts.Length = 0 Then Continue For
             Try
                 If parts(0).Equals("MID0900", StringComparison.OrdinalIgnoreCase) Then
-                    _graphs.Add(ParseHex(String.Concat(parts.Skip(1))))
+                    Dim sequence = If(parts.Length > 2 AndAlso parts(1).StartsWith("seq="), parts(1).Substring(4), "")
+                    _graphs.Add((sequence, ParseHex(String.Concat(parts.Skip(If(sequence = "", 1, 2))))))
                     Continue For
                 End If
                 Dim arrow = Array.IndexOf(parts, "->")
@@ -239,7 +242,8 @@ Module Program
         Dim revText = Encoding.ASCII.GetString(msg, 8, 3)
         Dim rev = If(String.IsNullOrWhiteSpace(revText), 1, Integer.Parse(revText))
         Dim text = Encoding.ASCII.GetString(msg, 20, msg.Length - 20)
-        Log($"{localPort} OP {mid} {rev} {If(text = "", "-", text)}")
+        Dim sequence = Encoding.ASCII.GetString(msg, 16, 2).Trim()
+        Log($"{localPort} OP {mid} {rev} {If(sequence = "", "-", sequence)} {If(text = "", "-", text)}")
         Select Case mid
             Case "0001"
                 Send(stream, OpFrame(2, 6, Array.Empty(Of Byte)()))
@@ -247,15 +251,15 @@ Module Program
                 Send(stream, OpFrame(5, 1, Encoding.ASCII.GetBytes(mid)))
                 If mid = "0008" Then
                     For Each g In _graphs
-                        Send(stream, OpFrame(900, 1, g))
+                        Send(stream, OpFrame(900, 1, g.Data, g.Sequence))
                     Next
                 End If
         End Select
     End Sub
 
-    ''' <summary>20-character header (length without the NUL, MID, revision, blanks), data, NUL.</summary>
-    Private Function OpFrame(mid As Integer, rev As Integer, data As Byte()) As Byte()
-        Dim header = Encoding.ASCII.GetBytes($"{20 + data.Length:0000}{mid:0000}{rev:000}         ")
+    ''' <summary>20-character header (length without the NUL, MID, revision, blanks, sequence at 16), data, NUL.</summary>
+    Private Function OpFrame(mid As Integer, rev As Integer, data As Byte(), Optional sequence As String = "") As Byte()
+        Dim header = Encoding.ASCII.GetBytes($"{20 + data.Length:0000}{mid:0000}{rev:000}     {sequence,2}  ")
         Return header.Concat(data).Concat({CByte(0)}).ToArray()
     End Function
 

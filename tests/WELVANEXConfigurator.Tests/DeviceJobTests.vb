@@ -300,26 +300,26 @@ Public Class DeviceJobTests
         End Using
     End Sub
 
-    ''' <summary>A MID 0900 row: coefficients 2214 = 5 and 2213 = 2 (scale 2.5), one 10 ms resolution, samples 1, 2, -2.</summary>
-    Private Shared Function Graph(id As Integer, unit As AcopUnit) As String
+    ''' <summary>A MID 0900 row with a header sequence: coefficients 2214 = 5 and 2213 = 2 (scale 2.5), one 10 ms resolution, samples 1, 2, -2.</summary>
+    Private Shared Function Graph(id As Integer, unit As AcopUnit, sequence As Integer) As String
         Dim text = String.Concat($"{id:0000000000}", "2024-06-07:08:09:10", "000 00 00", $"{CInt(unit):000}", "002",
                                  "02214 003 02 001 0001 005", "02213 003 02 001 0001 002", "001", "00001 00001 002 02 202 10", "00003", vbLf)
-        Return "MID0900 " & Hex(text.Replace(" ", ""), Bytes(0, 1, 0, 2, 255, 254))
+        Return $"MID0900 seq={sequence} " & Hex(text.Replace(" ", ""), Bytes(0, 1, 0, 2, 255, 254))
     End Function
 
     <Fact>
     Public Sub GraphIsReadOverOpenProtocol()
-        Using s As New StandIn(Graph(5, AcopUnit.newtonMeters), Graph(5, AcopUnit.degrees))
+        Using s As New StandIn(Graph(5, AcopUnit.newtonMeters, 98), Graph(5, AcopUnit.degrees, 99))
             Dim graphs = s.Transceiver().PerformOperationAsync(New OldGraphOperation(5UI)).
                 Where(Function(g) g.TighteningId = 5UI).Take(2).ToList().Timeout(TimeSpan.FromSeconds(30)).Wait()
             Assert.Equal({False, True}, graphs.Select(Function(g) g.IsAngle))
             Assert.All(graphs, Sub(g) Assert.Equal(New Decimal() {2.5D, 5D, -5D}, g.Samples))
             Assert.All(graphs, Sub(g) Assert.Equal(TimeSpan.FromMilliseconds(10), g.SampleRate))
-            ' Each MID 0900 is acknowledged with MID 9997.
+            ' Each MID 0900 is acknowledged with MID 9997 and the next sequence number, 99 wrapping to 1.
             Threading.SpinWait.SpinUntil(Function() s.OpenProtocolRequests().Count >= 4, 5000)
             Dim requests = s.OpenProtocolRequests()
-            Assert.Equal(("0008", "0900001381" & New String("0"c, 19) & "000000000502001002"), requests(1))
-            Assert.Equal({"0001", "0008", "9997", "9997"}, requests.Select(Function(r) r.Mid).Take(4))
+            Assert.Equal(("0008", "-", "0900001381" & New String("0"c, 19) & "000000000502001002"), requests(1))
+            Assert.Equal({"0001 -", "0008 -", "9997 99", "9997 01"}, requests.Select(Function(r) $"{r.Mid} {r.Sequence}").Take(4))
         End Using
     End Sub
 

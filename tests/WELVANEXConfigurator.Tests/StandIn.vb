@@ -79,9 +79,9 @@ Friend NotInheritable Class StandIn
             Where(Function(r) Not command.HasValue OrElse r.Item1 = command.Value).ToList()
     End Function
 
-    ''' <summary>Logged Open Protocol requests: MID and data text.</summary>
-    Public Function OpenProtocolRequests() As List(Of (Mid As String, Data As String))
-        Return LogLines().Where(Function(p) p(2) = "OP").Select(Function(p) (p(3), p(5))).ToList()
+    ''' <summary>Logged Open Protocol requests: MID, header sequence ('-' = blank) and data text.</summary>
+    Public Function OpenProtocolRequests() As List(Of (Mid As String, Sequence As String, Data As String))
+        Return LogLines().Where(Function(p) p(2) = "OP").Select(Function(p) (p(3), p(5), p(6))).ToList()
     End Function
 
     Private Function LogLines() As IEnumerable(Of String())
